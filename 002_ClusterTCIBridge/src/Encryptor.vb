@@ -1,0 +1,51 @@
+''' <summary>
+''' Wraps Windows DPAPI with CurrentUser scope, so only the same Windows user can decrypt, and only
+''' with the same entropy text.
+''' </summary>
+Public Class Encryptor
+
+    Public Shared Function Encrypt(
+                           ByVal strText As String,
+                           ByVal strEntropy As String) As String
+
+        Try
+            ' Empty text or empty entropy returns "" without calling DPAPI.
+            If String.IsNullOrEmpty(strText) Or String.IsNullOrEmpty(strEntropy) Then
+                Return ""
+            End If
+
+            Dim bytesEightrophy() As Byte = System.Text.Encoding.ASCII.GetBytes(strEntropy)
+            Dim b() As Byte = Security.Cryptography.ProtectedData.Protect(
+                         System.Text.Encoding.ASCII.GetBytes(strText.ToCharArray),
+                         bytesEightrophy,
+                         Security.Cryptography.DataProtectionScope.CurrentUser)
+            Return Convert.ToBase64String(b)
+        Catch ex As Exception
+            ' Failures are returned as text starting with "EXCEPTION: " instead of being thrown,
+            ' so callers must check for that prefix.
+            Return "EXCEPTION: " & ex.Message
+        End Try
+    End Function
+
+    Public Shared Function Decrypt(
+                           ByVal strText As String,
+                           ByVal strEntropy As String) As String
+
+        Try
+            If String.IsNullOrEmpty(strText) Or String.IsNullOrEmpty(strEntropy) Then
+                Return ""
+            End If
+
+            Dim bytesEightrophy() As Byte = System.Text.Encoding.ASCII.GetBytes(strEntropy)
+            Dim b() As Byte = Security.Cryptography.ProtectedData.Unprotect(
+                         Convert.FromBase64String(strText),
+                         bytesEightrophy,
+                         Security.Cryptography.DataProtectionScope.CurrentUser)
+            ' The bytes are read back as ASCII to mirror the encoding used in Encrypt.
+            Return System.Text.Encoding.ASCII.GetString(b)
+        Catch ex As Exception
+            Return "EXCEPTION: " & ex.Message
+        End Try
+    End Function
+
+End Class

@@ -1,0 +1,53 @@
+Partial Class Form1
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents tbSend As TextBox
+    Friend WithEvents btnSend As Button
+    Friend WithEvents LblRX0 As Label
+    Friend WithEvents LblRX1 As Label
+    Friend WithEvents rtCluster As TextBox
+    Friend WithEvents tbSendCluster As TextBox
+    Friend WithEvents Button2 As Button
+    Friend WithEvents Label2 As Label
+    Friend WithEvents DataGridViewSpots As DataGridView
+    Friend WithEvents Label5 As Label
+    Friend WithEvents Label6 As Label
+    Friend WithEvents Button3 As Button
+    Friend WithEvents ColorDialog1 As ColorDialog
+    Friend WithEvents lblBGColor As Label
+    Friend WithEvents tbBGColor As TextBox
+    Friend WithEvents ListenerWatchDog As Timer
+    Friend WithEvents ToolStripMenuItemSetup As ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItemExit As ToolStripMenuItem
+    Friend WithEvents GroupBoxRadio As GroupBox
+    Friend WithEvents Label3 As Label
+    Friend WithEvents LblTCIStatus As Label
+    Friend WithEvents GroupBoxTelnet As GroupBox
+    Friend WithEvents ToolStripMenuItemOnTop As ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItemAbout As ToolStripMenuItem
+    Friend WithEvents Label9 As Label
+    Friend WithEvents LblClearSpotsTable As Label
+    Friend WithEvents tray As NotifyIcon
+    Friend WithEvents PanelLEDTCI As Panel
+    Friend WithEvents PanelLEDTelnet As Panel
+    Friend WithEvents LblSpotsSentTCI As Label
+    Friend WithEvents lblSpotsSent As Label
+    Friend WithEvents LblSpotsReceivedTelnet As Label
+    Friend WithEvents lblSpotsReceived As Label
+    Friend WithEvents lblScrollStateRT As Label
+    Friend WithEvents DataGridViewCluster As DataGridView
+    Friend WithEvents id As DataGridViewTextBoxColumn
+    Friend WithEvents Host As DataGridViewTextBoxColumn
+    Friend WithEvents Port As DataGridViewTextBoxColumn
+    Friend WithEvents User As DataGridViewTextBoxColumn
+    Friend WithEvents SpotCount As DataGridViewTextBoxColumn
+    Friend WithEvents StatusTxt As DataGridViewTextBoxColumn
+    Friend WithEvents Status As DataGridViewTextBoxColumn
+    Friend WithEvents lblUDPinfo As Label
+    Friend WithEvents MenuStrip1 As MenuStrip
+    Friend WithEvents TSMenuItemSetup As ToolStripMenuItem
+    Friend WithEvents TSMenuItemOnTop As ToolStripMenuItem
+    Friend WithEvents TSMenuItemExit As ToolStripMenuItem
+    Friend WithEvents TSMenuItemAbout As ToolStripMenuItem
+    Friend WithEvents lblCountryCount As Label
+End Class
