@@ -248,37 +248,9 @@ Public NotInheritable Class ReportCollector
         summary.AppendLine("CTB-related Windows Application events from the last 7 days (newest first).")
         summary.AppendLine("Event IDs: 1000, 1001, 1005, 1026. Matching events include rendered text and full XML.")
         Try
-            ' 604800000 ms is 7 days × 24 × 3600 × 1000. The name test is done in code afterwards
-            ' because it can appear only in the rendered message.
-            Dim query As String = "*[System[(EventID=1000 or EventID=1001 or EventID=1005 or EventID=1026) and " &
-                                  "TimeCreated[timediff(@SystemTime) <= 604800000]]]"
-            Dim eventQuery As New EventLogQuery("Application", PathType.LogName, query) With {.ReverseDirection = True}
-            Using reader As New EventLogReader(eventQuery)
-                ' The cap of 100 counts only matching events, so non-matching events are read
-                ' without limit.
-                Do While collected < 100
-                    ' ReadEvent returns Nothing at the end of the log or after the 5-second
-                    ' timeout, and both end the loop.
-                    Using eventRecord As EventRecord = reader.ReadEvent(TimeSpan.FromSeconds(5))
-                        If eventRecord Is Nothing Then Exit Do
-                        Dim xml As String = eventRecord.ToXml()
-                        Dim description As String = ""
-                        Try
-                            description = eventRecord.FormatDescription()
-                        Catch ex As Exception
-                            description = "Event message could not be formatted: " & ex.Message
-                        End Try
-                        If Not IsCtbEvent(xml, description) Then Continue Do
-                        collected += 1
-                        summary.AppendLine()
-                        summary.AppendLine("Time: " & If(eventRecord.TimeCreated.HasValue, eventRecord.TimeCreated.Value.ToString("O"), "unknown"))
-                        summary.AppendLine("Provider: " & eventRecord.ProviderName & "; Event ID: " & eventRecord.Id.ToString() & "; Record ID: " & eventRecord.RecordId.ToString())
-                        summary.AppendLine(description)
-                        ' Entry names are numbered from one, e.g. "007-event-1000.xml".
-                        WriteText(zip, "events/" & collected.ToString("000") & "-event-" & eventRecord.Id.ToString() & ".xml", xml)
-                    End Using
-                Loop
-            End Using
+            ' The event reader lives in ReadEvents, so a runtime without System.Diagnostics.Eventing
+            ' fails inside this Try and is noted like any other collection error.
+            ReadEvents(zip, summary, collected)
             summary.AppendLine()
             summary.AppendLine("Matching events collected: " & collected.ToString())
             If collected = 100 Then summary.AppendLine("Collection limited to the 100 newest matching events.")
@@ -291,6 +263,40 @@ Public NotInheritable Class ReportCollector
         notes.AppendLine("CTB Windows events included: " & collected.ToString())
         Return collected
     End Function
+
+    Private Shared Sub ReadEvents(zip As ZipArchive, summary As StringBuilder, ByRef collected As Integer)
+        ' 604800000 ms is 7 days × 24 × 3600 × 1000. The name test is done in code afterwards
+        ' because it can appear only in the rendered message.
+        Dim query As String = "*[System[(EventID=1000 or EventID=1001 or EventID=1005 or EventID=1026) and " &
+                              "TimeCreated[timediff(@SystemTime) <= 604800000]]]"
+        Dim eventQuery As New EventLogQuery("Application", PathType.LogName, query) With {.ReverseDirection = True}
+        Using reader As New EventLogReader(eventQuery)
+            ' The cap of 100 counts only matching events, so non-matching events are read
+            ' without limit.
+            Do While collected < 100
+                ' ReadEvent returns Nothing at the end of the log or after the 5-second
+                ' timeout, and both end the loop.
+                Using eventRecord As EventRecord = reader.ReadEvent(TimeSpan.FromSeconds(5))
+                    If eventRecord Is Nothing Then Exit Do
+                    Dim xml As String = eventRecord.ToXml()
+                    Dim description As String = ""
+                    Try
+                        description = eventRecord.FormatDescription()
+                    Catch ex As Exception
+                        description = "Event message could not be formatted: " & ex.Message
+                    End Try
+                    If Not IsCtbEvent(xml, description) Then Continue Do
+                    collected += 1
+                    summary.AppendLine()
+                    summary.AppendLine("Time: " & If(eventRecord.TimeCreated.HasValue, eventRecord.TimeCreated.Value.ToString("O"), "unknown"))
+                    summary.AppendLine("Provider: " & eventRecord.ProviderName & "; Event ID: " & eventRecord.Id.ToString() & "; Record ID: " & eventRecord.RecordId.ToString())
+                    summary.AppendLine(description)
+                    ' Entry names are numbered from one, e.g. "007-event-1000.xml".
+                    WriteText(zip, "events/" & collected.ToString("000") & "-event-" & eventRecord.Id.ToString() & ".xml", xml)
+                End Using
+            Loop
+        End Using
+    End Sub
 
     Private Shared Sub WriteText(zip As ZipArchive, name As String, text As String)
         ' Encodes as UTF-8 without a byte order mark. Closing the writer closes the entry before

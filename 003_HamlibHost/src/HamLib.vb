@@ -77,11 +77,11 @@ Public Class HamLib
     End Function
 
     <DllImport("libhamlib-4.dll", EntryPoint:="rig_set_mode", CallingConvention:=CallingConvention.Cdecl)>
-    Private Shared Function rig_set_mode(rig As IntPtr, vfo As UInteger, mode As UInteger, width As Double) As Integer
+    Private Shared Function rig_set_mode(rig As IntPtr, vfo As UInteger, mode As ULong, width As Long) As Integer
     End Function
 
     <DllImport("libhamlib-4.dll", EntryPoint:="rig_get_mode", CallingConvention:=CallingConvention.Cdecl)>
-    Private Shared Function rig_get_mode(rig As IntPtr, vfo As UInteger, ByRef mode As UInteger, ByRef width As Double) As Integer
+    Private Shared Function rig_get_mode(rig As IntPtr, vfo As UInteger, ByRef mode As ULong, ByRef width As Long) As Integer
     End Function
 
     <DllImport("libhamlib-4.dll", EntryPoint:="rigerror", CallingConvention:=CallingConvention.Cdecl)>
@@ -96,7 +96,7 @@ Public Class HamLib
     Private _currentModel As Integer = 0
 
     Public Const RIG_PASSBAND_NORMAL As Integer = 0
-    Public Const RIG_PASSBAND_NOCHANGE As Double = -2
+    Public Const RIG_PASSBAND_NOCHANGE As Long = -1
 
     Public Property CurrentRigInfo As RigInfo = Nothing
 
@@ -349,8 +349,8 @@ Public Class HamLib
         ' Maps 1 to 2 and every other value to 1. For example, vfoInt 0 queries VFO 1 and vfoInt 1
         ' queries VFO 2.
         Dim vfoIndex As UInteger = If(vfoInt = 1, 2, 1)
-        Dim width As Double = 0.0
-        Dim mode As UInteger = 0
+        Dim width As Long = 0
+        Dim mode As ULong = 0
         ' -1 stays if the lambda throws before assigning rc, so that case reports "ERROR".
         Dim rc As Integer = -1
 
@@ -470,10 +470,9 @@ Public Class HamLib
     Public Function SetFrequency(vfoIndex As Integer, freqHz As Double) As Integer
         If _rig = IntPtr.Zero Then Return -1
         Try
-            ' vfoIndex is passed unchanged, unlike GetFrequency, GetMode and SetMode, which map 1
-            ' to 2 and others to 1. Returns -1 with no handle, -99 on exception, otherwise the
-            ' library's return code.
-            Return rig_set_freq(_rig, vfoIndex, freqHz)
+            ' Like GetFrequency, GetMode and SetMode, maps 1 to 2 and others to 1. Returns -1 with
+            ' no handle, -99 on exception, otherwise the library's return code.
+            Return rig_set_freq(_rig, If(vfoIndex = 1, 2, 1), freqHz)
 
         Catch ex As System.Exception
             Return -99
@@ -485,7 +484,7 @@ Public Class HamLib
         If _rig = IntPtr.Zero Then Return -1
         Try
             Dim vfoForWrite As Integer = If(vfoIndex = 1, 2, 1)
-            Dim width As Double = HamLib.RIG_PASSBAND_NOCHANGE
+            Dim width As Long = HamLib.RIG_PASSBAND_NOCHANGE
 
             Console.WriteLine($"DEBUG: rig_set_mode(vfo={vfoForWrite}, mode={mode}, width={width})")
 

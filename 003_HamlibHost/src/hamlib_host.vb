@@ -37,10 +37,14 @@ Module HamlibHost
 
                 Case "connect"
                     ' connect 116 /dev/ttyUSB0 19200
-                    Dim model As Integer = If(tokens.Length > 1, CInt(tokens(1)), 1) ' Dummy rig default
-                    Dim port As String = If(tokens.Length > 2, tokens(2), "COM1")
-                    Dim baud As Integer = If(tokens.Length > 3, CInt(tokens(3)), 9600)
-                    HandleConnect(port, baud, model)
+                    Try
+                        Dim model As Integer = If(tokens.Length > 1, CInt(tokens(1)), 1) ' Dummy rig default
+                        Dim port As String = If(tokens.Length > 2, tokens(2), "COM1")
+                        Dim baud As Integer = If(tokens.Length > 3, CInt(tokens(3)), 9600)
+                        HandleConnect(port, baud, model)
+                    Catch ex As Exception
+                        WriteResponse($"CONNECT_ERROR={ex.Message}")
+                    End Try
 
                 Case "disconnect"
                     HandleDisconnect()

@@ -1,0 +1,7 @@
+#!/usr/bin/env bash
+# Builds the three parts, the stand-ins under stubs/ and the tests into out/, then runs the tests.
+set -euo pipefail
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+dotnet build tests/Tests.vbproj -nologo -v q
+mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe out/tests/Tests.dll
