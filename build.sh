@@ -4,4 +4,6 @@ set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 dotnet build tests/Tests.vbproj -nologo -v q
-mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe out/tests/Tests.dll
+bash stubs/kernel32/build.sh out
+bash stubs/kernel32/build.sh out/tests
+mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe out/tests/Tests.dll -noshadow
