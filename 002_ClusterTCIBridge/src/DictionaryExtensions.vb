@@ -3,7 +3,7 @@ Module DictionaryExtensions
     ''' Dictionary'den deger al, yoksa varsayilan deger dondur.
     ''' GetValueOrDefault'un basic karsiligi.
     ''' </summary>
-    Public Function GetValueOrDefault(Of TKey, TValue)(ByVal dict As Dictionary(Of TKey, TValue), ByVal key As TKey, Optional ByVal defaultValue As TValue = Nothing) As TValue
+    <Runtime.CompilerServices.Extension> Public Function GetValueOrDefault(Of TKey, TValue)(ByVal dict As Dictionary(Of TKey, TValue), ByVal key As TKey, Optional ByVal defaultValue As TValue = Nothing) As TValue
         ' A Nothing key makes ContainsKey throw ArgumentNullException.
         If dict.ContainsKey(key) Then
             Return dict(key)

@@ -592,6 +592,17 @@ Partial Public Class Form1
 
     End Function
 
+    ''' <summary>
+    ''' Country code (ISO style, upper case, e.g. "DE") of a CTY country name from the flag map, or
+    ''' "" when unknown. Has its own resolver because the telnet threads call it.
+    ''' </summary>
+    Private ReadOnly abbreviationResolver As New Lazy(Of CountryFlagResolver)(Function() New CountryFlagResolver(Application.StartupPath))
+    Private Function countryToAbbreviation(country As String) As String
+        SyncLock abbreviationResolver
+            Return If(abbreviationResolver.Value.DebugGetFlagCodeForCountry(country), "").ToUpperInvariant()
+        End SyncLock
+    End Function
+
     Private Function MatchesWithWildcard(pattern As String, text As String) As Boolean
         ' A blank pattern or text never matches, so an empty rule cannot colour every spot.
         If String.IsNullOrWhiteSpace(pattern) OrElse String.IsNullOrWhiteSpace(text) Then Return False

@@ -149,7 +149,7 @@ Partial Public Class Form1
                 Logger.WriteDebug("Form1: initApp() connect to Hamlib...", LogLevel.DebugLevel)
 
                 ' With no radio set, nothing connects and the status stays at "try connecting".
-                If Not String.IsNullOrEmpty(HamlibRadio) Then
+                If HamlibRadio <> 0 Then
                     Try
                         If Not _hamlib Is Nothing Then
                             ' no action
@@ -168,7 +168,7 @@ Partial Public Class Form1
                         ' This call is not awaited, so initApp goes on before Hamlib connects. An
                         ' exception thrown inside Hamlib_EstablishConnection does not reach the
                         ' Catch below.
-                        Task.Run(AddressOf Hamlib_EstablishConnection)
+                        Task.Run(AddressOf HamlibConnectWorker)
                     Catch ex As Exception
                         Logger.WriteDebug($"Hamlib: connection failed. ex={ex.Message}", LogLevel.Error)
                         writeConnStatus("error", "Please check settings!", "Hamlib")
@@ -572,5 +572,18 @@ Partial Public Class Form1
         tray.Visible = True
 
     End Function
+
+    ''' <summary>
+    ''' Runs off the UI thread once a settings save asked for a restart and the connections are
+    ''' stopped: Application.Restart on the UI thread closes every window (IsRestarting keeps
+    ''' FormClosing from the full shutdown) and starts the program again.
+    ''' </summary>
+    Private Sub AppRestart()
+        Logger.WriteDebug("Form1: AppRestart() restarting application", LogLevel.Info)
+        Invoke(Sub()
+                   tray.Visible = False
+                   Application.Restart()
+               End Sub)
+    End Sub
 
 End Class

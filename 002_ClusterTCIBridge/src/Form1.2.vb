@@ -67,7 +67,7 @@ Partial Public Class Form1
 
     Public QueryIsWorkedDXCC As Boolean = False
     Public TelnetOutputRestart As Boolean = True
-    Private clusterLogQueue As New ConcurrentQueue(Of String)()
+    Friend clusterLogQueue As New ConcurrentQueue(Of String)()
     Private clusterLogTimer As New System.Windows.Forms.Timer()
     Private systemEventsSanityTimer As New System.Windows.Forms.Timer()
     Public HideOnClose As Boolean = False

@@ -107,6 +107,14 @@ Partial Public Class Form1
         End Try
     End Function
 
+    ''' <summary>
+    ''' Progress handler of the log imports (runs on the UI thread through Progress): shows how many
+    ''' records the importer has read so far.
+    ''' </summary>
+    Private Sub set_progress(value As Integer)
+        lblADIFInfo.Text = $"Loading log... {value} records read. Please wait...."
+    End Sub
+
     Private Async Function LoadAdifAsync(adifFilePath As String) As Task
         ''' The adif import runs asynchronously and reports its progress
         ''' through set_progress.
@@ -121,7 +129,7 @@ Partial Public Class Form1
         ' thread even when the importer reports from elsewhere.
         Dim adifprogress As New Progress(Of Integer)(AddressOf set_progress)
 
-        Await RunWithImporterOverlayAsync(Function() ADIF.ImportAdifAsync(adifFilePath, adifprogress),
+        Await RunWithImporterOverlayAsync(Function() AdifData.LoadAsync(adifFilePath, adifprogress),
                                           "Log importer running...")
 
         Logger.WriteDebug(String.Format("initApp() ADIF loaded: {0} Callsigns, {1} Countries", Globals.QsoData.WorkedCallsigns.Count, Globals.QsoData.WorkedCountries.Count), LogLevel.Info)
@@ -142,7 +150,7 @@ Partial Public Class Form1
 
         Dim log4omProgress As New Progress(Of Integer)(AddressOf set_progress)
 
-        Await RunWithImporterOverlayAsync(Function() Log4OM.ImportLog4OMAsync(log4omFilePath, log4omProgress),
+        Await RunWithImporterOverlayAsync(Function() Log4OMData.LoadAsync(log4omFilePath, log4omProgress),
                             "Log importer running...")
 
         Logger.WriteDebug(String.Format("Form1 - LoadLog4OMAsync() Log4OM loaded: {0} Callsigns, {1} Countries", Globals.QsoData.WorkedCallsigns.Count, Globals.QsoData.WorkedCountries.Count), LogLevel.Info)
@@ -159,7 +167,7 @@ Partial Public Class Form1
 
         Dim loghxProgress As New Progress(Of Integer)(AddressOf set_progress)
 
-        Await RunWithImporterOverlayAsync(Function() LogHX.ImportLoghxAsync(loghxpath, loghxtable, loghxProgress),
+        Await RunWithImporterOverlayAsync(Function() LogHXData.LoadAsync(loghxpath, loghxtable, loghxProgress),
                                 "Log importer running...")
 
         Logger.WriteDebug(String.Format("Form1 - LoadLogHXAsync() LogHX loaded: {0} Callsigns, " &
@@ -179,7 +187,7 @@ Partial Public Class Form1
 
         Dim n1mmProgress As New Progress(Of Integer)(AddressOf set_progress)
 
-        Await RunWithImporterOverlayAsync(Function() N1MM.ImportN1MMAsync(n1mmpath, n1mmcontests, n1mmProgress),
+        Await RunWithImporterOverlayAsync(Function() N1MMData.LoadAsync(n1mmpath, n1mmcontests, n1mmProgress),
                             "Log importer running...")
 
         Logger.WriteDebug(String.Format("Form1 - LoadN1MMAsync() N1MM loaded: {0} Callsigns, " &
@@ -197,7 +205,7 @@ Partial Public Class Form1
 
         Dim swisslogProgress As New Progress(Of Integer)(AddressOf set_progress)
 
-        Await RunWithImporterOverlayAsync(Function() Swisslog.ImportSwisslogAsync(swisslogpath, swisslogProgress),
+        Await RunWithImporterOverlayAsync(Function() SwisslogData.LoadAsync(swisslogpath, swisslogProgress),
                             "Log importer running...")
 
         Logger.WriteDebug(String.Format("Form1 - LoadSwisslogAsync() Swisslog loaded: {0} Callsigns, " &

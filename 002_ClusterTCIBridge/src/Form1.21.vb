@@ -23,15 +23,15 @@ Partial Public Class Form1
         ' Progress must be created here on the UI thread: it captures that thread's context, so
         ' RUMLogNGImportProgress runs on the UI thread even though reports come from the worker.
         Dim progress As IProgress(Of Integer) =
-            New Progress(Of Integer)(AddressOf RUMLogNGImportProgress)
+            New Progress(Of Integer)(AddressOf set_progress)
 
         ' Wrapping Task.Run in a Func means no work starts until RunWithImporterOverlayAsync
         ' invokes the delegate. The lambda is a Sub, so the task completes when StartImport
         ' returns.
         Dim bgaRun As Func(Of Task) = Function() Task.Run(
         Sub()
-            rUMLogNGImporter.StartImport(
-                progress)
+            RUMLogNGData.LoadAsync(rumlogpath,
+                progress).Wait()
         End Sub)
 
         Await RunWithImporterOverlayAsync(
@@ -53,12 +53,12 @@ Partial Public Class Form1
         lblADIFInfo.BringToFront()
 
         Dim progress As IProgress(Of Integer) =
-            New Progress(Of Integer)(AddressOf DXLogImportProgress)
+            New Progress(Of Integer)(AddressOf set_progress)
 
         Dim bgaRun As Func(Of Task) = Function() Task.Run(
         Sub()
-            dxLogImporter.StartImport(
-                progress)
+            DXLogData.LoadAsync(_dxlogpath,
+                progress).Wait()
         End Sub)
 
         Await RunWithImporterOverlayAsync(
@@ -79,12 +79,12 @@ Partial Public Class Form1
         lblADIFInfo.BringToFront()
 
         Dim progress As IProgress(Of Integer) =
-            New Progress(Of Integer)(AddressOf TwiggerImportProgress)
+            New Progress(Of Integer)(AddressOf set_progress)
 
         Dim bgaRun As Func(Of Task) = Function() Task.Run(
         Sub()
-            twiggerImporter.StartImport(
-                progress)
+            TwiggerData.LoadAsync(_twiggerpath,
+                progress).Wait()
         End Sub)
 
         Await RunWithImporterOverlayAsync(
@@ -105,12 +105,12 @@ Partial Public Class Form1
         lblADIFInfo.BringToFront()
 
         Dim progress As IProgress(Of Integer) =
-            New Progress(Of Integer)(AddressOf QLogImportProgress)
+            New Progress(Of Integer)(AddressOf set_progress)
 
         Dim bgaRun As Func(Of Task) = Function() Task.Run(
         Sub()
-            qLogImporter.StartImport(
-                progress)
+            QLogData.LoadAsync(_qlogpath,
+                progress).Wait()
         End Sub)
 
         Await RunWithImporterOverlayAsync(
@@ -131,12 +131,12 @@ Partial Public Class Form1
         lblADIFInfo.BringToFront()
 
         Dim progress As IProgress(Of Integer) =
-            New Progress(Of Integer)(AddressOf DXLabImportProgress)
+            New Progress(Of Integer)(AddressOf set_progress)
 
         Dim bgaRun As Func(Of Task) = Function() Task.Run(
         Sub()
-            dxLabImporter.StartImport(
-                progress)
+            DXLabData.LoadAsync(_dxlabpath,
+                progress).Wait()
         End Sub)
 
         Await RunWithImporterOverlayAsync(

@@ -319,7 +319,7 @@ Partial Public Class Form1
                         ' Image.FromStream needs its stream kept open for the image's
                         ' lifetime, so a Bitmap copy is returned and the stream can be
                         ' disposed.
-                        Using image = Image.FromStream(stream)
+                        Using image As Image = Image.FromStream(stream)
                             Return New Bitmap(image)
                         End Using
                     End If
@@ -346,7 +346,7 @@ Partial Public Class Form1
                     If e.ColumnIndex = DataGridViewCluster.Columns("btnStop").Index Then
                         ' The cluster is looked up by its database ID rather than by row
                         ' index, so the row order in the grid does not matter.
-                        clstelnet = clusters.FirstOrDefault(Function(newX) newX.ID = rowIDDB)
+                        clstelnet = clusters.FirstOrDefault(Function(newX) newX.TelnetNumber = rowIDDB)
                         If clstelnet IsNot Nothing Then
                             clstelnet.StopTelnetManual()
                         Else
@@ -355,7 +355,7 @@ Partial Public Class Form1
 
                         ' Überprüfen, ob der btnStart geklickt wurde
                     ElseIf e.ColumnIndex = DataGridViewCluster.Columns("btnStart").Index Then
-                        clstelnet = clusters.FirstOrDefault(Function(newX) newX.ID = rowIDDB)
+                        clstelnet = clusters.FirstOrDefault(Function(newX) newX.TelnetNumber = rowIDDB)
                         If clstelnet IsNot Nothing Then
                             ' Start is skipped when the cluster already reports a connection,
                             ' even though the button state should already block it.
@@ -368,7 +368,7 @@ Partial Public Class Form1
 
                         ' Überprüfen, ob der btnSendSpot geklickt wurde
                     ElseIf e.ColumnIndex = DataGridViewCluster.Columns("btnSendSpot").Index Then
-                        clstelnet = clusters.FirstOrDefault(Function(newX) newX.ID = rowIDDB)
+                        clstelnet = clusters.FirstOrDefault(Function(newX) newX.TelnetNumber = rowIDDB)
                         If clstelnet Is Nothing Then
                             MessageBox.Show("Cluster instance not found.")
                             Exit Sub
@@ -384,7 +384,7 @@ Partial Public Class Form1
                         sendspot.Show()
 
                     ElseIf e.ColumnIndex = DataGridViewCluster.Columns("btnSHDX").Index Then
-                        clstelnet = clusters.FirstOrDefault(Function(newX) newX.ID = rowIDDB)
+                        clstelnet = clusters.FirstOrDefault(Function(newX) newX.TelnetNumber = rowIDDB)
                         If clstelnet Is Nothing Then
                             MessageBox.Show("Cluster instance not found.")
                             Exit Sub
@@ -397,7 +397,7 @@ Partial Public Class Form1
                         ' Führe die Aktion für btnSHDX aus
                         clstelnet.SendData("sh/dx/30", True)
                     ElseIf e.ColumnIndex = DataGridViewCluster.Columns("btnSend").Index Then
-                        clstelnet = clusters.FirstOrDefault(Function(newX) newX.ID = rowIDDB)
+                        clstelnet = clusters.FirstOrDefault(Function(newX) newX.TelnetNumber = rowIDDB)
                         If clstelnet Is Nothing Then
                             MessageBox.Show("Cluster instance not found.")
                             Exit Sub

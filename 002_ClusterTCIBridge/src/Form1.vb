@@ -256,6 +256,10 @@ Partial Public Class Form1
     Public TickerEnabled As Boolean
     Public GlobeMapEnabled As Boolean
     Public CTYManager As CTYDataManager
+    ''' <summary>
+    ''' Prefix or callsign to country for SQLiteImporter and ReadLogHXLog (neither is called yet); nothing fills it.
+    ''' </summary>
+    Public Shared countryDictionary As New Dictionary(Of String, CountryInfo)
     Public CallsignColorXMLLoadedHash As String
     Public form1title As String
     Public showSpotterCountry As Boolean
@@ -281,7 +285,6 @@ Partial Public Class Form1
     Public Shared SWLDataList As List(Of SWLData)
     Public SWLEnabled As Boolean
     Public SWLSpotColor As Integer
-    Public Property SWLSpotsLastSentTime As DateTime
     Public SWLSpotsLastSentCount As Integer
     ' Farben und Zustände
     Public colorWorked, colorNewOne, colorNewBand, colorNewBandMode As Color

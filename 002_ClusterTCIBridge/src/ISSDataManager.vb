@@ -70,7 +70,7 @@ Public Class ISSDataManager
     End Sub
 
     ' Gibt die aktuell gecachte ISS-Position zurück
-    Public Function GetISSPosition() As (Lat As Double, Lon As Double)
+    Public Function GetISSPosition() As (Latitude As Double, Longitude As Double)
         SyncLock cacheLock
             Return issPositionCache
         End SyncLock

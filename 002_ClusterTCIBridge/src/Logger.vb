@@ -341,7 +341,7 @@ Public Class Logger
     ''' </summary>
     ''' <param name="message">The debug message to log.</param>
     ''' <param name="level">The severity level.</param>
-    Public Shared Sub WriteDebug(ByVal message As String, ByVal level As LogLevel)
+    Public Shared Sub WriteDebug(ByVal message As String, Optional ByVal level As LogLevel = LogLevel.DebugLevel)
         ' Returns only when both file and console output are off. Console output works without
         ' a log file.
         If Not DebugEnabled And Not DebugConsole Then Return

@@ -242,7 +242,7 @@ Partial Public Class Map
                     Dim lastPoint As Point = New Point(-1, -1) ' Initialize outside the screen
                     Dim lastLongitude As Double = Double.NaN
 
-                    For Each pos In futurePositions
+                    For Each pos In predictedPositionsWithTime
                         Dim currentPoint As Point = ConvertLatLonToXY(pos.Latitude, pos.Longitude, originalImageSize.Width, originalImageSize.Height, imageZoomFactor)
 
                         ' Skip drawing lines across the international date line

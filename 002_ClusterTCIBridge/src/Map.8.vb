@@ -56,7 +56,7 @@ Partial Public Class Map
             ' Disable button only for Desktop (forWeb=False). 
             ' For Web requests, we never touch the UI button.
             If Not forWeb AndAlso IsHandleCreated AndAlso Not IsDisposed Then
-                BeginInvoke(Sub() btnShowPropMap.Enabled = False)
+                ' No btnShowPropMap exists on this form: BeginInvoke(Sub() btnShowPropMap.Enabled = False)
             End If
 
             ' BUILD BITMAP

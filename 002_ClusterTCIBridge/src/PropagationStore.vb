@@ -127,7 +127,7 @@ Public Class PropagationStore
                     If rows > 0 Then
                         WriteDebug($"PropagationStore: Added spot {dxCall} via {spotterCall} on {freq} Hz {band}/{mode}", LogLevel.DebugLevel)
                     Else
-                        WriteDebug($"PropagationStore: Ignored duplicate spot {dxCall}/{spotterCall} on {freq} Hz {band}/{mode}", LogLevel.Debug)
+                        WriteDebug($"PropagationStore: Ignored duplicate spot {dxCall}/{spotterCall} on {freq} Hz {band}/{mode}", LogLevel.DebugLevel)
                     End If
                 End Using
             End Using

@@ -190,6 +190,18 @@ Public Class QslUserSources
         End Try
     End Function
 
+    ''' <summary>
+    ''' Background loop started once by Form1: loads the lists now and then every hour. A load
+    ''' within 24 hours of the last download reuses the cached files, so the lists are fetched
+    ''' again once a day. Ends when the program shuts down.
+    ''' </summary>
+    Public Shared Async Function StartBackgroundLoopAsync() As Task
+        Do Until Form1.isShuttingDown
+            If Form1.Users IsNot Nothing Then Await Form1.Users.LoadAsync()
+            Await Task.Delay(TimeSpan.FromHours(1))
+        Loop
+    End Function
+
     Public Async Function LoadAsync() As Task
         ' The three loads write separate files and each catches its own errors, so one failing
         ' source does not stop the others.

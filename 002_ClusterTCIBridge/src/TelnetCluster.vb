@@ -589,7 +589,7 @@ Public Class TelnetCluster
         If heartbeatTick > 1 Then
             ' A failed send marks the link as not connected and closes it inside SendData.
             SendData("sh/wwv 1", True)
-            WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): sent heartbeat", Loglevel.Debug)
+            WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): sent heartbeat", Loglevel.DebugLevel)
         End If
 
     End Sub
@@ -766,7 +766,7 @@ Public Class TelnetCluster
 
                 Await TelnetClient.ConnectAsync(TelnetHost, TelnetPort)
 
-                WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): TelnetConnectAsync() TCPClient connected", Loglevel.Debug)
+                WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): TelnetConnectAsync() TCPClient connected", Loglevel.DebugLevel)
                 ThisStream = TelnetClient.GetStream
 
                 If Not (NoWelcome) Then
@@ -794,7 +794,7 @@ Public Class TelnetCluster
                             ' throw below starts a reconnect check.
                             Select Case response2
                                 Case "Hello"
-                                    WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): We have welcome msg! We are successfully connected!", Loglevel.Debug)
+                                    WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): We have welcome msg! We are successfully connected!", Loglevel.DebugLevel)
                                     connected = True
                                     TelnetStatusTxt = "connected"
                                     TelnetStatus = 1
@@ -811,7 +811,7 @@ Public Class TelnetCluster
                             End Select
 
                         Case "Hello", UCase(Me.TelnetUser) & " de SKIMMER"
-                            WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): We have welcome msg! We are successfully connected!", Loglevel.Debug)
+                            WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): We have welcome msg! We are successfully connected!", Loglevel.DebugLevel)
                             connected = True
                             TelnetStatusTxt = "connected"
                             TelnetStatus = 1
@@ -1077,7 +1077,7 @@ Public Class TelnetCluster
                Not dupeLoginDetected AndAlso
                Not Form1.isShuttingDown Then
 
-                    WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): Trying to re-establish a connection...", Loglevel.Debug)
+                    WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): Trying to re-establish a connection...", Loglevel.DebugLevel)
                     TelnetStatusTxt = "re(connecting)"
                     TelnetStatus = 0
                     Form1.OnClusterStatusChanged(Me)
@@ -1201,7 +1201,7 @@ Public Class TelnetCluster
 
                         returndata = System.Text.Encoding.ASCII.GetString(readBuffer, 0, CInt(availableBytes))
 
-                        If returndata.Contains(ControlChars.Bel) Then
+                        If returndata.Contains(Chr(7)) Then
                             WriteDebug($"TelnetCluster ({TelnetHost}:{TelnetPort}): BEL detected!", Loglevel.Warn)
                         End If
 
@@ -1337,7 +1337,7 @@ Public Class TelnetCluster
                                 ' BEL is removed just for the relay copy.
                                 If Not (Form1.TelnetSrv Is Nothing) And Form1.TelnetOutputRaw Then
                                     ' Entferne BEL-Zeichen nur für den Socket-Transport
-                                    Dim cleanedDxmsg As String = dxmsg.Replace(ControlChars.Bel, "")
+                                    Dim cleanedDxmsg As String = dxmsg.Replace(Chr(7), "")
                                     Form1.TelnetSrv.SendMessageToClient(cleanedDxmsg)
                                 End If
 
@@ -1844,7 +1844,7 @@ Public Class TelnetCluster
                                                     ' that passed every filter, with BEL removed.
                                                     If Not (Form1.TelnetSrv Is Nothing) And Not Form1.TelnetOutputRaw Then
                                                         ' Entferne BEL-Zeichen nur für den Socket-Transport
-                                                        Dim cleanedDxmsg As String = dxmsg.Replace(ControlChars.Bel, "")
+                                                        Dim cleanedDxmsg As String = dxmsg.Replace(Chr(7), "")
                                                         Form1.TelnetSrv.SendMessageToClient(cleanedDxmsg)
                                                     End If
 

@@ -807,7 +807,7 @@ Module helper
     ''' gives (51.5, 7) and about (51.5417, 7.0833). Fewer than 4 characters throws
     ''' ArgumentException.
     ''' </summary>
-    Public Function LocatorToBounds(locator As String) As (Point1 As PointLatLng, Point2 As PointLatLng)
+    Public Function LocatorToBounds(locator As String) As (sw As PointLatLng, ne As PointLatLng)
         locator = locator.Trim().ToUpperInvariant()
 
         If locator.Length < 4 Then Throw New ArgumentException("Invalid locator")

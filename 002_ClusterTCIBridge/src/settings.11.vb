@@ -737,6 +737,23 @@ Partial Class settings
         ShowHideImportGroups()
     End Sub
 
+    ''' <summary>
+    ''' Shows only the settings group of the selected import type; all groups share one place.
+    ''' </summary>
+    Private Sub ShowHideImportGroups()
+        Dim t As String = If(cbLogImportType.SelectedValue, "none").ToString()
+        gbAdifSettings.Visible = (t = "adif")
+        gbLog4OMSettings.Visible = (t = "log4om")
+        gbLogHXSettings.Visible = (t = "loghx")
+        gbN1MMSettings.Visible = (t = "n1mm")
+        gbSwisslogSettings.Visible = (t = "swisslog")
+        gbRUMLogNGSettings.Visible = (t = "rumlogng")
+        gbDXLogSettings.Visible = (t = "dxlog")
+        gbTwiggerSettings.Visible = (t = "twigger")
+        gbQLogSettings.Visible = (t = "qlog")
+        gbDXLabSettings.Visible = (t = "dxlab")
+    End Sub
+
     Private Sub Button17_Click(sender As Object, e As EventArgs) Handles Button17.Click
         Dim oldV As String = tbTwiggerPath.Text
         Using ofd As New OpenFileDialog()

@@ -639,4 +639,74 @@ Partial Public Class settings
         End If
     End Sub
 
+    ''' <summary>
+    ''' Fixed-size tabs: each as wide as the longest caption, wider when the row has room, so the
+    ''' tabs share the strip and only scroll when the captions cannot fit.
+    ''' </summary>
+    Private Sub AdjustSetupTabWidths()
+        If TabControl1.TabCount = 0 Then Return
+        Dim widest As Integer = TabControl1.TabPages.Cast(Of TabPage)().Max(Function(p) TextRenderer.MeasureText(p.Text, TabControl1.Font).Width) + 12
+        Dim share As Integer = (TabControl1.ClientSize.Width - 4) \ TabControl1.TabCount
+        TabControl1.ItemSize = New Size(Math.Max(widest, share), Math.Max(TabControl1.ItemSize.Height, TabControl1.Font.Height + 6))
+    End Sub
+
+    Private Sub TabControl1_DrawItem(sender As Object, e As DrawItemEventArgs)
+        Dim selected As Boolean = (e.Index = TabControl1.SelectedIndex)
+        Using back As New SolidBrush(If(selected, Color.CadetBlue, Color.FromArgb(50, 65, 75)))
+            e.Graphics.FillRectangle(back, e.Bounds)
+        End Using
+        TextRenderer.DrawText(e.Graphics, TabControl1.TabPages(e.Index).Text, TabControl1.Font, e.Bounds, If(selected, Color.White, Color.Gainsboro),
+                              TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.EndEllipsis)
+    End Sub
+
+    ''' <summary>
+    ''' Fills the strip right of the last tab with the form's dark colour.
+    ''' </summary>
+    Private Sub TabControl1_Paint(sender As Object, e As PaintEventArgs)
+        If TabControl1.TabCount = 0 Then Return
+        Dim last As Rectangle = TabControl1.GetTabRect(TabControl1.TabCount - 1)
+        Using back As New SolidBrush(BackColor)
+            e.Graphics.FillRectangle(back, last.Right, 0, TabControl1.Width - last.Right, last.Bottom + 2)
+        End Using
+    End Sub
+
+    Private Sub TabControl1_Resize(sender As Object, e As EventArgs)
+        AdjustSetupTabWidths()
+        TabControl1.Invalidate()
+    End Sub
+
+    ''' <summary>
+    ''' ARGB calculator: the picked colour (lblRGBColor) with the chosen transparency, as the signed
+    ''' ARGB integer in tbARGBValue and as a sample in lblARGBColor.
+    ''' </summary>
+    Private Sub CalcARGBColor()
+        Dim c As Color = Color.FromArgb(CInt(numARGBAlpha.Value), lblRGBColor.BackColor)
+        tbARGBValue.Text = c.ToArgb().ToString()
+        lblARGBColor.BackColor = c
+    End Sub
+
+    ''' <summary>
+    ''' Import types as shown, with the keys that the INI (QSOImport/Type) and Form1 use.
+    ''' </summary>
+    Private Sub FillCbLogImportType()
+        Dim types = {"none", "no import", "adif", "ADIF file", "log4om", "Log4OM", "loghx", "LogHX3", "n1mm", "N1MM", "swisslog", "Swisslog",
+                     "rumlogng", "RUMLogNG", "dxlog", "DXLog", "twigger", "Twigger", "qlog", "QLog", "dxlab", "DXLab"}
+        Dim items As New List(Of KeyValuePair(Of String, String))
+        For i As Integer = 0 To types.Length - 1 Step 2
+            items.Add(New KeyValuePair(Of String, String)(types(i), types(i + 1)))
+        Next
+        cbLogImportType.Items.Clear()
+        cbLogImportType.DisplayMember = "Value"
+        cbLogImportType.ValueMember = "Key"
+        cbLogImportType.DataSource = items
+    End Sub
+
+    ''' <summary>
+    ''' Starts the preview delay (previewTimer) again after a map style change.
+    ''' </summary>
+    Private Sub RestartPreviewTimer()
+        previewTimer.Stop()
+        previewTimer.Start()
+    End Sub
+
 End Class

@@ -852,4 +852,49 @@ Partial Class settings
         End If
     End Sub
 
+    ''' <summary>
+    ''' Log tables of a LogHX database (Access file, one table per log); empty when the file is
+    ''' missing or cannot be opened.
+    ''' </summary>
+    Private Function GetLogHXTables(mdbFilePath As String) As List(Of String)
+        Dim names As New List(Of String)
+        If String.IsNullOrEmpty(mdbFilePath) OrElse Not System.IO.File.Exists(mdbFilePath) Then Return names
+        Try
+            Using conn As New System.Data.OleDb.OleDbConnection($"Provider=Microsoft.Jet.OLEDB.4.0;Data Source={mdbFilePath};Persist Security Info=False;")
+                conn.Open()
+                For Each row As DataRow In conn.GetSchema("Tables", {Nothing, Nothing, Nothing, "TABLE"}).Rows
+                    names.Add(row("TABLE_NAME").ToString())
+                Next
+            End Using
+        Catch ex As Exception
+            Logger.WriteDebug("settings: GetLogHXTables() failed. ex=" & ex.Message, LogLevel.Warn)
+        End Try
+        Return names
+    End Function
+
+    ''' <summary>
+    ''' Contests of an N1MM Logger+ database: each ContestNR of its DXLOG table with its QSO count,
+    ''' as rows ContestNr / DisplayText for the contest list.
+    ''' </summary>
+    Private Function LoadN1MMContests(sqliteFilePath As String) As DataTable
+        Dim table As New DataTable()
+        table.Columns.Add("ContestNr", GetType(Integer))
+        table.Columns.Add("DisplayText", GetType(String))
+        Try
+            Using conn As New System.Data.SQLite.SQLiteConnection($"Data Source={sqliteFilePath};Version=3;Read Only=True;")
+                conn.Open()
+                Using cmd As New System.Data.SQLite.SQLiteCommand("SELECT ContestNR, COUNT(*) FROM DXLOG GROUP BY ContestNR ORDER BY ContestNR", conn)
+                    Using reader = cmd.ExecuteReader()
+                        While reader.Read()
+                            table.Rows.Add(reader.GetInt32(0), $"Contest {reader.GetInt32(0)} ({reader.GetInt64(1)} QSOs)")
+                        End While
+                    End Using
+                End Using
+            End Using
+        Catch ex As Exception
+            Logger.WriteDebug("settings: LoadN1MMContests() failed. ex=" & ex.Message, LogLevel.Warn)
+        End Try
+        Return table
+    End Function
+
 End Class
