@@ -583,8 +583,8 @@ Partial Public Class Form1
             End If
         End If
 
-        ' Intercept WM_CUSTOM_SHUTDOWN
-        If m.Msg = WM_CUSTOM_SHUTDOWN Then
+        ' Intercept WM_CUSTOM_SHUTDOWN. Under Mono, WM_USER + 1 is the toolkit's own Invoke message.
+        If m.Msg = WM_CUSTOM_SHUTDOWN AndAlso Type.GetType("Mono.Runtime") Is Nothing Then
             Logger.WriteDebug("WM_CUSTOM_SHUTDOWN received. Initiating ApplicationShutdown", LogLevel.Info)
             If Not shutdownAlreadyCalled Then
                 ApplicationShutdown("WM_CUSTOM_SHUTDOWN")

@@ -581,7 +581,7 @@ Partial Class Form1
         'id
         '
         Me.id.HeaderText = "ID"
-        Me.id.Name = "id"
+        Me.id.Name = "ID"
         Me.id.SortMode = System.Windows.Forms.DataGridViewColumnSortMode.NotSortable
         Me.id.Width = 5
         '

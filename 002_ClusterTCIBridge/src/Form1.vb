@@ -52,7 +52,7 @@ Partial Public Class Form1
     Private lastUiIdleUtcTicks As Long
     Private lastUiIdleInfo As String
     Private uiIdleHooked As Boolean
-    Public TCI As TciHelper
+    Public TCI As New TciHelper
     Private lastTciStatusState As String
     Private lastTciStatusText As String
     Private lastTciVisualState As String
@@ -76,7 +76,7 @@ Partial Public Class Form1
     Public udpoutactivated As Boolean
     Public udpoutip As String
     Public udpoutport As String
-    Public myUDPOut As myUDPClass
+    Public myUDPOut As New myUDPClass
     Public Shared UDPOutSendAll As Boolean
     Public SkimmerMode As Boolean
     Public SkimmerTime As Integer
@@ -112,14 +112,14 @@ Partial Public Class Form1
     Public Shared MaxSpotAge As Integer
     Public Shared PropagationDisabled As Boolean
     Public MySunWeather As SunWeather
-    Public MySunWeatherLock As Object
+    Public MySunWeatherLock As New Object
     Public appname As String
     Public Shared RadioType As String 'DEPRECATED
     Public Shared HamlibRadio As Integer
     Public Shared HamlibPort As String
     Public Shared HamlibBaud As String
     Private HamlibConnecting As Boolean
-    Private ReadOnly hamlibLock As Object
+    Private ReadOnly hamlibLock As New Object
     Public disabledModesArray() As String
     Public disabledBandsArray() As String
     Public DisabledSpotterContinentsArray() As String
@@ -213,13 +213,13 @@ Partial Public Class Form1
     ' Tightly knit with the threads: Adding batches to the datatable - or make it parallel worksafe
     ' ###
     Private Const SpotTableFlushChunkSize As Integer = 25
-    Private ReadOnly pendingSpotEntries As List(Of Object())
+    Private ReadOnly pendingSpotEntries As New List(Of Object())
     ''' <summary>
     ''' This is a separate lock because List(Of T) is not thread-safe. Adding to or removing from
     ''' pendingSpotEntries from several threads needs one common lock.
     ''' </summary>
-    Private ReadOnly pendingSpotEntriesLock As Object
-    Public CallsignColors As List(Of CallsignColorData)
+    Private ReadOnly pendingSpotEntriesLock As New Object
+    Public CallsignColors As New List(Of CallsignColorData)
     Public lastActiveClusterID As String
     ''' <summary>
     ''' HashSet.Add returns False for a string that is already present, so the set can detect a
@@ -233,10 +233,10 @@ Partial Public Class Form1
     Public recnrStr As String
 
     ' ==== NEW: Frequency based color coding ====
-    Private frequencyColorMappings As List(Of FrequencyColorMapping)
-    Public FreqMan As FrequencyManager
+    Private frequencyColorMappings As New List(Of FrequencyColorMapping)
+    Public FreqMan As New FrequencyManager
     ' ==== NEW: ignore Spot by bandmodes ====
-    Private ignoreSpotBandMode As List(Of IgnoreSpotBandMode)
+    Private ignoreSpotBandMode As New List(Of IgnoreSpotBandMode)
     ' If the settings window is opened from TCI event ClickedOnSpot, we need to store the spotlist-data to a "processing thread"
     Public settingsForm As settings
     Private tickerWindow As TickerWebViewForm
@@ -270,8 +270,8 @@ Partial Public Class Form1
     ''' Locations are stored as a named tuple, so a lookup returns Latitude and Longitude together
     ''' in one value.
     ''' </summary>
-    Private ReadOnly globeMapSpotterLocationCache As Dictionary(Of String, (Latitude As Double, Longitude As Double))
-    Private ReadOnly globeMapFlagDataUriCache As Dictionary(Of String, String)
+    Private ReadOnly globeMapSpotterLocationCache As New Dictionary(Of String, (Latitude As Double, Longitude As Double))
+    Private ReadOnly globeMapFlagDataUriCache As New Dictionary(Of String, String)
     Private clusterStartButtonImage As Image
     Private clusterStopButtonImage As Image
     Public SpotGridAutoScroll As Boolean
@@ -282,7 +282,7 @@ Partial Public Class Form1
     Public ClearOnModeGroupChange As Boolean
     Public scrollFromCode As Boolean
     ' ==== NEW: SWL data storage for precise spot management ====
-    Public Shared SWLDataList As List(Of SWLData)
+    Public Shared SWLDataList As New List(Of SWLData)
     Public SWLEnabled As Boolean
     Public SWLSpotColor As Integer
     Public SWLSpotsLastSentCount As Integer
@@ -319,20 +319,20 @@ Partial Public Class Form1
     ''' object. If it could be reassigned, two threads could hold different locks at the same
     ''' moment.
     ''' </summary>
-    Private Shared ReadOnly dataGridLock As Object
+    Private Shared ReadOnly dataGridLock As New Object
     Public Shared shutdownAlreadyCalled As Boolean
     Private line As String
     ' SWL data management improvements
     Private _cancellationTokenSourceSWLTask As CancellationTokenSource
     Private _periodicSWLTask As Task
-    Private ReadOnly _swlTaskLock As Object
-    Private sentSWLGuids As HashSet(Of Guid)
+    Private ReadOnly _swlTaskLock As New Object
+    Private sentSWLGuids As New HashSet(Of Guid)
     Private Shared _cachedSpots As DataTable
     ''' <summary>
     ''' This is Shared and ReadOnly for the same reason as dataGridLock: the lock object must never
     ''' change.
     ''' </summary>
-    Private Shared ReadOnly _spotLock As Object
+    Private Shared ReadOnly _spotLock As New Object
     ''' <summary>
     ''' System.Threading.Timer runs its callback on a thread-pool thread, not on the UI thread, so
     ''' the callback must marshal any access to controls back to the UI thread.
