@@ -223,11 +223,12 @@ Partial Public Class Map
     Private isUpdatingMode As Boolean = False
 
     Public Sub New()
-        InitializeComponent()
         mapImage = My.Resources.map_marble
         ' The unzoomed image size is taken from the resource before any zoom is applied. It is the
-        ' base that imageZoomFactor scales, starting at 1.0.
+        ' base that imageZoomFactor scales, starting at 1.0. Set before InitializeComponent, whose
+        ' ClientSize already raises Map_Resize.
         originalImageSize = mapImage.Size
+        InitializeComponent()
     End Sub
 
 End Class
