@@ -29,7 +29,6 @@ Partial Public Class Form1
         LblCallsign.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
 
         Current = Me
-        settingsForm = New settings()
         ISSManager = New ISSDataManager(Me)
         pbISSState.Image = My.Resources.iss_off
 

@@ -399,9 +399,11 @@ Partial Public Class Form1
         currdir = Application.StartupPath
         inifile = currdir & "\" & Application.ProductName & ".ini"
         StartupLocationCheck.ShowWarning(Me, currdir, inifile)
-        ' The version is written before checkINIExists runs against the same file.
-        helper.INI_WriteValueToFile("General", "Version", Application.ProductVersion, inifile)
+        ' checkINIExists runs before the version is written, which would create the file, and
+        ' opens the settings form when there is none.
+        settingsForm = New settings()
         helper.checkINIExists(inifile)
+        helper.INI_WriteValueToFile("General", "Version", Application.ProductVersion, inifile)
         ' Manual must be set before RestorePosition, or the saved location is overridden at show
         ' time.
         StartPosition = FormStartPosition.Manual

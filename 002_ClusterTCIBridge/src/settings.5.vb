@@ -151,6 +151,8 @@ Partial Public Class settings
 
         ' Clear any existing columns in the DataGridView
         DataGridViewFreqColor.Columns.Clear()
+        ' Sized after the columns exist: Mono's grid sizes a new-row column before its cell exists.
+        DataGridViewFreqColor.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
 
         ' Each column is later looked up by its Name string, so renaming one here means updating
         ' every handler that uses it.
@@ -198,6 +200,7 @@ Partial Public Class settings
         textColorDisplayColumn.HeaderText = "Text Color" ' Shortened header text for space efficiency
         textColorDisplayColumn.ReadOnly = True
         DataGridViewFreqColor.Columns.Add(textColorDisplayColumn)
+        DataGridViewFreqColor.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.AllCells
 
     End Sub
     Private Sub DataGridViewFreqColor_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles DataGridViewFreqColor.CellClick

@@ -321,6 +321,8 @@ Partial Public Class settings
             sectionName = $"Telnet{count}"
         End While
 
+        ' Sized after the columns are bound and added: Mono's grid sizes a new-row column before its cell exists.
+        DataGridViewTelnet.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
         DataGridViewTelnet.DataSource = dsTelnet.Tables("TelnetSettings")
         ' TelnetNumber is just the load order. Save renumbers rows by their position and does not
         ' use it.
@@ -343,6 +345,7 @@ Partial Public Class settings
             btnColumn.Width = 70
             DataGridViewTelnet.Columns.Add(btnColumn)
         End If
+        DataGridViewTelnet.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.AllCells
 
         cbTelnetSpotForwardTo.Items.Clear()
         ' The forward target list holds only AutoStart hosts, in table order. The first one is
