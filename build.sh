@@ -6,4 +6,4 @@ export MONO_IOMAP=all
 dotnet build tests/Tests.vbproj -nologo -v q
 bash stubs/kernel32/build.sh out
 bash stubs/kernel32/build.sh out/tests
-mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe out/tests/Tests.dll -noshadow
+xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe out/tests/Tests.dll -noshadow
