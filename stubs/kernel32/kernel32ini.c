@@ -1,5 +1,6 @@
 /* Stands in for the Windows kernel32.dll INI-file functions (GetPrivateProfileString A/W,
- * WritePrivateProfileString A/W) for the Mono build on Linux; an exe's .config maps
+ * WritePrivateProfileString A/W, and the console calls
+ * GetConsoleWindow, AllocConsole, FreeConsole) for the Mono build on Linux; an exe's .config maps
  * "kernel32.dll" to this library with a <dllmap>. Files are read and written as UTF-8 bytes
  * (Mono marshals "ANSI" strings as UTF-8); W entry points convert from/to UTF-16. Windows paths
  * with backslashes are accepted. Sections and keys compare case-insensitively (ASCII). */
@@ -195,3 +196,11 @@ int WritePrivateProfileStringW(const uint16_t *sec, const uint16_t *key, const u
     free(s); free(k); free(v); free(f);
     return r;
 }
+
+/* The console calls of 002's debug console: the Mono process's console is its standard output,
+ * so there is a console "window" exactly when stdout is a terminal; allocating or freeing one
+ * leaves stdout as it is. */
+#include <unistd.h>
+void *GetConsoleWindow(void) { return isatty(1) ? (void *)1 : NULL; }
+int AllocConsole(void) { return 1; }
+int FreeConsole(void) { return 1; }
