@@ -47,6 +47,9 @@ Public Class FormNotify
 
         ' Richten Sie alle Initialisierungen nach dem InitializeComponent()-Aufruf hier ein.
         Me.DoubleBuffered = True
+        ' Set before the handle exists: under Mono, changing it in Load recreates the window and the
+        ' closed pop-up's old window stays on screen, invisible, catching clicks.
+        Me.ShowInTaskbar = False
     End Sub
     Private Sub FormNotify_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' ListBox-DrawMode auf OwnerDrawFixed setzen

@@ -171,7 +171,7 @@ Public Class TelnetCluster
         TelnetPassword = password
         TelnetNumber = nr
         SpotCount = 0
-        SendSHDX = sendshdx
+        Me.SendSHDX = sendshdx ' Me: VB names are case-blind, so the bare name is the parameter itself
     End Sub
 
     ''' <summary>
