@@ -1,6 +1,8 @@
 ' Stands in for a real DX cluster node (the telnet server that DX spotters log in to), which can't be had here.
-' Start: mono out/stubs/DxClusterNode.exe <port>      (listens on 127.0.0.1:<port> only; 7300 when no port is given)
-' A client gets "login: ", sends its call and is greeted with "Hello <call>, ...". Then, from any logged-in client:
+' Start: mono out/stubs/DxClusterNode.exe <port> [CALL=password ...]   (listens on 127.0.0.1:<port> only; 7300 when no port
+' is given). A client gets "login: ", sends its call and is greeted with "Hello <call>, ...". A call given with a password on
+' the command line is asked "password: " first; a wrong one gets "Sorry, wrong password" and is disconnected.
+' Then, from any logged-in client:
 '   DX <freq> <call> <comment>  (or DX <call> <freq> <comment>)  goes to every client as a "DX de <user>:" spot line
 '   sh/dx, sh/dx/N, sh/dx N     the last N (10) spots relayed, newest first, in the sh/dx answer layout
 '   WWV SFI=n,A=n,K=n,<text>    goes to every client as a "WWV de" line; sh/wwv [N] lists the last N (10)
@@ -13,9 +15,11 @@ Module DxClusterNode
     Private ReadOnly Clients As New List(Of StreamWriter)
     Private ReadOnly SpotHistory As New List(Of String)  ' sh/dx answer lines, oldest first
     Private ReadOnly WwvHistory As New List(Of String)   ' sh/wwv answer lines, oldest first
+    Private ReadOnly Passwords As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     Sub Main(args() As String)
         Dim listener As New TcpListener(IPAddress.Loopback, If(args.Length > 0, Integer.Parse(args(0)), 7300))
+        For Each a In args.Skip(1).Where(Function(x) x.Contains("=")) : Passwords(a.Split("="c)(0)) = a.Substring(a.IndexOf("="c) + 1) : Next
         listener.Start()
         Console.WriteLine($"DX cluster node stand-in {NodeCall} listening on {listener.LocalEndpoint}")
         Do
@@ -34,6 +38,10 @@ Module DxClusterNode
                 user = r.ReadLine()?.Trim().ToUpperInvariant()
                 If user Is Nothing Then Return
             Loop
+            If Passwords.ContainsKey(user) Then
+                w.Write("password: ")
+                If r.ReadLine()?.Trim() <> Passwords(user) Then Send(w, "Sorry, wrong password") : Console.WriteLine($"{user} refused: wrong password") : user = "" : Return
+            End If
             SyncLock Clients
                 Send(w, $"Hello {user}, this is {NodeCall}, a stand-in DX cluster node. {Clients.Count} other user(s) on.")
                 Clients.Add(w)
