@@ -40,7 +40,7 @@ Module DxClusterNode
             Loop
             If Passwords.ContainsKey(user) Then
                 w.Write("password: ")
-                If r.ReadLine()?.Trim() <> Passwords(user) Then Send(w, "Sorry, wrong password") : Console.WriteLine($"{user} refused: wrong password") : user = "" : Return
+                If If(r.ReadLine(), "").Trim() <> Passwords(user) Then Send(w, "Sorry, wrong password") : Console.WriteLine($"{user} refused: wrong password") : user = "" : Return
             End If
             SyncLock Clients
                 Send(w, $"Hello {user}, this is {NodeCall}, a stand-in DX cluster node. {Clients.Count} other user(s) on.")
