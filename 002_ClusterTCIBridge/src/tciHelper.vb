@@ -21,6 +21,15 @@ Public Class TciHelper
 
     Public listenerRunning As Boolean
 
+    ''' <summary>
+    ''' Form1's default instance is kept per thread (My.Forms): on the client's pool threads Form1.x
+    ''' built a hidden second Form1. The shown form is reached through Current once it has loaded.
+    ''' </summary>
+    Private Shared ReadOnly Property Form1 As Form1
+        Get
+            Return If(Global.Cluster_TCI_Bridge.Form1.Current, My.Forms.Form1)
+        End Get
+    End Property
 
     Public Sub New()
         client = New TciClient()
