@@ -221,7 +221,7 @@ Public Class CircleDetailData
         If mainForm IsNot Nothing Then
 
             ' Shift inverts the setting for sending the mode
-            Dim sendTCIMode As Boolean = Form1.TCINoMode Xor shiftPressed
+            Dim sendTCIMode As Boolean = Not Form1.TCINoMode Xor shiftPressed
             Dim sendHamlibMode As Boolean = Form1.HamlibNoMode Xor shiftPressed
 
             If Form1.RadioType = "TCI" Then

@@ -80,12 +80,12 @@ Partial Public Class Form1
         For Each row As DataGridViewRow In DataGridViewSpots.Rows
             Dim dx As String = If(row.Cells(0).Value IsNot Nothing, row.Cells(0).Value.ToString(), "")
             ' A missing or non-numeric frequency becomes 0, which skips the row.
-            Dim frequency As Decimal = If(row.Cells(1).Value IsNot Nothing AndAlso IsNumeric(row.Cells(1).Value), Convert.ToDecimal(row.Cells(1).Value), 0D)
-            Dim mode As String = If(row.Cells(3).Value IsNot Nothing, row.Cells(3).Value.ToString(), "")
-            Dim country As String = If(row.Cells(4).Value IsNot Nothing, row.Cells(4).Value.ToString(), "")
+            Dim frequency As Decimal = If(row.Cells("freq").Value IsNot Nothing AndAlso IsNumeric(row.Cells("freq").Value), Convert.ToDecimal(row.Cells("freq").Value), 0D)
+            Dim mode As String = If(row.Cells("mode").Value IsNot Nothing, row.Cells("mode").Value.ToString(), "")
+            Dim country As String = If(row.Cells("dxcountry").Value IsNot Nothing, row.Cells("dxcountry").Value.ToString(), "")
             ' Send Spot only if required data is available
             If Not String.IsNullOrEmpty(dx) AndAlso frequency > 0 AndAlso Not String.IsNullOrEmpty(mode) Then
-                Await TCI.sendSpotAsync(True, dx, frequency, mode, country, bgColor, "", 300, "EU", "Austria", CDate("00:00"), Nothing, False, 0, "", Nothing)
+                Await TCI.sendSpotAsync(True, dx, frequency, "", "", bgColor, mode, 300, "EU", country, CDate("00:00"), Nothing, False, 0, "", Nothing)
             End If
         Next
     End Sub
