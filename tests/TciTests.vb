@@ -71,7 +71,7 @@ Public Class TciTests
                                                   If e.Data IsNot Nothing Then SyncLock lines : lines.Add(e.Data) : End SyncLock
                                               End Sub
         server.BeginOutputReadLine()
-        Assert.True(WaitFor(Function() Seen("listening")), "stand-in did not start")
+        Assert.True(SpinWait.SpinUntil(Function() Seen("listening") OrElse server.HasExited, 20000) AndAlso Not server.HasExited, "stand-in did not start on port " & port)
     End Sub
 
     Private Function Seen(text As String) As Boolean
