@@ -125,7 +125,7 @@ Partial Public Class Form1
 
             Case "Hamlib"
                 Select Case state
-                    Case "running"
+                    Case "running", "ok"
                         LblRX0.ForeColor = Color.Lime
                         LblRX1.ForeColor = Color.Lime
                         LblRX0small.ForeColor = Color.LimeGreen

@@ -279,7 +279,7 @@ Public Class HamlibManager
                                                         RaiseEvent FrequencyChanged(f2, 1)
                                                     End If
 
-                                                    RadioState.CurrentBand = helper.getBand(f1)
+                                                    RadioState.CurrentBand = helper.getBand(f1 / 1000)
 
                                                 Else
                                                     ' Checked again because GetFrequency and GetMode can
