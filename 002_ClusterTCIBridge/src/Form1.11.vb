@@ -119,6 +119,7 @@ Partial Public Class Form1
         TelnetOutputRestart = True
         ' Stop all background processes before closing
         stopAllConnections()
+        _hamlib?.Shutdown() ' restartHamlib is False here, so stopAllConnections leaves the HamlibHost running
         ISSManager.StopISSUpdates()
 
         ' Force close all open form instances

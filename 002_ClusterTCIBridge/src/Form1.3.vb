@@ -468,6 +468,8 @@ Partial Public Class Form1
     ''' FreqVFOB hold kHz, and only VFO A updates the band. Other vfo values are ignored.
     ''' </summary>
     Private Sub hamlib_FrequencyChanged(freqHz As Double, vfo As Integer) Handles _hamlib.FrequencyChanged
+        ' Raised on the poll timer's thread: the labels are set on the UI thread.
+        If InvokeRequired Then BeginInvoke(Sub() hamlib_FrequencyChanged(freqHz, vfo)) : Return
         Try
             ' CLng rounds any fractional Hz to the nearest whole number, with ties going to even.
             Dim freq As Long = CLng(freqHz)
