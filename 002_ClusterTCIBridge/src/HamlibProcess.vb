@@ -426,8 +426,8 @@ Public Class HamlibProcess
     End Function
 
     Private Function GetHamlibHostPath() As String
-        ' Resolved relative to the application folder, not the working directory.
-        Dim result As String = IO.Path.Combine(Application.StartupPath, "HamlibHost", "HamlibHost.exe")
+        ' Resolved relative to the program's own folder, not the working directory (nor a hosting runner's folder, which Mono's Application.StartupPath gives).
+        Dim result As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(HamlibProcess).Assembly.Location), "HamlibHost", "HamlibHost.exe")
         Logger.WriteDebug($"HamlibProcess - GetHamlibHostPath() HamlibHost path resolved to: {result}", LogLevel.Trace)
         Return result
     End Function
