@@ -222,7 +222,7 @@ Public Class CircleDetailData
 
             ' Shift inverts the setting for sending the mode
             Dim sendTCIMode As Boolean = Form1.TCINoMode Xor shiftPressed
-            Dim sendHamlibMode As Boolean = Form1.HamlibNoMode Xor shiftPressed
+            Dim sendHamlibMode As Boolean = Not Form1.HamlibNoMode Xor shiftPressed ' NoMode off sends the mode, as the grid's double-click does
 
             If Form1.RadioType = "TCI" Then
 
