@@ -6,4 +6,11 @@ export MONO_IOMAP=all
 dotnet build tests/Tests.vbproj -nologo -v q
 bash stubs/kernel32/build.sh out
 bash stubs/kernel32/build.sh out/tests
-xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe out/tests/Tests.dll -noshadow
+# Each test class runs in a process of its own: the program's classes keep process-wide state
+# (Form1's default instance, RadioState, the INI path).
+failed=0
+for f in tests/*Tests.vb; do
+  xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe out/tests/Tests.dll \
+    -noshadow -class "Tests.$(basename "$f" .vb)" || failed=1
+done
+exit $failed

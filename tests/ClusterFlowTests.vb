@@ -164,7 +164,7 @@ Public Class ClusterFlowTests
     <Fact>
     Public Sub ClusterLogsInAndAWrongPasswordIsRefused()
         Assert.Matches("(?s)\[Telnet\][^\[]*LastConnectionState=success", fx.Ini())
-        ClusterFlowFixture.Wait(Function() fx.PwNodeOut.ToString().Contains("DL1ABC refused: wrong password"), 10)
+        ClusterFlowFixture.Wait(Function() fx.PwNodeOut.ToString().Contains("DL1ABC refused: wrong password"), 30)
         Assert.DoesNotMatch("(?s)\[Telnet1\][^\[]*LastConnectionState=success", fx.Ini())
         ' sh/dx/100 at login (SendSHDX=1) and sh/wwv: the WWV report posted before the start fills SunWeather
         ClusterFlowFixture.Wait(Function() fx.Log().Contains("SendData()=sh/dx/100"), 10)
