@@ -278,6 +278,9 @@ Partial Public Class Form1
                     If form.IsHandleCreated AndAlso Not form.IsDisposed Then
                         form.BeginInvoke(Sub()
                                              form.lblSWLCount.Visible = False
+                                             ' Count before time: setting the time raises SWLSpotsSent.
+                                             form.SWLSpotsLastSentCount = counter
+                                             form.SWLSpotsLastSentTime = nowUtc
                                          End Sub)
                     End If
 

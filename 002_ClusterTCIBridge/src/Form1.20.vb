@@ -42,7 +42,9 @@ Partial Public Class Form1
             ' then. A Return here still runs Finally, which clears the flag.
             If Not Await EnsureSwlDataLoadedAsync() OrElse IsDisposed OrElse isShuttingDown Then Return
 
-            Dim newSwlWindow As New SWL() With {.Tag = loadingForm}
+            ' The default instance, which writeConnStatus reaches for FormatVFO.
+            Dim newSwlWindow As SWL = SWL
+            newSwlWindow.Tag = loadingForm
             newSwlWindow.Show()
         Catch ex As Exception
             ' This is an Async Sub, so an exception not caught here would be raised on the UI
