@@ -740,6 +740,8 @@ Partial Public Class TickerWebViewForm
 
         ' The refresh after initialization only caches the payload; it reaches the page when the
         ' page reports ready.
+        ' Mono raises Shown inside Show(); yielding lets Show return first, as .NET posts Shown.
+        Await Task.Yield()
         Await InitializeBrowserAsync()
         RefreshTickerEntries(True)
     End Sub
