@@ -1,0 +1,143 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+
+''' <summary>
+''' 002 run from its own start in a temp copy of out/ with a hand-made EiBi swl.csv, pointed at the stand-in TCI server;
+''' the SWL window opens at start (Autostart), the ticker is on, the UDP listener, pass-through and PSTRotator are set
+''' to loopback ports.
+''' </summary>
+Public Class SwlUdpTickerFixture
+    Implements IDisposable
+    Public Const TciPort As Integer = 22051, RxPort As Integer = 22052, PassPort As Integer = 22053, PstPort As Integer = 22054
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ctbswl-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Tci As New StringBuilder()
+    Public App As Process
+    Private ReadOnly procs As New List(Of Process)
+    Private ReadOnly outDir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ".."))
+
+    Public Sub New()
+        Directory.CreateDirectory(Folder)
+        For Each f In Directory.GetFiles(outDir) : File.Copy(f, Path.Combine(Folder, Path.GetFileName(f))) : Next
+        File.Copy(Path.Combine(outDir, "..", "002_ClusterTCIBridge", "src", "Resources", "cty.dat"), Path.Combine(Folder, "cty.dat"))
+        File.WriteAllText(Path.Combine(Folder, "swl.csv"), String.Join(vbCrLf,
+            "kHz:75;Time(UTC):93;Days:59;ITU:49;Station:201;Lng:49;Target:62;Remarks:135;P:35;Start:60;Stop:60;",
+            "6070;0000-2400;;CAN;CFRX Toronto;E;NAm;;1;;;",
+            "9420;0000-2400;;GRC;Voice of Greece;Gr;Eu;;1;;;",
+            $"13760;{Date.UtcNow.AddHours(3):HH}00-{Date.UtcNow.AddHours(4):HH}00;;KRE;KCBS Pyongyang;K;Eu;;1;;;", ""))
+        File.WriteAllText(Path.Combine(Folder, "Cluster-TCI-Bridge.ini"), String.Join(vbCrLf,
+            "[General]", "RadioType=TCI", "[TCI]", "IP=127.0.0.1", $"Port={TciPort}", "[Misc]", "Debug=1", "LogLevel=Extended", "Locator=JO31",
+            "[SWL]", "Enabled=1", "Autostart=1", "[Ticker]", "TickerEnabled=1",
+            "[UDPRX]", "Enabled=1", "IP=127.0.0.1", $"Port={RxPort}", "[UDPPassThru]", "Enabled=1", "IP=127.0.0.1", $"Port={PassPort}",
+            "[PSTRotator]", "Enabled=1", "IP=127.0.0.1", $"Port={PstPort}", ""))
+        Try
+            Start(Path.Combine(outDir, "stubs", "TciServer.exe"), TciPort.ToString(), Tci)
+            App = Start(Path.Combine(Folder, "Cluster-TCI-Bridge.exe"), "")
+            Wait(Function() Log().Contains("LoadSWLDataAsync: Completed"), 40)
+        Catch
+            Dispose()
+            Throw
+        End Try
+    End Sub
+
+    Private Function Start(exe As String, args As String, Optional sink As StringBuilder = Nothing) As Process
+        Dim psi As New ProcessStartInfo("mono", $"""{exe}"" {args}") With {
+            .UseShellExecute = False, .WorkingDirectory = Folder, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Dim p = Process.Start(psi)
+        AddHandler p.OutputDataReceived, Sub(s, e) If sink IsNot Nothing AndAlso e.Data IsNot Nothing Then SyncLock sink : sink.AppendLine(e.Data) : End SyncLock
+        p.BeginOutputReadLine() : p.BeginErrorReadLine()
+        procs.Add(p)
+        Threading.Thread.Sleep(400)
+        Return p
+    End Function
+
+    Public Function TciText() As String
+        SyncLock Tci : Return Tci.ToString() : End SyncLock
+    End Function
+
+    Public Function Ini() As String
+        Return ReadShared(Path.Combine(Folder, "Cluster-TCI-Bridge.ini"))
+    End Function
+
+    Public Function Log() As String
+        If Not Directory.Exists(Path.Combine(Folder, "Logs")) Then Return ""
+        Return String.Concat(Directory.GetFiles(Path.Combine(Folder, "Logs"), "*.log").Select(AddressOf ReadShared))
+    End Function
+
+    Private Shared Function ReadShared(f As String) As String
+        If Not File.Exists(f) Then Return ""
+        Using s As New FileStream(f, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete), r As New StreamReader(s)
+            Return r.ReadToEnd()
+        End Using
+    End Function
+
+    Public Shared Sub Wait(cond As Func(Of Boolean), seconds As Integer)
+        Dim until = DateTime.UtcNow.AddSeconds(seconds)
+        Do Until cond()
+            If DateTime.UtcNow > until Then Throw New TimeoutException("condition not met in " & seconds & " s")
+            Threading.Thread.Sleep(200)
+        Loop
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each p In procs
+            Try
+                If Not p.HasExited Then p.Kill()
+                p.WaitForExit(3000)
+            Catch
+            End Try
+        Next
+        Try
+            Directory.Delete(Folder, True)
+        Catch
+        End Try
+    End Sub
+End Class
+
+Public Class SwlUdpTickerTests
+    Implements IClassFixture(Of SwlUdpTickerFixture)
+    Private ReadOnly fx As SwlUdpTickerFixture
+
+    Public Sub New(fixture As SwlUdpTickerFixture)
+        fx = fixture
+    End Sub
+
+    <Fact>
+    Public Sub SwlWindowOpensWithTheLocalList()
+        Assert.Contains("Completed " & Path.Combine(fx.Folder, "swl.csv") & "! Imported entries, total now: 3", fx.Log())
+        ' The window's step-size box writes its index back to [SWL] once SWL_Load has run.
+        SwlUdpTickerFixture.Wait(Function() fx.Ini().Contains("StepSize=2"), 20)
+    End Sub
+
+    <Fact>
+    Public Sub SwlTaskSpotsStationsOnAirToTci()
+        ' The task waits one minute after the list is loaded, then spots what is on air now.
+        SwlUdpTickerFixture.Wait(Function() fx.Log().Contains("swl spots sent. Next run"), 90)
+        Dim t = fx.TciText()
+        Assert.Contains("RX SPOT:CFRX Toronto,AM,6070000,", t)
+        Assert.Contains("RX SPOT:Voice of Greece,AM,9420000,", t)
+        Assert.DoesNotContain("KCBS", t)
+        Assert.Contains("2 swl spots sent", fx.Log())
+    End Sub
+
+    <Fact>
+    Public Sub AzimuthDatagramIsTakenAndPassedThrough()
+        Using rx As New UdpClient(New IPEndPoint(IPAddress.Loopback, SwlUdpTickerFixture.PassPort)), tx As New UdpClient()
+            rx.Client.ReceiveTimeout = 5000
+            Dim msg = Encoding.ASCII.GetBytes("AZ:045")
+            tx.Send(msg, msg.Length, New IPEndPoint(IPAddress.Loopback, SwlUdpTickerFixture.RxPort))
+            Dim from As IPEndPoint = Nothing
+            Assert.Equal("AZ:045", Encoding.ASCII.GetString(rx.Receive(from)))
+        End Using
+        SwlUdpTickerFixture.Wait(Function() fx.Log().Contains("ParseReceivedUDP MATCH value=45"), 5)
+    End Sub
+
+    <Fact>
+    Public Sub TickerWithoutBrowserRuntimeLeavesTheProgramRunning()
+        SwlUdpTickerFixture.Wait(Function() fx.Log().Contains("TickerWebView: InitializeBrowserAsync() error"), 30)
+        Threading.Thread.Sleep(1000)
+        Assert.False(fx.App.HasExited)
+        Assert.Contains("TickerEnabled=1", fx.Ini())
+    End Sub
+End Class
