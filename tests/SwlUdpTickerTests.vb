@@ -141,3 +141,46 @@ Public Class SwlUdpTickerTests
         Assert.Contains("TickerEnabled=1", fx.Ini())
     End Sub
 End Class
+
+Public Class SwlCsvUpdateTests
+    ''' <summary>DataFileUpdate's validate-and-replace path on swl.csv, the candidates served from loopback.</summary>
+    <Fact>
+    Public Sub SwlCsvIsReplacedOnlyByAValidStationList()
+        Dim dir = Path.Combine(Path.GetTempPath(), "ctbswlupd-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim target = Path.Combine(dir, "swl.csv")
+        Const header As String = "kHz:75;Time(UTC):93;Days:59;ITU:49;Station:201;Lng:49;Target:62;Remarks:135;P:35;Start:60;Stop:60;"
+        File.WriteAllText(target, header & vbLf & "6070;0000-2400;;CAN;CFRX Toronto;E;NAm;;1;;;" & vbLf)
+        Dim pages As New Dictionary(Of String, String) From {
+            {"/bad.csv", "<html>not found</html>"},
+            {"/good.csv", header & vbCrLf & "9420;0000-2400;;GRC;Voice of Greece;Gr;Eu;;1;;;" & vbCrLf}}
+        Dim http As New Net.HttpListener()
+        http.Prefixes.Add("http://127.0.0.1:22060/")
+        http.Start()
+        Call New Threading.Thread(Sub()
+                                      Try
+                                          Do
+                                              Dim c = http.GetContext()
+                                              Dim body = Text.Encoding.ASCII.GetBytes(pages(c.Request.Url.AbsolutePath))
+                                              c.Response.OutputStream.Write(body, 0, body.Length)
+                                              c.Response.Close()
+                                          Loop
+                                      Catch
+                                      End Try
+                                  End Sub) With {.IsBackground = True}.Start()
+        Try
+            Dim none = Cluster_TCI_Bridge.DataFileUpdate.PrepareAsync(target, {"http://127.0.0.1:22060/bad.csv"}, AddressOf Cluster_TCI_Bridge.DataFileUpdate.ValidateSwlCsv).Result
+            Assert.Null(none)
+            Assert.Contains("CFRX Toronto", File.ReadAllText(target))
+            Using upd = Cluster_TCI_Bridge.DataFileUpdate.PrepareAsync(target, {"http://127.0.0.1:22060/bad.csv", "http://127.0.0.1:22060/good.csv"}, AddressOf Cluster_TCI_Bridge.DataFileUpdate.ValidateSwlCsv).Result
+                Assert.True(upd.HasChanges)
+                upd.Install()
+            End Using
+            Assert.Contains("Voice of Greece", File.ReadAllText(target))
+            Assert.Single(Directory.GetFiles(dir))
+        Finally
+            http.Close()
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+End Class
