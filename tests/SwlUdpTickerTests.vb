@@ -12,7 +12,7 @@ Public Class SwlUdpTickerFixture
     Public Const TciPort As Integer = 22051, RxPort As Integer = 22052, PassPort As Integer = 22053, PstPort As Integer = 22054
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ctbswl-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Tci As New StringBuilder()
-    Public App As Process
+    Public App As Process, TciProc As Process
     Private ReadOnly procs As New List(Of Process)
     Private ReadOnly outDir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ".."))
 
@@ -31,7 +31,7 @@ Public Class SwlUdpTickerFixture
             "[UDPRX]", "Enabled=1", "IP=127.0.0.1", $"Port={RxPort}", "[UDPPassThru]", "Enabled=1", "IP=127.0.0.1", $"Port={PassPort}",
             "[PSTRotator]", "Enabled=1", "IP=127.0.0.1", $"Port={PstPort}", ""))
         Try
-            Start(Path.Combine(outDir, "stubs", "TciServer.exe"), TciPort.ToString(), Tci)
+            TciProc = Start(Path.Combine(outDir, "stubs", "TciServer.exe"), TciPort.ToString(), Tci)
             App = Start(Path.Combine(Folder, "Cluster-TCI-Bridge.exe"), "")
             Wait(Function() Log().Contains("LoadSWLDataAsync: Completed"), 40)
         Catch
@@ -42,7 +42,7 @@ Public Class SwlUdpTickerFixture
 
     Private Function Start(exe As String, args As String, Optional sink As StringBuilder = Nothing) As Process
         Dim psi As New ProcessStartInfo("mono", $"""{exe}"" {args}") With {
-            .UseShellExecute = False, .WorkingDirectory = Folder, .RedirectStandardOutput = True, .RedirectStandardError = True}
+            .UseShellExecute = False, .WorkingDirectory = Folder, .RedirectStandardOutput = True, .RedirectStandardError = True, .RedirectStandardInput = True}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         Dim p = Process.Start(psi)
         AddHandler p.OutputDataReceived, Sub(s, e) If sink IsNot Nothing AndAlso e.Data IsNot Nothing Then SyncLock sink : sink.AppendLine(e.Data) : End SyncLock
@@ -108,6 +108,14 @@ Public Class SwlUdpTickerTests
         Assert.Contains("Completed " & Path.Combine(fx.Folder, "swl.csv") & "! Imported entries, total now: 3", fx.Log())
         ' The window's step-size box writes its index back to [SWL] once SWL_Load has run.
         SwlUdpTickerFixture.Wait(Function() fx.Ini().Contains("StepSize=2"), 20)
+    End Sub
+
+    <Fact>
+    Public Sub SwlWindowFollowsTheRadiosVfo()
+        SwlUdpTickerFixture.Wait(Function() fx.Ini().Contains("StepSize=2"), 20)
+        fx.TciProc.StandardInput.WriteLine("vfo 0 0 9420000")
+        fx.TciProc.StandardInput.Flush()
+        SwlUdpTickerFixture.Wait(Function() Text.RegularExpressions.Regex.IsMatch(fx.Log(), "SWL - freqUiUpdateTimer_Tick\(\): applying freq=9.420.0 band=31m"), 10)
     End Sub
 
     <Fact>
