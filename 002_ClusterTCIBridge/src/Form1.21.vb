@@ -25,14 +25,10 @@ Partial Public Class Form1
         Dim progress As IProgress(Of Integer) =
             New Progress(Of Integer)(AddressOf set_progress)
 
-        ' Wrapping Task.Run in a Func means no work starts until RunWithImporterOverlayAsync
-        ' invokes the delegate. The lambda is a Sub, so the task completes when StartImport
-        ' returns.
-        Dim bgaRun As Func(Of Task) = Function() Task.Run(
-        Sub()
-            RUMLogNGData.LoadAsync(rumlogpath,
-                progress).Wait()
-        End Sub)
+        ' No work starts until RunWithImporterOverlayAsync invokes the delegate. LoadAsync is
+        ' started here on the UI thread (it reads Form1.CTYManager, whose default instance is per
+        ' thread) and does its reading in its own Task.Run.
+        Dim bgaRun As Func(Of Task) = Function() RUMLogNGData.LoadAsync(rumlogpath, progress)
 
         Await RunWithImporterOverlayAsync(
     bgaRun, "Log importer running...")
@@ -55,11 +51,7 @@ Partial Public Class Form1
         Dim progress As IProgress(Of Integer) =
             New Progress(Of Integer)(AddressOf set_progress)
 
-        Dim bgaRun As Func(Of Task) = Function() Task.Run(
-        Sub()
-            DXLogData.LoadAsync(_dxlogpath,
-                progress).Wait()
-        End Sub)
+        Dim bgaRun As Func(Of Task) = Function() DXLogData.LoadAsync(_dxlogpath, progress)
 
         Await RunWithImporterOverlayAsync(
     bgaRun, "Log importer running...")
@@ -81,11 +73,7 @@ Partial Public Class Form1
         Dim progress As IProgress(Of Integer) =
             New Progress(Of Integer)(AddressOf set_progress)
 
-        Dim bgaRun As Func(Of Task) = Function() Task.Run(
-        Sub()
-            TwiggerData.LoadAsync(_twiggerpath,
-                progress).Wait()
-        End Sub)
+        Dim bgaRun As Func(Of Task) = Function() TwiggerData.LoadAsync(_twiggerpath, progress)
 
         Await RunWithImporterOverlayAsync(
     bgaRun, "Log importer running...")
@@ -107,11 +95,7 @@ Partial Public Class Form1
         Dim progress As IProgress(Of Integer) =
             New Progress(Of Integer)(AddressOf set_progress)
 
-        Dim bgaRun As Func(Of Task) = Function() Task.Run(
-        Sub()
-            QLogData.LoadAsync(_qlogpath,
-                progress).Wait()
-        End Sub)
+        Dim bgaRun As Func(Of Task) = Function() QLogData.LoadAsync(_qlogpath, progress)
 
         Await RunWithImporterOverlayAsync(
     bgaRun, "Log importer running...")
@@ -133,11 +117,7 @@ Partial Public Class Form1
         Dim progress As IProgress(Of Integer) =
             New Progress(Of Integer)(AddressOf set_progress)
 
-        Dim bgaRun As Func(Of Task) = Function() Task.Run(
-        Sub()
-            DXLabData.LoadAsync(_dxlabpath,
-                progress).Wait()
-        End Sub)
+        Dim bgaRun As Func(Of Task) = Function() DXLabData.LoadAsync(_dxlabpath, progress)
 
         Await RunWithImporterOverlayAsync(
     bgaRun, "Log importer running...")
