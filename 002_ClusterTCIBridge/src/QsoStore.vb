@@ -32,6 +32,10 @@ Public Class QSOStore
         Form1.N1MMData.ClearAllCaches()
         Form1.RUMLogNGData.ClearAllCaches()
         Form1.SwisslogData.ClearAllCaches()
+        Form1.DXLogData.ClearAllCaches()
+        Form1.TwiggerData.ClearAllCaches()
+        Form1.QLogData.ClearAllCaches()
+        Form1.DXLabData.ClearAllCaches()
         LoadFinished = False
     End Sub
 End Class
