@@ -241,7 +241,8 @@ Public Class QslUserSources
                     ' A rebuild stamps the database with the cache file's write time, so equal
                     ' times mean the database came from this cache. Only a newer download makes
                     ' the cache newer and forces a rebuild.
-                    If dbTime < cacheTime Then
+                    ' Under Mono a stamped time keeps only microseconds, so less than 1 ms apart is the same time.
+                    If cacheTime - dbTime >= TimeSpan.FromMilliseconds(1) Then
                         rebuildNeeded = True
                         Logger.WriteDebug("QslUserSources - LoadLotwAsync() Database older than cache -> rebuild", LogLevel.DebugLevel)
                     Else
@@ -369,7 +370,8 @@ Public Class QslUserSources
                     Dim dbTime = File.GetLastWriteTimeUtc(eqslSqliteFile)
                     Dim cacheTime = File.GetLastWriteTimeUtc(eqslCacheFile)
 
-                    If dbTime < cacheTime Then
+                    ' Under Mono a stamped time keeps only microseconds, so less than 1 ms apart is the same time.
+                    If cacheTime - dbTime >= TimeSpan.FromMilliseconds(1) Then
                         rebuildNeeded = True
                         Logger.WriteDebug("QslUserSources - LoadEqslAsync() Database older than cache -> rebuild", LogLevel.DebugLevel)
                     Else
@@ -487,7 +489,8 @@ Public Class QslUserSources
                     Dim dbTime As DateTime = File.GetLastWriteTimeUtc(clublogSqliteFile)
                     Dim cacheTime As DateTime = File.GetLastWriteTimeUtc(clublogCacheFile)
 
-                    If dbTime < cacheTime Then
+                    ' Under Mono a stamped time keeps only microseconds, so less than 1 ms apart is the same time.
+                    If cacheTime - dbTime >= TimeSpan.FromMilliseconds(1) Then
                         rebuildNeeded = True
                         Logger.WriteDebug("QslUserSources - LoadClublogAsync() Database older than cache -> rebuild", LogLevel.DebugLevel)
                     Else
