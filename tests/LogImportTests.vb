@@ -219,4 +219,29 @@ Public Class LogImportTests
             If p IsNot Nothing Then [Stop](p, folder) Else Directory.Delete(folder, True)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' QSL user lists from fresh cached downloads in cache-hash (no download): the "L | E | C" mark of a spot.
+    ''' </summary>
+    <Fact>
+    Public Sub QslUserMarksFromCachedLists()
+        Dim cache = Path.Combine(BaseDir, "cache-hash")
+        Directory.CreateDirectory(cache)
+        Dim made = {"lotw-users.csv", "eqsl-users.txt", "clublog-users.v2.json", "lotwusers.sqlite", "eqslusers.sqlite", "clublogusers.sqlite"}.Select(Function(n) Path.Combine(cache, n)).ToArray()
+        File.WriteAllText(made(0), "Call,Date,Time" & vbLf & "DL1AB,2024-01-01,12:00:00" & vbLf & "K1XX,2024-01-01,12:00:00" & vbLf)
+        File.WriteAllText(made(1), "List of eQSL AG members" & vbLf & "DL1AB" & vbLf & "JA1AA" & vbLf)
+        File.WriteAllText(made(2), "{""DL1AB"":{""oqrs"":true},""VK2XYZ"":{""oqrs"":false}}")
+        Try
+            Dim users As New Cluster_TCI_Bridge.QslUserSources()
+            users.LoadAsync().Wait(20000)
+            Assert.Equal("L | E | C (OQRS)", users.GetUserSourcesShort("dl1ab"))
+            Assert.Equal("C", users.GetUserSourcesShort("VK2XYZ"))
+            Assert.Equal("E", users.GetUserSourcesShort("JA1AA"))
+            Assert.Equal("", users.GetUserSourcesShort("G3ABC"))
+        Finally
+            For Each f In made
+                File.Delete(f)
+            Next
+        End Try
+    End Sub
 End Class
