@@ -154,9 +154,9 @@ Public Class LogImportTests
         Dim folder = NewAppFolder()
         Dim p = StartApp(folder, "Type=qlog" & vbCrLf & "QLogPath=" & Path.Combine(folder, "nothere.db"))
         Try
-            Dim log = WaitLog(folder, "QSOImportType=none")
+            Dim log = WaitLog(folder, "QSO import disabled")
             Assert.Contains("readIni() QLog file not found: " & Path.Combine(folder, "nothere.db"), log)
-            Assert.Contains("QSO import disabled", log)
+            Assert.Contains("QSOImportType=none", log)
         Finally
             [Stop](p, folder)
         End Try
