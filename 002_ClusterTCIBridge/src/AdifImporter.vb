@@ -266,9 +266,10 @@ Public Class AdifImporter
                         Next
                         progress?.Report(CInt(Globals.QsoData.QSOCount))
                         Logger.WriteDebug($"ADIFImporter LoadAsync: Processed {qsos.Length} QSOs in all.adi...", LogLevel.Trace)
-                        ' Here the count is every split piece, including duplicates. When the log
-                        ' is unchanged, the count instead comes from the known-hash set.
-                        Globals.QsoData.QSOCount = qsos.Length
+                        ' Here the count is every split piece, including duplicates, but not the
+                        ' blank rest after the last <EOR>. When the log is unchanged, the count
+                        ' instead comes from the known-hash set.
+                        Globals.QsoData.QSOCount = qsos.Count(Function(q) Not String.IsNullOrWhiteSpace(q))
                         Globals.QsoData.WorkedCountriesCount = Globals.QsoData.WorkedCountries.Count
                         Globals.QsoData.WorkedCountriesModegroupCount = Globals.QsoData.WorkedCountriesModegroup.Count
 
