@@ -370,7 +370,7 @@ Public Class ISSDataManager
             Dim startEpoch As New One_Sgp4.EpochTime(now)
             Dim endEpoch As New One_Sgp4.EpochTime(now.AddMinutes(durationMinutes))
             ' Step in Minuten (z. B. 15 Sekunden = 15/60 = 0.25 Minuten)
-            sgp4.runSgp4Cal(startEpoch, endEpoch, stepMinutes / 60.0)
+            sgp4.runSgp4Cal(startEpoch, endEpoch, stepMinutes)
             ' Hole die Berechnungsergebnisse
             Dim results As List(Of One_Sgp4.Sgp4Data) = sgp4.getResults()
 
@@ -381,7 +381,7 @@ Public Class ISSDataManager
             ' rechnen die Position aus und speichern die Koordinaten.
             For i As Integer = 0 To results.Count - 1
                 Dim SatData = results(i)
-                Dim futureTime As DateTime = now.AddSeconds(i * stepMinutes)
+                Dim futureTime As DateTime = now.AddMinutes(i * stepMinutes)
                 Dim futureEpoch As New One_Sgp4.EpochTime(futureTime)
 
                 ' Rufe die subpoint-Berechnung auf
@@ -396,7 +396,7 @@ Public Class ISSDataManager
                 Dim SatEl = Math.Round(issDirection.y, 1)
                 Dim SatDist = Math.Round(issDirection.z, 1)
 
-                predictions.Add((issLat_future, issLon_future, futureTime, issVisible, SatEl, SatDist, SatAz))
+                predictions.Add((issLat_future, issLon_future, futureTime, issVisible, SatAz, SatEl, SatDist))
             Next
             SyncLock predictionCacheLock
                 predictionCaches(cacheKey) = New PredictionCacheEntry() With {
