@@ -26,6 +26,8 @@ Public Class MapWebRenderService
     ''' </summary>
     Private ReadOnly renderCompletedEvent As New AutoResetEvent(False)
     Private ReadOnly renderThreadReady As New ManualResetEventSlim(False)
+    Private ReadOnly renderRequestedEvent As New AutoResetEvent(False)
+    Private pendingPost As Action
     Private pendingRenderAction As Func(Of Map, Object)
     Private pendingRenderResult As Object
     Private pendingRenderException As Exception
@@ -78,9 +80,6 @@ Public Class MapWebRenderService
     Private Sub RenderThreadMain()
         Try
             renderHost = New Map()
-            ' Reading Handle creates the window handle on this thread. BeginInvoke needs that
-            ' handle, and it ties the control's messages to this thread.
-            Dim hostHandle As IntPtr = renderHost.Handle
             Logger.WriteDebug("MapWebRenderService - render host initialized on dedicated STA thread", LogLevel.Info)
         Catch ex As Exception
             renderThreadInitializationException = ex
@@ -91,9 +90,12 @@ Public Class MapWebRenderService
         End Try
 
         If renderThreadInitializationException Is Nothing Then
-            ' Runs a message loop with no form; this loop processes the BeginInvoke posts. It is
-            ' skipped after a failure, so the thread exits.
-            Application.Run()
+            ' Runs the posted renders. No window handle and no message loop: under Mono a second
+            ' X11 message loop takes the UI thread's expose events and both threads hang.
+            Do
+                renderRequestedEvent.WaitOne()
+                pendingPost()
+            Loop
         End If
     End Sub
 
@@ -111,7 +113,7 @@ Public Class MapWebRenderService
         pendingRenderException = Nothing
         pendingRenderResult = Nothing
 
-        renderHost.BeginInvoke(CType(Sub()
+        pendingPost = CType(Sub()
                                          ' Taken and cleared on the render thread, so one post
                                          ' runs its action at most once.
                                          Dim localAction As Func(Of Map, Object) = pendingRenderAction
@@ -126,7 +128,8 @@ Public Class MapWebRenderService
                                          Finally
                                              renderCompletedEvent.Set()
                                          End Try
-                                     End Sub, [Delegate]))
+                                     End Sub, Action)
+        renderRequestedEvent.Set()
 
         ' Waits with no timeout until the Finally block below sets the event.
         renderCompletedEvent.WaitOne()
