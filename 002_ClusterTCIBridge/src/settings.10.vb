@@ -623,7 +623,7 @@ Partial Public Class settings
         End If
     End Sub
 
-    Private Sub cbEnableISS_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub cbEnableISS_CheckedChanged(sender As Object, e As EventArgs) Handles cbEnableISS.CheckedChanged
         If cbEnableISS.Checked And cbWebHires.Checked Then
             cbWebISS.Enabled = True
             cbWebISS.BackColor = Color.Black

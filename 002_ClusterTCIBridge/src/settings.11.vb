@@ -413,7 +413,7 @@ Partial Class settings
         End Using
     End Sub
 
-    Private Sub Button13_Click(sender As Object, e As EventArgs)
+    Private Sub Button13_Click(sender As Object, e As EventArgs) Handles Button13.Click
         Using ofd As New OpenFileDialog()
             ofd.Title = "Bitte eine WAV-Datei auswählen"
             ofd.Filter = "WAV files (*.wav)|*.wav"
@@ -425,7 +425,7 @@ Partial Class settings
         End Using
     End Sub
 
-    Private Sub Button14_Click(sender As Object, e As EventArgs)
+    Private Sub Button14_Click(sender As Object, e As EventArgs) Handles Button14.Click
         If rbAlarmInbuiltSound.Checked Then
             ' Mode 0 is used when the inbuilt option is checked, and mode 1 with the chosen file
             ' path. An empty path shows a prompt instead.
@@ -440,7 +440,7 @@ Partial Class settings
         End If
     End Sub
 
-    Private Sub numNotifyAutoclose_ValueChanged(sender As Object, e As EventArgs)
+    Private Sub numNotifyAutoclose_ValueChanged(sender As Object, e As EventArgs) Handles numNotifyAutoclose.ValueChanged
         If numNotifyAutoclose.Value = 0 Then
             lblAutoclose.ForeColor = Color.Gray
         Else

@@ -245,7 +245,7 @@ Partial Public Class settings
         dataSet.WriteXml(xmlFilePath)
     End Sub
 
-    Private Sub Button2_Click(sender As Object, e As EventArgs)
+    Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         ValidateDataGridViewIgnoreSpots()
     End Sub
 
@@ -382,7 +382,7 @@ Partial Public Class settings
         End If
     End Sub
 
-    Private Sub btnTogglePasswordVisibility_Click(sender As Object, e As EventArgs)
+    Private Sub btnTogglePasswordVisibility_Click(sender As Object, e As EventArgs) Handles btnTogglePasswordVisibility.Click
         passwordVisible = Not passwordVisible
         ' Repainting the column makes CellFormatting run again with the new visibility.
         DataGridViewTelnet.InvalidateColumn(DataGridViewTelnet.Columns("Password").Index)
