@@ -24,7 +24,7 @@ Partial Public Class Form1
             ' and every spot uses the default colours.
             frequencyColorMappings.Clear()
 
-            Dim XMLfilename = Application.StartupPath & "\colorconfig.xml"
+            Dim XMLfilename = IO.Path.Combine(Application.StartupPath, "colorconfig.xml")
             Logger.WriteDebug("Form1: readColorXML() reading file: " & XMLfilename, LogLevel.DebugLevel)
 
             If File.Exists(XMLfilename) Then
@@ -417,7 +417,7 @@ Partial Public Class Form1
             ' ignored.
             ignoreSpotBandMode.Clear()
 
-            Dim XMLfilename As String = Application.StartupPath & "\ignorespots.xml"
+            Dim XMLfilename As String = IO.Path.Combine(Application.StartupPath, "ignorespots.xml")
             Logger.WriteDebug("Form1: readIgnoreSpotBandModeXML() reading file: " & XMLfilename, LogLevel.DebugLevel)
 
             If File.Exists(XMLfilename) Then

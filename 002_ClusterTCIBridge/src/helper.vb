@@ -1358,7 +1358,7 @@ Module helper
             Dim pass As String = INI_ReadValueFromFile(section, "Password", "", inifile)
             ' Passwords are stored encrypted in the INI and are decrypted here before being passed
             ' to TelnetCluster.
-            pass = Encryptor.Decrypt(pass, "zenridor")
+            pass = Encryptor.Decrypt(pass, "YOUR_ENCRYPTION_KEY")
             Dim sendshdx As Boolean = INI_ReadValueFromFile(section, "SendSHDX", "", inifile) = "1"
 
             ' Auto "1" enables the entry; any other non-empty value skips it. isValidPort runs
@@ -1380,7 +1380,7 @@ Module helper
             Dim port As String = INI_ReadValueFromFile(section, "Port", "", inifile)
             Dim user As String = INI_ReadValueFromFile(section, "User", "", inifile)
             Dim pass As String = INI_ReadValueFromFile(section, "Password", "", inifile)
-            pass = Encryptor.Decrypt(pass, "zenridor")
+            pass = Encryptor.Decrypt(pass, "YOUR_ENCRYPTION_KEY")
             auto = INI_ReadValueFromFile(section, "Auto", "", inifile)
             Dim sendshdx As Boolean = INI_ReadValueFromFile(section, "SendSHDX", "", inifile) = "1"
 

@@ -343,7 +343,7 @@ Partial Public Class settings
     Public Sub LoadIgnoreSpotsBandModeFromXml()
         Try
             Logger.WriteDebug("Settings: LoadIgnoreSpotsBandModeFromXml() start", LogLevel.DebugLevel)
-            Dim spotsIgnoreFilePath As String = Application.StartupPath() & "\ignorespots.xml"
+            Dim spotsIgnoreFilePath As String = IO.Path.Combine(Application.StartupPath(), "ignorespots.xml")
             Logger.WriteDebug("Settings: LoadIgnoreSpotsBandModeFromXml() reading file: " & spotsIgnoreFilePath, LogLevel.DebugLevel)
 
             If System.IO.File.Exists(spotsIgnoreFilePath) Then

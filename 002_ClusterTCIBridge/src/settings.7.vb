@@ -137,7 +137,7 @@ Partial Public Class settings
         End If
 
         ' Pfad zur XML-Datei (im selben Ordner wie .exe)
-        Dim filePath = Application.StartupPath & "\colorconfig.xml"
+        Dim filePath = IO.Path.Combine(Application.StartupPath, "colorconfig.xml")
 
         ' This replaces any existing file, so the XML holds only the rows currently in the grid.
         Using writer As New XmlTextWriter(filePath, System.Text.Encoding.UTF8)

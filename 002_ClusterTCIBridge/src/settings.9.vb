@@ -55,7 +55,7 @@ Partial Public Class settings
     End Sub
 
     Private Sub LoadDataGridViewBandModeColorFromXml()
-        Dim xmlFilePath As String = Application.StartupPath & "\colorconfig.xml"
+        Dim xmlFilePath As String = IO.Path.Combine(Application.StartupPath, "colorconfig.xml")
 
         If File.Exists(xmlFilePath) Then
             Dim reader As New XmlTextReader(xmlFilePath)
