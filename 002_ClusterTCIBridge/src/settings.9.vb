@@ -323,6 +323,10 @@ Partial Public Class settings
 
         ' Sized after the columns are bound and added: Mono's grid sizes a new-row column before its cell exists.
         DataGridViewTelnet.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
+        ' Mono binds again when the handle is created (first show of the tab), re-adding columns under AllCells: create it now.
+        If Not DataGridViewTelnet.IsHandleCreated Then DataGridViewTelnet.Handle.ToString()
+        ' Mono paints no cell text that is taller than its row (Consolas falls back to a taller font here).
+        DataGridViewTelnet.RowTemplate.Height = Math.Max(DataGridViewTelnet.RowTemplate.Height, DataGridViewTelnet.RowsDefaultCellStyle.Font.Height + 6)
         DataGridViewTelnet.DataSource = dsTelnet.Tables("TelnetSettings")
         ' TelnetNumber is just the load order. Save renumbers rows by their position and does not
         ' use it.
