@@ -325,6 +325,9 @@ Partial Public Class settings
         DataGridViewTelnet.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
         ' Mono binds again when the handle is created (first show of the tab), re-adding columns under AllCells: create it now.
         If Not DataGridViewTelnet.IsHandleCreated Then DataGridViewTelnet.Handle.ToString()
+        ' On a reload Mono keeps the Delete column ahead of the rebound columns and its rows short of cells: start from no columns.
+        DataGridViewTelnet.DataSource = Nothing
+        DataGridViewTelnet.Columns.Clear()
         ' Mono paints no cell text that is taller than its row (Consolas falls back to a taller font here).
         DataGridViewTelnet.RowTemplate.Height = Math.Max(DataGridViewTelnet.RowTemplate.Height, DataGridViewTelnet.RowsDefaultCellStyle.Font.Height + 6)
         DataGridViewTelnet.DataSource = dsTelnet.Tables("TelnetSettings")

@@ -111,6 +111,7 @@ Partial Public Class settings
         Dim s As Single = Math.Min(pbMapPreview.ClientSize.Width / pbMapPreview.Image.Width, pbMapPreview.ClientSize.Height / pbMapPreview.Image.Height)
         Dim w As Integer = CInt(pbMapPreview.Image.Width * s), h As Integer = CInt(pbMapPreview.Image.Height * s)
         Dim loc As New PointF((pbMapPreview.ClientSize.Width - w) / 2.0F, (pbMapPreview.ClientSize.Height - h) / 2.0F)
+        e.Graphics.SetClip(New RectangleF(loc, New SizeF(w, h)))
         previewGreyline.DrawGreyline2(e.Graphics, w, h, loc, Color.FromArgb(lastGreylineAlpha, lastGreylineColor), New RectangleF(loc, New SizeF(w, h)), False, False)
         Dim home As New PointF(loc.X + CSng((Form1.homelocatorLon + 180) / 360 * w), loc.Y + CSng((90 - Form1.homelocatorLat) / 180 * h))
         For Each az As Integer In {30, 60, 45}

@@ -1,0 +1,126 @@
+Imports System.Drawing
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports Cluster_TCI_Bridge
+
+''' <summary>
+''' The settings window of 002 through its own handlers: controls are found by name and clicked or
+''' set as a user would, the INI is a temp file given to Form1's default instance (the one the
+''' settings code reads as Form1.inifile).
+''' </summary>
+Public Class SettingsTests
+    Implements IDisposable
+
+    Private ReadOnly ini As String = Path.Combine(Path.GetTempPath(), "i6settings_" & Guid.NewGuid().ToString("N") & ".ini")
+    Private ReadOnly form As settings
+
+    Private Shared Function Program() As Assembly
+        Return GetType(settings).Assembly
+    End Function
+
+    ''' <summary>My.Forms.Form1 of 002 (Friend), whose inifile the settings code uses.</summary>
+    Private Shared Function DefaultForm1() As Form1
+        Dim forms = Program().GetType("Cluster_TCI_Bridge.My.MyProject").GetProperty("Forms", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+        Return CType(forms.GetType().GetProperty("Form1").GetValue(forms), Form1)
+    End Function
+
+    Public Sub New()
+        File.WriteAllText(ini, "[General]" & vbLf & "RadioType=None" & vbLf & "[Misc]" & vbLf & "TelnetUser=DL1ABC" & vbLf & "Locator=JO31" & vbLf &
+                          "[Telnet]" & vbLf & "Host=127.0.0.1" & vbLf & "Port=16609" & vbLf & "User=DL1ABC" & vbLf & "Password=" & vbLf & "Auto=1" & vbLf)
+        DefaultForm1().inifile = ini
+        form = New settings()
+        form.Show()
+        Application.DoEvents()
+    End Sub
+
+    Private Function Ctl(Of T As Control)(name As String) As T
+        Return CType(form.Controls.Find(name, True).Single(), T)
+    End Function
+
+    ''' <summary>Brings the control's tab to the front (a hidden button ignores PerformClick) and clicks it.</summary>
+    Private Sub Click(name As String)
+        Dim b = Ctl(Of Button)(name), p As Control = b
+        Do Until p Is Nothing OrElse TypeOf p Is TabPage : p = p.Parent : Loop
+        If p IsNot Nothing Then CType(p.Parent, TabControl).SelectedTab = CType(p, TabPage)
+        Application.DoEvents()
+        b.PerformClick()
+    End Sub
+
+    Private Function IniValue(section As String, key As String) As String
+        Dim inSection = False
+        For Each line In File.ReadAllLines(ini)
+            If line.StartsWith("[") Then inSection = (line = "[" & section & "]") : Continue For
+            If inSection AndAlso line.StartsWith(key & "=") Then Return line.Substring(key.Length + 1)
+        Next
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub OpensWithIniValuesAndApplyWritesThemAndClusterPasswordMeets()
+        Dim user = Ctl(Of TextBox)("tbTelnetUser")
+        Assert.Equal("DL1ABC", user.Text)
+        user.Text = "DL2XYZ"
+        Dim grid = Ctl(Of DataGridView)("DataGridViewTelnet")
+        Assert.Equal("127.0.0.1", grid.Rows(0).Cells("Host").Value)
+        CType(grid.DataSource, System.Data.DataTable).Rows(0)("Password") = "secret"
+        ' Apply ends in Form1.stopAllConnections/initApp of a Form1 that never loaded here (an Async Sub):
+        ' what it posts or rethrows afterwards is dropped, the INI is written before.
+        Dim ctx = Threading.SynchronizationContext.Current
+        Threading.SynchronizationContext.SetSynchronizationContext(New DropPosts())
+        Click("btnapply")
+        Threading.SynchronizationContext.SetSynchronizationContext(ctx)
+        Assert.Equal("DL2XYZ", IniValue("Misc", "TelnetUser"))
+        Dim stored = IniValue("Telnet", "Password")
+        Assert.False(String.IsNullOrEmpty(stored))
+        Assert.NotEqual("secret", stored)
+        ' The program's own cluster reader gets the password back.
+        Dim clusters = CType(Program().GetType("Cluster_TCI_Bridge.helper").GetMethod("getClustersFromIni").Invoke(Nothing, Nothing), List(Of TelnetCluster))
+        Assert.Equal("secret", clusters.Single().TelnetPassword)
+        ' Shown again, the window reloads from the INI.
+        user.Text = "changed"
+        form.Hide() : form.Show()
+        Assert.Equal("DL2XYZ", user.Text)
+    End Sub
+
+    <Fact>
+    Public Sub ArgbCalculatorFillsAndClearsColourFields()
+        Ctl(Of NumericUpDown)("numARGBAlpha").Value = 128
+        Dim argb = Ctl(Of TextBox)("tbARGBValue").Text
+        Assert.Equal(Color.FromArgb(128, Ctl(Of Label)("lblRGBColor").BackColor).ToArgb().ToString(), argb)
+        Click("Button5")
+        Click("Button6")
+        Click("Button7")
+        Assert.Equal({argb, argb, argb}, {Ctl(Of TextBox)("tbGreylineColor").Text, Ctl(Of TextBox)("tbBeamColor").Text, Ctl(Of TextBox)("tbBeamColorCenter").Text})
+        Click("Button9")
+        Assert.Equal("", Ctl(Of TextBox)("tbBeamColor").Text)
+        Assert.Equal(argb, Ctl(Of TextBox)("tbGreylineColor").Text)
+    End Sub
+
+    <Fact>
+    Public Sub JoinedTogglesDoTheirJobs()
+        Dim toggle = Ctl(Of Button)("btnTogglePasswordVisibility")
+        Click("btnTogglePasswordVisibility")
+        Assert.Equal("Hide Passwords", toggle.Text)
+        Click("btnTogglePasswordVisibility")
+        Assert.Equal("Show Passwords", toggle.Text)
+        Ctl(Of NumericUpDown)("numNotifyAutoclose").Value = 0
+        Assert.Equal(Color.Gray, Ctl(Of Label)("lblAutoclose").ForeColor)
+        Ctl(Of CheckBox)("cbWebHires").Checked = True
+        Dim iss = Ctl(Of CheckBox)("cbEnableISS")
+        iss.Checked = False : iss.Checked = True
+        Assert.True(Ctl(Of CheckBox)("cbWebISS").Enabled)
+        iss.Checked = False
+        Assert.False(Ctl(Of CheckBox)("cbWebISS").Enabled)
+    End Sub
+
+    Private Class DropPosts
+        Inherits Threading.SynchronizationContext
+        Public Overrides Sub Post(d As Threading.SendOrPostCallback, state As Object)
+        End Sub
+    End Class
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        form.Dispose()
+        File.Delete(ini)
+    End Sub
+End Class
