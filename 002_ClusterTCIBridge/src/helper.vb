@@ -30,9 +30,9 @@ Module helper
     ''' ANSI (A) entry points: strings pass through the system code page, so characters outside it
     ''' do not survive a round trip.
     ''' </summary>
-    Public Declare Function GetPrivateProfileString Lib "kernel32.dll" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Int32, ByVal lpFileName As String) As Int32
+    Public Declare Function GetPrivateProfileString Lib "kernel32.dll" Alias "GetPrivateProfileStringA" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpApplicationName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpKeyName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Int32, ByVal lpFileName As String) As Int32
 
-    Private Declare Function WritePrivateProfileString Lib "kernel32.dll" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Int32
+    Private Declare Function WritePrivateProfileString Lib "kernel32.dll" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpKeyName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpString As String, ByVal lpFileName As String) As Int32
 
 
     ''' <summary>
@@ -1358,7 +1358,7 @@ Module helper
             Dim pass As String = INI_ReadValueFromFile(section, "Password", "", inifile)
             ' Passwords are stored encrypted in the INI and are decrypted here before being passed
             ' to TelnetCluster.
-            pass = Encryptor.Decrypt(pass, "zenridor")
+            pass = Encryptor.Decrypt(pass, "YOUR_ENCRYPTION_KEY")
             Dim sendshdx As Boolean = INI_ReadValueFromFile(section, "SendSHDX", "", inifile) = "1"
 
             ' Auto "1" enables the entry; any other non-empty value skips it. isValidPort runs
@@ -1380,7 +1380,7 @@ Module helper
             Dim port As String = INI_ReadValueFromFile(section, "Port", "", inifile)
             Dim user As String = INI_ReadValueFromFile(section, "User", "", inifile)
             Dim pass As String = INI_ReadValueFromFile(section, "Password", "", inifile)
-            pass = Encryptor.Decrypt(pass, "zenridor")
+            pass = Encryptor.Decrypt(pass, "YOUR_ENCRYPTION_KEY")
             auto = INI_ReadValueFromFile(section, "Auto", "", inifile)
             Dim sendshdx As Boolean = INI_ReadValueFromFile(section, "SendSHDX", "", inifile) = "1"
 

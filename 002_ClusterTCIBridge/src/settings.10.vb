@@ -343,7 +343,7 @@ Partial Public Class settings
     Public Sub LoadIgnoreSpotsBandModeFromXml()
         Try
             Logger.WriteDebug("Settings: LoadIgnoreSpotsBandModeFromXml() start", LogLevel.DebugLevel)
-            Dim spotsIgnoreFilePath As String = Application.StartupPath() & "\ignorespots.xml"
+            Dim spotsIgnoreFilePath As String = IO.Path.Combine(Application.StartupPath(), "ignorespots.xml")
             Logger.WriteDebug("Settings: LoadIgnoreSpotsBandModeFromXml() reading file: " & spotsIgnoreFilePath, LogLevel.DebugLevel)
 
             If System.IO.File.Exists(spotsIgnoreFilePath) Then
@@ -623,7 +623,7 @@ Partial Public Class settings
         End If
     End Sub
 
-    Private Sub cbEnableISS_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub cbEnableISS_CheckedChanged(sender As Object, e As EventArgs) Handles cbEnableISS.CheckedChanged
         If cbEnableISS.Checked And cbWebHires.Checked Then
             cbWebISS.Enabled = True
             cbWebISS.BackColor = Color.Black

@@ -55,7 +55,7 @@ Partial Public Class settings
     End Sub
 
     Private Sub LoadDataGridViewBandModeColorFromXml()
-        Dim xmlFilePath As String = Application.StartupPath & "\colorconfig.xml"
+        Dim xmlFilePath As String = IO.Path.Combine(Application.StartupPath, "colorconfig.xml")
 
         If File.Exists(xmlFilePath) Then
             Dim reader As New XmlTextReader(xmlFilePath)
@@ -245,7 +245,7 @@ Partial Public Class settings
         dataSet.WriteXml(xmlFilePath)
     End Sub
 
-    Private Sub Button2_Click(sender As Object, e As EventArgs)
+    Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         ValidateDataGridViewIgnoreSpots()
     End Sub
 
@@ -323,6 +323,13 @@ Partial Public Class settings
 
         ' Sized after the columns are bound and added: Mono's grid sizes a new-row column before its cell exists.
         DataGridViewTelnet.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
+        ' Mono binds again when the handle is created (first show of the tab), re-adding columns under AllCells: create it now.
+        If Not DataGridViewTelnet.IsHandleCreated Then DataGridViewTelnet.Handle.ToString()
+        ' On a reload Mono keeps the Delete column ahead of the rebound columns and its rows short of cells: start from no columns.
+        DataGridViewTelnet.DataSource = Nothing
+        DataGridViewTelnet.Columns.Clear()
+        ' Mono paints no cell text that is taller than its row (Consolas falls back to a taller font here).
+        DataGridViewTelnet.RowTemplate.Height = Math.Max(DataGridViewTelnet.RowTemplate.Height, DataGridViewTelnet.RowsDefaultCellStyle.Font.Height + 6)
         DataGridViewTelnet.DataSource = dsTelnet.Tables("TelnetSettings")
         ' TelnetNumber is just the load order. Save renumbers rows by their position and does not
         ' use it.
@@ -382,7 +389,7 @@ Partial Public Class settings
         End If
     End Sub
 
-    Private Sub btnTogglePasswordVisibility_Click(sender As Object, e As EventArgs)
+    Private Sub btnTogglePasswordVisibility_Click(sender As Object, e As EventArgs) Handles btnTogglePasswordVisibility.Click
         passwordVisible = Not passwordVisible
         ' Repainting the column makes CellFormatting run again with the new visibility.
         DataGridViewTelnet.InvalidateColumn(DataGridViewTelnet.Columns("Password").Index)
