@@ -9,8 +9,8 @@ bash stubs/kernel32/build.sh out/tests
 # Each test class runs in a process of its own: the program's classes keep process-wide state
 # (Form1's default instance, RadioState, the INI path).
 failed=0
-for f in tests/*Tests.vb; do
+for c in $(sed -n 's/^Public Class \([A-Za-z0-9_]*Tests\)$/\1/p' tests/*.vb); do
   xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe out/tests/Tests.dll \
-    -noshadow -class "Tests.$(basename "$f" .vb)" || failed=1
+    -noshadow -class "Tests.$c" || failed=1
 done
 exit $failed
