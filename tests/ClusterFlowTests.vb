@@ -13,19 +13,14 @@ Imports Cluster_TCI_Bridge
 ''' A WWV report is on the node before the program starts, so its sh/wwv at login gets it.
 ''' </summary>
 Public Class ClusterFlowFixture
-    Implements IDisposable
+    Inherits ProgramFolderFixture
     Public Const NodePort As Integer = 17380, PwNodePort As Integer = 17381, RelayPort As Integer = 17382, UdpPort As Integer = 17383
-    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ctbflow-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Udp As New UdpClient(New IPEndPoint(IPAddress.Loopback, UdpPort))
     Public ReadOnly PwNodeOut As New StringBuilder()
     Public ReadOnly HasPulse As Boolean = File.Exists("/usr/bin/pulseaudio")
-    Private ReadOnly procs As New List(Of Process)
-    Private ReadOnly outDir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ".."))
 
     Public Sub New()
-        Directory.CreateDirectory(Folder)
-        For Each f In Directory.GetFiles(outDir) : File.Copy(f, Path.Combine(Folder, Path.GetFileName(f))) : Next
-        File.Copy(Path.Combine(outDir, "..", "002_ClusterTCIBridge", "src", "Resources", "cty.dat"), Path.Combine(Folder, "cty.dat"))
+        MyBase.New("ctbflow-")
         File.WriteAllText(Path.Combine(Folder, "all.adi"), "<EOH>" & vbLf & "<CALL:5>SP3XY <BAND:3>20M <MODE:2>CW <QSO_DATE:8>20250101 <TIME_ON:4>1200 <EOR>" & vbLf)
         File.WriteAllText(Path.Combine(Folder, "Cluster-TCI-Bridge.ini"), String.Join(vbCrLf,
             "[General]", "RadioType=None", "[Misc]", "Debug=1", "LogLevel=Extended", "TelnetUser=DL1ABC",
@@ -41,60 +36,13 @@ Public Class ClusterFlowFixture
         Dim spotter = NodeClient.Login(NodePort, "SP2WX")
         spotter.Send("WWV SFI=123,A=7,K=3,No Storms") : spotter.Expect("WWV de SP2WX")
         spotter.Close()
-        Dim app = Start("mono", "Cluster-TCI-Bridge.exe")
+        Start(Path.Combine(Folder, "Cluster-TCI-Bridge.exe"), "")
         Wait(Function() Ini().Contains("LastConnectionState=success"), 30)
     End Sub
 
-    Private Function Start(exe As String, args As String, Optional sink As StringBuilder = Nothing) As Process
-        Dim psi As New ProcessStartInfo(If(exe.EndsWith(".exe"), "mono", exe), If(exe.EndsWith(".exe"), $"""{exe}"" {args}", args)) With {
-            .UseShellExecute = False, .WorkingDirectory = Folder, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        psi.EnvironmentVariables("PULSE_RUNTIME_PATH") = Path.Combine(Folder, "pulse")
-        Dim p = Process.Start(psi)
-        AddHandler p.OutputDataReceived, Sub(s, e) If sink IsNot Nothing AndAlso e.Data IsNot Nothing Then SyncLock sink : sink.AppendLine(e.Data) : End SyncLock
-        p.BeginOutputReadLine() : p.BeginErrorReadLine()
-        procs.Add(p)
-        Threading.Thread.Sleep(If(exe = "mono", 0, 400))
-        Return p
-    End Function
-
-    Public Function Ini() As String
-        Return ReadShared(Path.Combine(Folder, "Cluster-TCI-Bridge.ini"))
-    End Function
-
-    Public Function Log() As String
-        Return String.Concat(Directory.GetFiles(Path.Combine(Folder, "Logs"), "*.log").Select(AddressOf ReadShared))
-    End Function
-
-    Private Shared Function ReadShared(f As String) As String
-        If Not File.Exists(f) Then Return ""
-        Using s As New FileStream(f, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete), r As New StreamReader(s)
-            Return r.ReadToEnd()
-        End Using
-    End Function
-
-    Public Shared Sub Wait(cond As Func(Of Boolean), seconds As Integer)
-        Dim until = DateTime.UtcNow.AddSeconds(seconds)
-        Do Until cond()
-            If DateTime.UtcNow > until Then Throw New TimeoutException("condition not met in " & seconds & " s")
-            Application.DoEvents()
-            Threading.Thread.Sleep(100)
-        Loop
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each p In procs
-            Try
-                If Not p.HasExited Then p.Kill()
-                p.WaitForExit(3000)
-            Catch
-            End Try
-        Next
+    Public Overrides Sub Dispose()
+        MyBase.Dispose()
         Udp.Close()
-        Try
-            Directory.Delete(Folder, True)
-        Catch
-        End Try
     End Sub
 End Class
 

@@ -11,16 +11,11 @@ Imports Cluster_TCI_Bridge
 ''' a stand-in node for spots and the stand-in TCI server.
 ''' </summary>
 Public Class MapProgramFixture
-    Implements IDisposable
+    Inherits ProgramFolderFixture
     Public Const NodePort As Integer = 21050, TciPort As Integer = 21051, WebPort As Integer = 21052
-    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ctbmap-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly procs As New List(Of Process)
-    Private ReadOnly outDir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ".."))
 
     Public Sub New()
-        Directory.CreateDirectory(Folder)
-        For Each f In Directory.GetFiles(outDir) : File.Copy(f, Path.Combine(Folder, Path.GetFileName(f))) : Next
-        File.Copy(Path.Combine(outDir, "..", "002_ClusterTCIBridge", "src", "Resources", "cty.dat"), Path.Combine(Folder, "cty.dat"))
+        MyBase.New("ctbmap-")
         File.WriteAllText(Path.Combine(Folder, "Cluster-TCI-Bridge.ini"), String.Join(vbCrLf,
             "[General]", "RadioType=TCI", "[TCI]", "IP=127.0.0.1", $"Port={TciPort}",
             "[Misc]", "Debug=1", "LogLevel=Extended", "Locator=JN58TD", "TelnetUser=DL1ABC", "EnableISS=1",
@@ -32,41 +27,6 @@ Public Class MapProgramFixture
         Start(Path.Combine(outDir, "stubs", "TciServer.exe"), TciPort.ToString())
         Start(Path.Combine(Folder, "Cluster-TCI-Bridge.exe"), "")
         Wait(Function() Log().Contains("Map_Paint: END draw-spots") AndAlso Ini().Contains("LastConnectionState=success"), 40)
-    End Sub
-
-    Private Sub Start(exe As String, args As String)
-        Dim psi As New ProcessStartInfo("mono", $"""{exe}"" {args}") With {
-            .UseShellExecute = False, .WorkingDirectory = Folder, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Dim p = Process.Start(psi)
-        p.BeginOutputReadLine() : p.BeginErrorReadLine()
-        procs.Add(p)
-        Threading.Thread.Sleep(400)
-    End Sub
-
-    Public Function Ini() As String
-        Return ReadShared(Path.Combine(Folder, "Cluster-TCI-Bridge.ini"))
-    End Function
-
-    Public Function Log() As String
-        If Not Directory.Exists(Path.Combine(Folder, "Logs")) Then Return ""
-        Return String.Concat(Directory.GetFiles(Path.Combine(Folder, "Logs"), "*.log").Select(AddressOf ReadShared))
-    End Function
-
-    Private Shared Function ReadShared(f As String) As String
-        If Not File.Exists(f) Then Return ""
-        Using s As New FileStream(f, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete), r As New StreamReader(s)
-            Return r.ReadToEnd()
-        End Using
-    End Function
-
-    Public Shared Sub Wait(cond As Func(Of Boolean), seconds As Integer)
-        Dim until = DateTime.UtcNow.AddSeconds(seconds)
-        Do Until cond()
-            If DateTime.UtcNow > until Then Throw New TimeoutException("condition not met in " & seconds & " s")
-            Application.DoEvents()
-            Threading.Thread.Sleep(100)
-        Loop
     End Sub
 
     ''' <summary>Logs in to the stand-in node and posts the spots, which it relays to the program.</summary>
@@ -88,19 +48,6 @@ Public Class MapProgramFixture
         End Using
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each p In procs
-            Try
-                If Not p.HasExited Then p.Kill()
-                p.WaitForExit(3000)
-            Catch
-            End Try
-        Next
-        Try
-            Directory.Delete(Folder, True)
-        Catch
-        End Try
-    End Sub
 End Class
 
 Public Class MapProgramTests

@@ -8,18 +8,13 @@ Imports System.Text
 ''' to loopback ports.
 ''' </summary>
 Public Class SwlUdpTickerFixture
-    Implements IDisposable
+    Inherits ProgramFolderFixture
     Public Const TciPort As Integer = 22051, RxPort As Integer = 22052, PassPort As Integer = 22053, PstPort As Integer = 22054
-    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ctbswl-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Tci As New StringBuilder()
     Public App As Process, TciProc As Process
-    Private ReadOnly procs As New List(Of Process)
-    Private ReadOnly outDir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ".."))
 
     Public Sub New()
-        Directory.CreateDirectory(Folder)
-        For Each f In Directory.GetFiles(outDir) : File.Copy(f, Path.Combine(Folder, Path.GetFileName(f))) : Next
-        File.Copy(Path.Combine(outDir, "..", "002_ClusterTCIBridge", "src", "Resources", "cty.dat"), Path.Combine(Folder, "cty.dat"))
+        MyBase.New("ctbswl-")
         File.WriteAllText(Path.Combine(Folder, "swl.csv"), String.Join(vbCrLf,
             "kHz:75;Time(UTC):93;Days:59;ITU:49;Station:201;Lng:49;Target:62;Remarks:135;P:35;Start:60;Stop:60;",
             "6070;0000-2400;;CAN;CFRX Toronto;E;NAm;;1;;;",
@@ -40,59 +35,10 @@ Public Class SwlUdpTickerFixture
         End Try
     End Sub
 
-    Private Function Start(exe As String, args As String, Optional sink As StringBuilder = Nothing) As Process
-        Dim psi As New ProcessStartInfo("mono", $"""{exe}"" {args}") With {
-            .UseShellExecute = False, .WorkingDirectory = Folder, .RedirectStandardOutput = True, .RedirectStandardError = True, .RedirectStandardInput = True}
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Dim p = Process.Start(psi)
-        AddHandler p.OutputDataReceived, Sub(s, e) If sink IsNot Nothing AndAlso e.Data IsNot Nothing Then SyncLock sink : sink.AppendLine(e.Data) : End SyncLock
-        p.BeginOutputReadLine() : p.BeginErrorReadLine()
-        procs.Add(p)
-        Threading.Thread.Sleep(400)
-        Return p
-    End Function
-
     Public Function TciText() As String
         SyncLock Tci : Return Tci.ToString() : End SyncLock
     End Function
 
-    Public Function Ini() As String
-        Return ReadShared(Path.Combine(Folder, "Cluster-TCI-Bridge.ini"))
-    End Function
-
-    Public Function Log() As String
-        If Not Directory.Exists(Path.Combine(Folder, "Logs")) Then Return ""
-        Return String.Concat(Directory.GetFiles(Path.Combine(Folder, "Logs"), "*.log").Select(AddressOf ReadShared))
-    End Function
-
-    Private Shared Function ReadShared(f As String) As String
-        If Not File.Exists(f) Then Return ""
-        Using s As New FileStream(f, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete), r As New StreamReader(s)
-            Return r.ReadToEnd()
-        End Using
-    End Function
-
-    Public Shared Sub Wait(cond As Func(Of Boolean), seconds As Integer)
-        Dim until = DateTime.UtcNow.AddSeconds(seconds)
-        Do Until cond()
-            If DateTime.UtcNow > until Then Throw New TimeoutException("condition not met in " & seconds & " s")
-            Threading.Thread.Sleep(200)
-        Loop
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each p In procs
-            Try
-                If Not p.HasExited Then p.Kill()
-                p.WaitForExit(3000)
-            Catch
-            End Try
-        Next
-        Try
-            Directory.Delete(Folder, True)
-        Catch
-        End Try
-    End Sub
 End Class
 
 Public Class SwlUdpTickerTests
