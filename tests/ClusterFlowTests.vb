@@ -113,7 +113,7 @@ Public Class ClusterFlowTests
     Public Sub ClusterLogsInAndAWrongPasswordIsRefused()
         Assert.Matches("(?s)\[Telnet\][^\[]*LastConnectionState=success", fx.Ini())
         ClusterFlowFixture.Wait(Function() fx.PwNodeOut.ToString().Contains("DL1ABC refused: wrong password"), 30)
-        Assert.DoesNotMatch("(?s)\[Telnet1\][^\[]*LastConnectionState=success", fx.Ini())
+        ClusterFlowFixture.Wait(Function() Regex.IsMatch(fx.Ini(), "(?s)\[Telnet1\][^\[]*LastConnectionState=error login"), 15)
         ' sh/dx/100 at login (SendSHDX=1) and sh/wwv: the WWV report posted before the start fills SunWeather
         ClusterFlowFixture.Wait(Function() fx.Log().Contains("SendData()=sh/dx/100"), 10)
         ClusterFlowFixture.Wait(Function() fx.Log().Contains("Updated SunWeather: Date=") AndAlso fx.Log().Contains("SFI=123, A=7, K=3, Forecast=No Storms"), 10)

@@ -790,8 +790,7 @@ Public Class TelnetCluster
                             Me.SendData(Me.TelnetPassword, False)
 
                             Dim response2 = Await WaitForMultipleStringsAsync(telnetcts.Token, {"Hello", "you are already connected"})
-                            ' An empty reply here fits neither case. connected stays False and the
-                            ' throw below starts a reconnect check.
+                            ' connected stays False and the throw below starts a reconnect check.
                             Select Case response2
                                 Case "Hello"
                                     WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): We have welcome msg! We are successfully connected!", Loglevel.DebugLevel)
@@ -807,6 +806,11 @@ Public Class TelnetCluster
                                     dupeLoginDetected = True
                                     PersistLastConnectionStateIfChanged(TelnetStatusTxt)
                                     connected = False
+                                    Form1.OnClusterStatusChanged(Me)
+                                Case Else
+                                    ' A refused password counts as a failed login, as below.
+                                    TelnetStatusTxt = "error login"
+                                    TelnetStatus = 2
                                     Form1.OnClusterStatusChanged(Me)
                             End Select
 
