@@ -83,6 +83,19 @@ Public Class MapProgramTests
     End Sub
 
     <Fact>
+    Public Sub WebServerBrightnessAndContrastChangeTheBaseMap()
+        Dim q = "?spots=0&greyline=0&iss=0"
+        Dim plain = Convert.ToBase64String(fx.Fetch(q).Body)
+        ' Out of 0..200: the default image.
+        Assert.Equal(plain, Convert.ToBase64String(fx.Fetch(q & "&brightness=500").Body))
+        Dim dark = Convert.ToBase64String(fx.Fetch(q & "&brightness=50").Body)
+        Dim contrasty = Convert.ToBase64String(fx.Fetch(q & "&contrast=150").Body)
+        Assert.NotEqual(plain, dark)
+        Assert.NotEqual(plain, contrasty)
+        Assert.NotEqual(dark, contrasty)
+    End Sub
+
+    <Fact>
     Public Sub MapOpensAtStartWithIssFromTheGivenTle()
         MapProgramFixture.Wait(Function() fx.Log().Contains("first valid TLE/SGP4 position available"), 15)
         Dim log = fx.Log()

@@ -362,7 +362,7 @@ Partial Public Class Map
     ''' This uses the same lookup as setMap but only returns the results. It does not change
     ''' mapImage, the colour fields or the INI file; the local colour variables shadow the fields.
     ''' </summary>
-    Public Function setMapWeb(styleKey As String) As (Bitmap, Color, Color)
+    Public Function setMapWeb(styleKey As String, Optional webBrightness As Single? = Nothing, Optional webContrast As Single? = Nothing) As (Bitmap, Color, Color)
 
         ' Find the map style by Key
         Dim selectedStyle = Globals.MapStyles.FirstOrDefault(
@@ -396,7 +396,9 @@ Partial Public Class Map
             greylineColor = Color.FromArgb(selectedStyle.DefaultGreylineAlpha, selectedStyle.DefaultGreylineColor)
             greatCircleLineColor = selectedStyle.DefaultCircleColor
         End If
-        ' Apply the image adjustments
+        ' Apply the image adjustments; a web request's own values take the place of these
+        If webBrightness.HasValue Then brightness = webBrightness.Value
+        If webContrast.HasValue Then contrast = webContrast.Value
         Dim adjustedMapImage = CType(AdjustImage(selectedStyle.DefaultImage, brightness, contrast), Bitmap)
         Return (adjustedMapImage, greylineColor, greatCircleLineColor)
     End Function

@@ -190,21 +190,23 @@ Public Class MapWebRenderService
                 g.Clear(Color.Transparent)
                 Dim stageSw = Stopwatch.StartNew()
 
+                currentStage = "ResolveBrightness"
+                Logger.WriteExtended("Render BEFORE ResolveBrightness")
+                Dim webBrightness = ResolveBrightness(renderMap, indivBrightness)
+                currentStage = "ResolveContrast"
+                Logger.WriteExtended("Render BEFORE ResolveContrast")
+                Dim webContrast = ResolveContrast(renderMap, indivContrast)
+
                 currentStage = "setMapWeb"
                 Logger.WriteExtended("Render BEFORE setMapWeb")
                 ' Item1 is the base image, and this method disposes it after drawing. Item2 is the
-                ' style's default greyline color.
-                Dim mapResult = map.setMapWeb(renderMap)
+                ' style's default greyline color. Without a brightness or contrast in the request
+                ' the style's stored or default values stay.
+                Dim mapResult = If(indivBrightness = SlowRenderStageThresholdMs AndAlso indivContrast = SlowRenderStageThresholdMs,
+                    map.setMapWeb(renderMap), map.setMapWeb(renderMap, webBrightness, webContrast))
                 stageSw.Stop()
                 LogSlowStage("setMapWeb", stageSw.ElapsedMilliseconds, renderMap)
                 Dim mapGreylineColor = mapResult.Item2
-
-                currentStage = "ResolveBrightness"
-                Logger.WriteExtended("Render BEFORE ResolveBrightness")
-                ResolveBrightness(renderMap, indivBrightness)
-                currentStage = "ResolveContrast"
-                Logger.WriteExtended("Render BEFORE ResolveContrast")
-                ResolveContrast(renderMap, indivContrast)
 
                 currentStage = "DrawBaseMap"
                 Logger.WriteExtended("Render BEFORE DrawBaseMap")
