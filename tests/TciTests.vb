@@ -71,7 +71,10 @@ Public Class TciTests
                                                   If e.Data IsNot Nothing Then SyncLock lines : lines.Add(e.Data) : End SyncLock
                                               End Sub
         server.BeginOutputReadLine()
-        Assert.True(SpinWait.SpinUntil(Function() Seen("listening") OrElse server.HasExited, 20000) AndAlso Not server.HasExited, "stand-in did not start on port " & port)
+        Dim up = SpinWait.SpinUntil(Function() Seen("listening") OrElse server.HasExited, 20000) AndAlso Not server.HasExited
+        ' A failed constructor gets no Dispose: a stand-in left on its port would fail every later run.
+        If Not up AndAlso Not server.HasExited Then server.Kill()
+        Assert.True(up, "stand-in did not start on port " & port)
     End Sub
 
     Private Function Seen(text As String) As Boolean

@@ -188,6 +188,8 @@ Partial Public Class Form1
 
 
     Private Sub OnCurrentModeGroupChanged(previousModegroup As String, currentModegroup As String)
+        ' The Hamlib poll sets RadioState on its timer thread: the grid is cleared on the UI thread.
+        If InvokeRequired Then BeginInvoke(Sub() OnCurrentModeGroupChanged(previousModegroup, currentModegroup)) : Return
         ' An empty previous value means this is the first report after startup, so there is
         ' nothing to clear.
         If Not previousModegroup = "" AndAlso ClearOnModeGroupChange Then ' Check if clear on mode group change is enabled
@@ -202,6 +204,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub OnCurrentBandChanged(previousBand As String, currentBand As String)
+        If InvokeRequired Then BeginInvoke(Sub() OnCurrentBandChanged(previousBand, currentBand)) : Return
         ' An empty previous band means this is the first report after startup, so nothing is
         ' cleared.
         If Not previousBand = "" AndAlso ClearOnBandChange Then ' Check if clear on band change is enabled

@@ -404,6 +404,7 @@ Partial Public Class Map
     End Sub
 
     Private Sub OnBandModeChanged(band As String, mode As String)
+        If InvokeRequired Then BeginInvoke(Sub() OnBandModeChanged(band, mode)) : Return
         PropBandModeChanged()
     End Sub
 
