@@ -37,14 +37,28 @@ Public Class SettingsTests
         Return CType(form.Controls.Find(name, True).Single(), T)
     End Function
 
-    ''' <summary>Brings the control's tab to the front (a hidden button ignores PerformClick) and clicks it.</summary>
-    Private Sub Click(name As String)
-        Dim b = Ctl(Of Button)(name), p As Control = b
+    ''' <summary>Brings the control's tab to the front (a hidden button ignores PerformClick).</summary>
+    Private Sub Front(c As Control)
+        Dim p As Control = c
         Do Until p Is Nothing OrElse TypeOf p Is TabPage : p = p.Parent : Loop
         If p IsNot Nothing Then CType(p.Parent, TabControl).SelectedTab = CType(p, TabPage)
         Application.DoEvents()
-        b.PerformClick()
     End Sub
+
+    Private Sub Click(name As String)
+        Front(Ctl(Of Button)(name))
+        Ctl(Of Button)(name).PerformClick()
+    End Sub
+
+    ''' <summary>Types into a cell of the telnet grid as a user does, leaving the row in edit.</summary>
+    Private Function TypeIntoTelnetGrid(row As Integer, column As String, text As String) As DataGridView
+        Dim grid = Ctl(Of DataGridView)("DataGridViewTelnet")
+        Front(grid)
+        grid.CurrentCell = grid.Rows(row).Cells(column)
+        grid.BeginEdit(True)
+        grid.EditingControl.Text = text
+        Return grid
+    End Function
 
     Private Function IniValue(section As String, key As String) As String
         Dim inSection = False
@@ -60,9 +74,9 @@ Public Class SettingsTests
         Dim user = Ctl(Of TextBox)("tbTelnetUser")
         Assert.Equal("DL1ABC", user.Text)
         user.Text = "DL2XYZ"
-        Dim grid = Ctl(Of DataGridView)("DataGridViewTelnet")
-        Assert.Equal("127.0.0.1", grid.Rows(0).Cells("Host").Value)
-        CType(grid.DataSource, System.Data.DataTable).Rows(0)("Password") = "secret"
+        Assert.Equal("127.0.0.1", Ctl(Of DataGridView)("DataGridViewTelnet").Rows(0).Cells("Host").Value)
+        ' Typed into the only row, and applied without leaving it.
+        TypeIntoTelnetGrid(0, "Password", "secret")
         ' Apply ends in Form1.stopAllConnections/initApp of a Form1 that never loaded here (an Async Sub):
         ' what it posts or rethrows afterwards is dropped, the INI is written before.
         Dim ctx = Threading.SynchronizationContext.Current
@@ -80,6 +94,38 @@ Public Class SettingsTests
         user.Text = "changed"
         form.Hide() : form.Show()
         Assert.Equal("DL2XYZ", user.Text)
+    End Sub
+
+    <Fact>
+    Public Sub CancelledNewTelnetRowIsGoneOnReopen()
+        ' A user's clicks into the new row start a row; cancel; Setup again.
+        Dim grid = Ctl(Of DataGridView)("DataGridViewTelnet")
+        Front(grid)
+        Dim r = grid.GetCellDisplayRectangle(grid.Columns("Host").Index, 1, False)
+        Dim mouse = Sub(n As String) grid.GetType().GetMethod(n, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {GetType(MouseEventArgs)}, Nothing).Invoke(grid, {New MouseEventArgs(MouseButtons.Left, 1, r.X + 5, r.Y + 5, 0)})
+        For i = 1 To 2 : mouse("OnMouseDown") : mouse("OnMouseUp") : mouse("OnMouseClick") : Application.DoEvents() : Next
+        Click("btnClose")
+        ' A grid error in the reload reaches this handler (without one, Mono's WinForms would exit).
+        Dim thrown As Exception = Nothing
+        Dim onError As Threading.ThreadExceptionEventHandler = Sub(s, e) thrown = e.Exception
+        AddHandler Application.ThreadException, onError
+        form.Show()
+        Application.DoEvents()
+        RemoveHandler Application.ThreadException, onError
+        Assert.Null(thrown)
+        Assert.Equal(2, grid.Rows.Count)
+        Assert.Equal("127.0.0.1", grid.Rows(0).Cells("Host").Value)
+    End Sub
+
+    <Fact>
+    Public Sub ExitStopsConnectionsWhenNoClusterListWasRead()
+        ' A first start (no INI at load) skips initApp, and a save with the telnet table unchanged reads no
+        ' cluster list: Exit stops the telnet clusters as ApplicationShutdown does.
+        Dim f1 = DefaultForm1()
+        Form1.ISSManager = New ISSDataManager(f1)
+        f1.telnetNeedsRestart = True
+        f1.stopAllConnections()
+        Assert.Empty(Form1.clusters)
     End Sub
 
     <Fact>

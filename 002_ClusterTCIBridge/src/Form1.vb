@@ -64,7 +64,7 @@ Partial Public Class Form1
     Public Shared MapSpotRectWidthRatio As Double
     Public Shared MapSpotRectHeightRatio As Double
     Public HideOnStartup As Boolean
-    Public Shared clusters As List(Of TelnetCluster)
+    Public Shared clusters As New List(Of TelnetCluster)
     Public Shared isShuttingDown As Boolean
     Public Shared debugLog As Boolean
     Public Shared debugConsole As Boolean

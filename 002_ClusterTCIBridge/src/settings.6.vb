@@ -124,8 +124,10 @@ Partial Public Class settings
         ' Save telnet settings
 
         DataGridViewTelnet.EndEdit()
-        ' EndEdit commits the cell still being edited; without it the copy would miss the last
-        ' keystrokes. The copy gives a snapshot that is separate from the grid's bound table.
+        BindingContext(DataGridViewTelnet.DataSource).EndCurrentEdit()
+        ' EndEdit commits the cell still being edited and EndCurrentEdit the row's edit to the
+        ' table; without them the copy would miss the last keystrokes. The copy gives a snapshot
+        ' that is separate from the grid's bound table.
         Dim newTelnetData As DataTable = CType(DataGridViewTelnet.DataSource, DataTable).Copy()
 
         ' use dynamic settings instead of restarting telnet on each modification for better handling of active rbn, dxc and pskr connections

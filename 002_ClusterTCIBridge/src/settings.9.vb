@@ -326,6 +326,8 @@ Partial Public Class settings
         ' Mono binds again when the handle is created (first show of the tab), re-adding columns under AllCells: create it now.
         If Not DataGridViewTelnet.IsHandleCreated Then DataGridViewTelnet.Handle.ToString()
         ' On a reload Mono keeps the Delete column ahead of the rebound columns and its rows short of cells: start from no columns.
+        ' A new row left half-made (cancel) keeps Mono's grid in its add-row state, which drops the rebound rows: end that state.
+        GetType(DataGridView).GetField("new_row_editing", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.SetValue(DataGridViewTelnet, False)
         DataGridViewTelnet.DataSource = Nothing
         DataGridViewTelnet.Columns.Clear()
         ' Mono paints no cell text that is taller than its row (Consolas falls back to a taller font here).
