@@ -46,19 +46,10 @@ Public Class SettingsTests
     End Sub
 
     Private Sub Click(name As String)
-        Front(Ctl(Of Button)(name))
-        Ctl(Of Button)(name).PerformClick()
+        Dim b = Ctl(Of Button)(name)
+        Front(b)
+        b.PerformClick()
     End Sub
-
-    ''' <summary>Types into a cell of the telnet grid as a user does, leaving the row in edit.</summary>
-    Private Function TypeIntoTelnetGrid(row As Integer, column As String, text As String) As DataGridView
-        Dim grid = Ctl(Of DataGridView)("DataGridViewTelnet")
-        Front(grid)
-        grid.CurrentCell = grid.Rows(row).Cells(column)
-        grid.BeginEdit(True)
-        grid.EditingControl.Text = text
-        Return grid
-    End Function
 
     Private Function IniValue(section As String, key As String) As String
         Dim inSection = False
@@ -74,9 +65,13 @@ Public Class SettingsTests
         Dim user = Ctl(Of TextBox)("tbTelnetUser")
         Assert.Equal("DL1ABC", user.Text)
         user.Text = "DL2XYZ"
-        Assert.Equal("127.0.0.1", Ctl(Of DataGridView)("DataGridViewTelnet").Rows(0).Cells("Host").Value)
+        Dim grid = Ctl(Of DataGridView)("DataGridViewTelnet")
+        Assert.Equal("127.0.0.1", grid.Rows(0).Cells("Host").Value)
         ' Typed into the only row, and applied without leaving it.
-        TypeIntoTelnetGrid(0, "Password", "secret")
+        Front(grid)
+        grid.CurrentCell = grid.Rows(0).Cells("Password")
+        grid.BeginEdit(True)
+        grid.EditingControl.Text = "secret"
         ' Apply ends in Form1.stopAllConnections/initApp of a Form1 that never loaded here (an Async Sub):
         ' what it posts or rethrows afterwards is dropped, the INI is written before.
         Dim ctx = Threading.SynchronizationContext.Current
