@@ -68,9 +68,10 @@ Public Class CTYDataManager
             Try
                 Dim metadata = JsonConvert.DeserializeObject(Of CTYCacheMetadata)(File.ReadAllText(metadataPath))
                 ' The cache is reused only when the parser version, the source path
-                ' (case-insensitive) and the source write ticks all match. Any other case falls
+                ' (case-insensitive) and the source write ticks all match, and no prefixdetails
+                ' file was written or created after the cache. Any other case falls
                 ' through to a full rebuild from source.
-                If metadata IsNot Nothing AndAlso String.Equals(metadata.ParserVersion, ParserVersion, StringComparison.Ordinal) AndAlso String.Equals(metadata.SourcePath, sourceDescriptor.SourcePath, StringComparison.OrdinalIgnoreCase) AndAlso metadata.SourceLastWriteUtcTicks = sourceDescriptor.SourceLastWriteUtcTicks Then
+                If metadata IsNot Nothing AndAlso String.Equals(metadata.ParserVersion, ParserVersion, StringComparison.Ordinal) AndAlso String.Equals(metadata.SourcePath, sourceDescriptor.SourcePath, StringComparison.OrdinalIgnoreCase) AndAlso metadata.SourceLastWriteUtcTicks = sourceDescriptor.SourceLastWriteUtcTicks AndAlso Not IsLegacySourceNewerThan(baseDirectory, cachePath) Then
                     Dim payload = JsonConvert.DeserializeObject(Of CTYCachePayload)(File.ReadAllText(cachePath))
                     If payload IsNot Nothing Then
                         ' ToDictionary throws on a duplicate prefix (case-insensitive). A null
@@ -259,6 +260,16 @@ Public Class CTYDataManager
             Logger.WriteDebug("CTYDataManager: failed to merge prefixdetails overrides. ex=" & ex.Message, LogLevel.Warn)
         End Try
     End Sub
+
+    Private Shared Function IsLegacySourceNewerThan(baseDirectory As String, cachePath As String) As Boolean
+        Dim legacySource = GetLegacyCountriesSource(baseDirectory)
+        If legacySource Is Nothing OrElse Not File.Exists(legacySource.SourcePath) Then
+            Return False
+        End If
+
+        Dim cacheWrittenUtc = File.GetLastWriteTimeUtc(cachePath)
+        Return File.GetLastWriteTimeUtc(legacySource.SourcePath) >= cacheWrittenUtc OrElse File.GetCreationTimeUtc(legacySource.SourcePath) >= cacheWrittenUtc
+    End Function
 
     Private Shared Function GetLegacyCountriesSource(baseDirectory As String) As LegacyCountriesSourceDescriptor
         Dim currentDirectory As DirectoryInfo = Nothing
