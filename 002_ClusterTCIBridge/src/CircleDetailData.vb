@@ -210,7 +210,7 @@ Public Class CircleDetailData
     Private Async Sub ClickedSpot(spot As SpotInfo)
         Dim spotCS As String = spot.Callsign
         ' The spot frequency is scaled by 1000 for the radio, e.g. 14074.5 becomes 14074500.
-        Dim spotFreq As Double = spot.Frequency * 1000
+        Dim spotFreq As Double = Math.Round(spot.Frequency * 1000)
         Dim spotMode = FreqMan.GetModeDetail(spot.Mode, spot.Frequency)
 
         ' Check if SHIFT was pressed
@@ -228,8 +228,8 @@ Public Class CircleDetailData
 
                 ' The VFO is set before the spot click and the modulation, in this order. Commas
                 ' are stripped from the callsign because they separate TCI arguments.
-                Await mainForm.TCI.sendTciAsync("VFO:0,0," & spotFreq & ";", False)
-                Await mainForm.TCI.sendTciAsync("spot_simulate_click:" & spotCS.Replace(",", "") & "," & spotFreq & ";", False)
+                Await mainForm.TCI.sendTciAsync("VFO:0,0," & spotFreq.ToString(Globalization.CultureInfo.InvariantCulture) & ";", False)
+                Await mainForm.TCI.sendTciAsync("spot_simulate_click:" & spotCS.Replace(",", "") & "," & spotFreq.ToString(Globalization.CultureInfo.InvariantCulture) & ";", False)
                 If sendTCIMode Then Await mainForm.TCI.sendTciAsync("MODULATION:0," & spotMode & ";", False)
 
             ElseIf Form1.RadioType = "Hamlib" Then
