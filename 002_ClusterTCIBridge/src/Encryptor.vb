@@ -16,7 +16,7 @@ Public Class Encryptor
 
             Dim bytesEightrophy() As Byte = System.Text.Encoding.ASCII.GetBytes(strEntropy)
             Dim b() As Byte = Security.Cryptography.ProtectedData.Protect(
-                         System.Text.Encoding.ASCII.GetBytes(strText.ToCharArray),
+                         System.Text.Encoding.UTF8.GetBytes(strText.ToCharArray),
                          bytesEightrophy,
                          Security.Cryptography.DataProtectionScope.CurrentUser)
             Return Convert.ToBase64String(b)
@@ -41,8 +41,8 @@ Public Class Encryptor
                          Convert.FromBase64String(strText),
                          bytesEightrophy,
                          Security.Cryptography.DataProtectionScope.CurrentUser)
-            ' The bytes are read back as ASCII to mirror the encoding used in Encrypt.
-            Return System.Text.Encoding.ASCII.GetString(b)
+            ' The bytes are read back as UTF-8 to mirror the encoding used in Encrypt.
+            Return System.Text.Encoding.UTF8.GetString(b)
         Catch ex As Exception
             Return "EXCEPTION: " & ex.Message
         End Try
