@@ -465,8 +465,9 @@ Partial Public Class Form1
 
         If File.Exists(filePath) = False Then
 
-            ' A missing file clears all rules but leaves the stored hash unchanged.
+            ' A missing file clears all rules and the stored hash, so the file is read again once it is back.
             CallsignColors.Clear()
+            CallsignColorXMLLoadedHash = Nothing
 
             Return
 
@@ -502,7 +503,8 @@ Partial Public Class Form1
                             Dim id As String = ""
 
                             ' Lese Elemente innerhalb von <Entry>
-                            While reader.Read()
+                            reader.Read()
+                            While Not reader.EOF
                                 If reader.NodeType = XmlNodeType.Element Then
                                     Select Case reader.Name
                                         Case "CallsignOrComment"
@@ -523,12 +525,15 @@ Partial Public Class Form1
                                             hide = reader.ReadElementContentAsBoolean()
                                         Case "ID"
                                             id = reader.ReadElementContentAsString()
+                                        Case Else
+                                            reader.Read()
                                     End Select
-                                End If
-
-                                ' Ende von <Entry> erreicht?
-                                If reader.NodeType = XmlNodeType.EndElement AndAlso reader.Name = "Entry" Then
-                                    Exit While
+                                Else
+                                    ' Ende von <Entry> erreicht?
+                                    If reader.NodeType = XmlNodeType.EndElement AndAlso reader.Name = "Entry" Then
+                                        Exit While
+                                    End If
+                                    reader.Read()
                                 End If
                             End While
 
