@@ -195,7 +195,9 @@ Partial Public Class Form1
         If Not previousModegroup = "" AndAlso ClearOnModeGroupChange Then ' Check if clear on mode group change is enabled
             ' The table and the global store are both cleared, then the cache is refreshed so
             ' readers stop seeing removed spots.
-            spotTable.Clear()
+            SyncLock spotTable
+                spotTable.Clear()
+            End SyncLock
             GlobalSpotStore.ClearAllSpots()
             UpdateSpotCache()
             UpdateSpotTableCountLabel()
@@ -210,7 +212,9 @@ Partial Public Class Form1
         If Not previousBand = "" AndAlso ClearOnBandChange Then ' Check if clear on band change is enabled
             ' The table and the global store are both cleared, then the cache is refreshed so
             ' readers stop seeing removed spots.
-            spotTable.Clear()
+            SyncLock spotTable
+                spotTable.Clear()
+            End SyncLock
             GlobalSpotStore.ClearAllSpots()
             UpdateSpotCache()
             UpdateSpotTableCountLabel()
