@@ -33,11 +33,18 @@ Partial Public Class Form1
             Logger.WriteDebug($"Form1: initApp() telnetNeedsRestart = {telnetNeedsRestart}", LogLevel.DebugLevel)
             Logger.WriteDebug($"Form1: initApp() AppRestartRequested = {AppRestartRequested}", LogLevel.DebugLevel)
 
-            ' Only the ADIF and Log4OM flags are cleared here, so those two re-import after a
-            ' settings save. The other import types keep their started flag and only redisplay the
-            ' counts already in QsoData.
+            ' Every import flag is cleared here, so the chosen log re-imports after a settings save
+            ' and never shows the counts that another log left in QsoData.
             AdifImportStarted = False
             Log4OMImportStarted = False
+            LogHXImportStarted = False
+            N1MMImportStarted = False
+            SwisslogImportStarted = False
+            RUMLogNGImportStarted = False
+            DXLogImportStarted = False
+            TwiggerImportStarted = False
+            QLogImportStarted = False
+            DXLabImportStarted = False
             If AppRestartRequested Then
                 ' Stop everything Telnet / TCI / Hamlib. and initiate restart after settings form has closed
                 telnetNeedsRestart = True
