@@ -106,16 +106,16 @@ Partial Public Class Form1
 
                         'Parse [mmyy]
                         If EndDateStr.Contains("[") AndAlso EndDateStr.Contains("]") Then
-                            ' There must be at least four characters after '[', or Substring
-                            ' throws. Any exception ends the import of the remaining lines, but
-                            ' entries already added are kept.
-                            Dim monthPart As String = EndDateStr.Substring(EndDateStr.IndexOf("[") + 1, 4)
+                            ' Fewer than four characters after '[' give a shorter monthPart, which
+                            ' the length check below ignores. Any exception ends the import of the
+                            ' remaining lines, but entries already added are kept.
+                            Dim monthPart As String = EndDateStr.Substring(EndDateStr.IndexOf("[") + 1, Math.Min(4, EndDateStr.Length - EndDateStr.IndexOf("[") - 1))
                             Dim reportMonth, reportYear As Integer
                             If monthPart.Length = 4 Then
-                                If Integer.TryParse(monthPart.Substring(0, 2), reportMonth) AndAlso Integer.TryParse(monthPart.Substring(2, 2), reportYear) Then
+                                If Integer.TryParse(monthPart.Substring(0, 2), reportMonth) AndAlso Integer.TryParse(monthPart.Substring(2, 2), reportYear) AndAlso reportMonth >= 1 AndAlso reportMonth <= 12 Then
                                     reportYear += 2000
-                                    ' The month in [mmyy] must be 01 to 12, or the DateTime
-                                    ' constructor throws. The year is taken as 20yy, so [0324]
+                                    ' The month in [mmyy] must be 01 to 12, or no report date is
+                                    ' set. The year is taken as 20yy, so [0324]
                                     ' becomes 1 March 2024.
                                     LastReportDate = New DateTime(reportYear, reportMonth, 1)
                                 End If
@@ -124,10 +124,10 @@ Partial Public Class Form1
                     End If
 
                     'Parse frequency field(0) Double
-                    Weight = Double.Parse(field(0), CultureInfo.InvariantCulture)
+                    If Not Double.TryParse(field(0), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, Weight) Then Continue For
 
-                    ' field(1) must hold "start-end" with a '-', or the index into the split
-                    ' throws and ends the import.
+                    ' field(1) must hold "start-end" with a '-', or the line is skipped.
+                    If Not field(1).Contains("-") Then Continue For
                     Dim LocaltimeStart As TimeSpan = ParseTime(field(1).Split("-"c)(0))
                     Dim LocaltimeEnd As TimeSpan = ParseTime(field(1).Split("-"c)(1))
                     Dim swl As New SWLData With {
@@ -181,14 +181,14 @@ Partial Public Class Form1
         Await Task.Delay(TimeSpan.FromMinutes(1), Me._cancellationTokenSourceSWLTask.Token)
         Logger.WriteDebug("Form1 - PeriodicSWLSpotSendTaskAsync: starting now.", LogLevel.Info)
 
-        ' Tri-state flag. While it is Nothing, both comparisons below are false, so the first pass
-        ' logs neither entering nor leaving offline mode.
+        ' Tri-state flag. While it is Nothing, an offline first pass logs entering offline mode and
+        ' an online first pass logs nothing.
         Dim offlineMode As Boolean? = Nothing
 
         Do Until Me._cancellationTokenSourceSWLTask.Token.IsCancellationRequested
             Try
                 If Not form.commStateTCI Then
-                    If offlineMode = False Then
+                    If Not offlineMode.GetValueOrDefault(False) Then
                         Logger.WriteDebug($"Form1 - PeriodicSWLSpotSendTaskAsync: entering offline mode. No SWL spots will be sent. state={Me.GetUiStateSummary()}", LogLevel.Info)
                         offlineMode = True
                     End If
@@ -206,7 +206,7 @@ Partial Public Class Form1
 
                     Logger.WriteDebug($"Form1 - PeriodicSWLSpotSendTaskAsync: TCI offline - nothing to do now", LogLevel.DebugLevel)
                 Else
-                    If offlineMode = True Then
+                    If offlineMode.GetValueOrDefault(False) Then
                         Logger.WriteDebug($"Form1 - PeriodicSWLSpotSendTaskAsync: leaving offline mode. TCI is available again.", LogLevel.Info)
                         offlineMode = False
                     End If
