@@ -89,8 +89,12 @@ Partial Public Class Form1
         Dim tcs As New TaskCompletionSource(Of Object)()
 
         BeginInvoke(CType(Sub()
-                              action()
-                              tcs.SetResult(Nothing)
+                              Try
+                                  action()
+                                  tcs.SetResult(Nothing)
+                              Catch ex As Exception
+                                  tcs.SetException(ex)
+                              End Try
                           End Sub, Action))
 
         Return tcs.Task
