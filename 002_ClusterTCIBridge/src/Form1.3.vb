@@ -312,12 +312,14 @@ Partial Public Class Form1
             DataGridViewSpots.Top = originalDataGridViewSpotsTop
             DataGridViewSpots.Height = originalDataGridViewSpotsHeight
         End If
+        Dim spotFnt As Font = If(chkWorked IsNot Nothing, chkWorked.Font, Nothing)
         For Each chk In {chkWorked, chkNewOne, chkNewBand, chkNewBandMode}
             If chk IsNot Nothing Then
                 GroupBoxSpots.Controls.Remove(chk)
                 chk.Dispose()
             End If
         Next
+        spotFnt?.Dispose()
         chkWorked = Nothing
         chkNewOne = Nothing
         chkNewBand = Nothing
