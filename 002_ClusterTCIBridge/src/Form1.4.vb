@@ -47,7 +47,7 @@ Partial Public Class Form1
 
         If gbRawHidden Then 'Raw Spot Controls
             ' A 10-pixel gap between the spots group and pbDonate.
-            Dim buffer = DefaultTickerSpotLimit
+            Dim buffer As Integer = 10
             'increase the height of the spots group
             GroupBoxSpots.Height = pbDonate.Top - GroupBoxSpots.Top - buffer
 
