@@ -367,9 +367,8 @@ Partial Public Class Form1
         If Not String.IsNullOrEmpty(usrLocator) Then
             homelocator = usrLocator
             ' The locator only supplies coordinates when the stored webserver Lat and Lon are both
-            ' exactly 0. A missing or unparsable Lat/Lon has already become 999, so in that case
-            ' the locator is not converted and 999 is kept.
-            If homelocatorLat = 0 And homelocatorLon = 0 Then
+            ' exactly 0, or both unset (999 after a missing or unparsable value).
+            If (homelocatorLat = 0 And homelocatorLon = 0) Or (homelocatorLat = 999 And homelocatorLon = 999) Then
                 Dim res As (Double, Double) = helper.LocatorToLatLonCenter(usrLocator)
                 homelocatorLat = res.Item1
                 homelocatorLon = res.Item2
@@ -495,7 +494,6 @@ Partial Public Class Form1
 
             Dim loghxTableStr As String = INI_ReadValueFromFile("QSOImport", "LogHXTable", "", inifile)
             If (Not String.IsNullOrWhiteSpace(loghxTableStr)) Then
-                QSOImportType = "loghx"
                 LogHXTable = loghxTableStr
             Else
                 Logger.WriteDebug("readIni() LogHX table not configured for file: " + loghxPathStr, LogLevel.Warn)
