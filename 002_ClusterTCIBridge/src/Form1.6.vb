@@ -651,12 +651,12 @@ Partial Public Class Form1
 
                         ' 3. Text zeichnen (Callsign):
                         Dim text As String = If(e.Value, "").ToString()
-                        Using fgBrush As New SolidBrush(forecolor)
-                            ' Du kannst hier am besten denselben Font verwenden, der im CellStyle steht:
-                            e.Graphics.DrawString(text, e.CellStyle.Font, fgBrush, e.CellBounds, New StringFormat() With {
+                        Using fgBrush As New SolidBrush(forecolor), dxSf As New StringFormat() With {
                             .Alignment = StringAlignment.Near,
                             .LineAlignment = StringAlignment.Center
-                        })
+                        }
+                            ' Du kannst hier am besten denselben Font verwenden, der im CellStyle steht:
+                            e.Graphics.DrawString(text, e.CellStyle.Font, fgBrush, e.CellBounds, dxSf)
                         End Using
                     End If
                 End If
