@@ -503,6 +503,7 @@ Partial Public Class Form1
 
             ' Text auf dem Dreieck zeichnen
             graphics.DrawString(text, font, brushText, textX, textY)
+            font.Dispose()
         End Using
     End Sub
 
@@ -530,11 +531,12 @@ Partial Public Class Form1
         ' Textposition berechnen
         Using brushText As New SolidBrush(textColor)
             Dim textSize As SizeF = graphics.MeasureString(text, font)
-            Dim textX As Single = (PanelLEDTCI.Width - textSize.Width) / 2 + 4
-            Dim textY As Single = (PanelLEDTCI.Height - textSize.Height) / 2 - 1
+            Dim textX As Single = (PanelLEDTelnet.Width - textSize.Width) / 2 + 4
+            Dim textY As Single = (PanelLEDTelnet.Height - textSize.Height) / 2 - 1
 
             ' Text auf dem Dreieck zeichnen
             graphics.DrawString(text, font, brushText, textX, textY)
+            font.Dispose()
         End Using
     End Sub
 
