@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.Runtime.InteropServices
 
 Public Class FormNotify
@@ -240,9 +241,10 @@ Public Class FormNotify
             g.FillRectangle(br, e.Bounds)
         End Using
 
-        Dim sf As New StringFormat With {.LineAlignment = StringAlignment.Center}
-        Using tb As New SolidBrush(foreColor)
-            g.DrawString(text, e.Font, tb, e.Bounds, sf)
+        Using sf As New StringFormat With {.LineAlignment = StringAlignment.Center}
+            Using tb As New SolidBrush(foreColor)
+                g.DrawString(text, e.Font, tb, e.Bounds, sf)
+            End Using
         End Using
     End Sub
 
@@ -261,12 +263,13 @@ Public Class FormNotify
         ' The VFO value is 1000 times the spot frequency, e.g. 14074 becomes 14074000, while
         ' GetModeDetail gets the unscaled value.
         newFreq = freqValue * 1000
+        Dim freqText As String = CLng(newFreq).ToString(CultureInfo.InvariantCulture)
 
-        Dim cmd As String = "VFO:0,0," & newFreq & ";"
+        Dim cmd As String = "VFO:0,0," & freqText & ";"
         Await Form1.TCI.sendTciAsync(cmd, False)
 
         ' Commas are stripped from the call sign because the comma separates TCI arguments.
-        cmd = "spot_simulate_click:" & dx.Replace(",", "") & "," & newFreq & ";"
+        cmd = "spot_simulate_click:" & dx.Replace(",", "") & "," & freqText & ";"
         Await Form1.TCI.sendTciAsync(cmd, False)
 
         ' Mode setzen, außer bei TCINoMode oder gedrückter Shift-Taste
