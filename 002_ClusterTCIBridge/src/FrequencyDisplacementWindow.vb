@@ -796,9 +796,10 @@ Public Class DXLabImporter
                                                  $"in {SW.Elapsed.TotalSeconds:N1} seconds", LogLevel.Info)
                            Catch ex As Exception
                                Logger.WriteDebug("DXLabImporter internal error: " & ex.ToString(), LogLevel.Error)
-                               ' After a failure the three table caches are removed, so the next
-                               ' load does not reuse partly written tables.
+                               ' After a failure the hash file and the three table caches are removed,
+                               ' so the next load does not reuse partly written tables.
                                Try
+                                   System.IO.File.Delete(knownQsoHashFile)
                                    System.IO.File.Delete(workedCallsignsCache)
                                    System.IO.File.Delete(workedCountriesCache)
                                    System.IO.File.Delete(workedCountriesModegroupCache)
