@@ -54,7 +54,7 @@ Partial Public Class GlobeMapForm
                                          .ThenBy(Function(point) point.Longitude)
             Dim points As List(Of AuroraPoint) = filteredCandidatePoints.ToList()
             ' Used only for the log line below.
-            Dim pointMax As Integer = If(rawPoints.Count > 0, rawPoints.Max(Function(point) point.Probability), 0)
+            Dim pointMax As Integer = If(points.Count > 0, points.Max(Function(point) point.Probability), 0)
 
             Logger.WriteDebug("Aurora RAW: " & rawPoints.Count.ToString(CultureInfo.InvariantCulture), LogLevel.DebugLevel)
             Logger.WriteDebug("Aurora FILTERED: " & points.Count.ToString(CultureInfo.InvariantCulture), LogLevel.DebugLevel)
