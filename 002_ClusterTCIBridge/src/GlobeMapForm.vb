@@ -601,6 +601,7 @@ Partial Public Class GlobeMapForm
             ' The image is 24bpp with no alpha, matching the JPEG cache. The black clear below
             ' fills any cell whose tile is missing.
             Dim texture As New Bitmap(textureWidth, textureHeight, Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Try
             texture.SetResolution(firstTile.HorizontalResolution, firstTile.VerticalResolution)
             Using textureGraphics As Graphics = Graphics.FromImage(texture)
                 textureGraphics.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
@@ -637,13 +638,21 @@ Partial Public Class GlobeMapForm
                     Next
                 Next
             End Using
-            ' The stitched texture is written as a JPEG before it is returned. The caller owns the
-            ' returned bitmap and must dispose it.
-            texture.Save(cachedTexturePath, Drawing.Imaging.ImageFormat.Jpeg)
+            ' The stitched texture is written as a JPEG when the folder allows it, then returned
+            ' either way. The caller owns the returned bitmap and must dispose it.
+            Try
+                texture.Save(cachedTexturePath, Drawing.Imaging.ImageFormat.Jpeg)
+            Catch ex As Exception
+                Logger.WriteDebug("GlobeMap: stitched local tile cache not saved: " & ex.Message, LogLevel.Warn)
+            End Try
             Logger.WriteDebug("GlobeMap: built local tile texture " &
                        textureWidth.ToString(CultureInfo.InvariantCulture) & "x" &
                        textureHeight.ToString(CultureInfo.InvariantCulture) &
                        " from " & GlobeLocalTileProviderPath, LogLevel.DebugLevel)
+            Catch
+                texture.Dispose()
+                Throw
+            End Try
             Return texture
         End Using
     End Function
