@@ -18,6 +18,7 @@ Public Class HamlibManager
     Private pollFailCount As Integer = 0
     Private RigConnected As Boolean = True
     Private pollOkCount As Integer = 0
+    Private pollBusy As Integer = 0
 
 
     Public ReadOnly Property IsConnected As Boolean
@@ -62,7 +63,7 @@ Public Class HamlibManager
 
             ' The reply is matched as a case-insensitive substring. Anything without
             ' CONNECT=TRUE counts as failure.
-            If resp.ToUpperInvariant().Contains("CONNECT=TRUE") Then
+            If resp.ToUpperInvariant().Contains("CONNECT=TRUE") AndAlso Interlocked.CompareExchange(shutdownRequested, 0, 0) = 0 Then
 
                 Logger.WriteDebug("HamlibManager - Connect(): connected successfully", LogLevel.Info)
                 ' Counters and RigConnected are reset before StateChanged and polling start,
@@ -74,7 +75,8 @@ Public Class HamlibManager
                 RaiseEvent StateChanged(True)
                 StartPolling()
 
-                Return True
+                If Interlocked.CompareExchange(shutdownRequested, 0, 0) = 0 Then Return True
+                StopPolling()
 
             ElseIf resp.ToUpperInvariant().Contains("TIMEOUT") Then
                 Logger.WriteDebug("HamlibManager - Connect(): timeout during connect", LogLevel.Warn)
@@ -147,8 +149,7 @@ Public Class HamlibManager
     Public Function GetMode(Optional vfo As Integer = 0) As String
         Try
             Dim resp = _proc.SendCommand($"mode {vfo}", 3000)
-            ' An empty string means no reading. The mode group is still derived from it in the
-            ' poll loop.
+            ' An empty string means no reading. The poll loop then keeps the last mode group.
             If String.IsNullOrWhiteSpace(resp) Then Return ""
             If resp.StartsWith($"MODE{vfo}=") Then
                 Return resp.Substring($"MODE{vfo}=".Length).Trim()
@@ -234,6 +235,7 @@ Public Class HamlibManager
         Dim gen = pollGeneration
 
         pollTimer = New Threading.Timer(Sub()
+                                            If Interlocked.CompareExchange(pollBusy, 1, 0) <> 0 Then Exit Sub
                                             Try
                                                 ' Every poll checks the generation captured at
                                                 ' start, so callbacks from a disposed timer, or ones
@@ -249,7 +251,11 @@ Public Class HamlibManager
                                                     f2 = GetFrequency(1)
                                                 End If
 
-                                                RadioState.CurrentModeGroup = FrequencyManager.GetModeGroup(mode)
+                                                If gen <> pollGeneration Then Exit Sub
+
+                                                If Not String.IsNullOrWhiteSpace(mode) Then
+                                                    RadioState.CurrentModeGroup = FrequencyManager.GetModeGroup(mode)
+                                                End If
 
                                                 If f1 > 0 Then
 
@@ -317,6 +323,8 @@ Public Class HamlibManager
                                                     TryReconnect()
                                                     pollFailCount = 0
                                                 End If
+                                            Finally
+                                                Interlocked.Exchange(pollBusy, 0)
                                             End Try
                                         End Sub,
                           Nothing, 200, 500)
