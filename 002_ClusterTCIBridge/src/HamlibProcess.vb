@@ -34,6 +34,9 @@ Public Class HamlibProcess
     ' another's response.
     Private ReadOnly procLock As New Object()
 
+    ' A connect reply read that outlived its timeout and may still consume host output.
+    Private pendingRead As Task
+
     Public ReadOnly Property ProcessId As Integer
         Get
             ' Returns -1 both before the first start and after the process has exited.
@@ -90,6 +93,7 @@ Public Class HamlibProcess
 
             Logger.WriteDebug($"HamlibProcess - Start() Starting HamlibHost: {exePath}", LogLevel.DebugLevel)
 
+            ReleaseHost()
             proc = New Process()
             proc.StartInfo.FileName = exePath
             proc.StartInfo.UseShellExecute = False
@@ -144,6 +148,14 @@ Public Class HamlibProcess
                 ' Caps how long any single line read or write may block. The overall timeoutMs
                 ' still bounds the whole reply.
                 Dim ioSliceTimeout = GetIoSliceTimeout(cmd, timeoutMs)
+
+                If pendingRead IsNot Nothing Then
+                    If Task.WaitAny({pendingRead}, Math.Max(100, timeoutMs)) < 0 Then
+                        AbortHungHost("pending read timeout")
+                        Return "TIMEOUT" ' timeout
+                    End If
+                    pendingRead = Nothing
+                End If
 
                 If Not TryWriteLine(cmd, Math.Min(timeoutMs, ioSliceTimeout), cmd) Then
                     Return "TIMEOUT" ' timeout
@@ -240,6 +252,7 @@ Public Class HamlibProcess
             If readTask.Wait(Math.Max(100, timeoutMs)) Then
                 Return readTask.Result
             End If
+            pendingRead = readTask
         Catch ex As Exception
             Logger.WriteDebug($"HamlibProcess - ReadResponseBlock({commandName}) error: {ex.Message}", LogLevel.Warn)
         End Try
@@ -392,29 +405,32 @@ Public Class HamlibProcess
             ' shutdown.
             monitor?.Dispose()
             monitor = Nothing
-            If IsRunning() Then
-                Logger.WriteDebug($"HamlibProcess - StopHost() Stopping HamlibHost (PID={proc.Id})...", LogLevel.DebugLevel)
-                If writer IsNot Nothing Then
-                    ' If this write times out, TryWriteLine kills the host itself, and
-                    ' WaitForExit then returns at once.
-                    TryWriteLine("exit", 500, "exit")
-                End If
+            SyncLock procLock
+                If IsRunning() Then
+                    Logger.WriteDebug($"HamlibProcess - StopHost() Stopping HamlibHost (PID={proc.Id})...", LogLevel.DebugLevel)
+                    If writer IsNot Nothing Then
+                        ' If this write times out, TryWriteLine kills the host itself, and
+                        ' WaitForExit then returns at once.
+                        TryWriteLine("exit", 500, "exit")
+                    End If
 
-                ' The host gets 1 s to exit on its own after "exit" before it is killed.
-                If Not proc.WaitForExit(1000) Then
-                    Logger.WriteDebug($"HamlibProcess - StopHost() HamlibHost (PID={proc.Id}) did not exit, killing process", LogLevel.Warn)
-                    proc.Kill()
+                    ' The host gets 1 s to exit on its own after "exit" before it is killed.
+                    If Not proc.WaitForExit(1000) Then
+                        Logger.WriteDebug($"HamlibProcess - StopHost() HamlibHost (PID={proc.Id}) did not exit, killing process", LogLevel.Warn)
+                        proc.Kill()
+                    End If
+                    Logger.WriteDebug($"HamlibProcess - StopHost() HamlibHost stopped (PID={proc.Id}).", LogLevel.Info)
+                Else
+                    Logger.WriteDebug("HamlibProcess - StopHost() HamlibHost not running.", LogLevel.DebugLevel)
                 End If
-                Logger.WriteDebug($"HamlibProcess - StopHost() HamlibHost stopped (PID={proc.Id}).", LogLevel.Info)
-            Else
-                Logger.WriteDebug("HamlibProcess - StopHost() HamlibHost not running.", LogLevel.DebugLevel)
-            End If
-            IsConnected = False
-            reader = Nothing
-            writer = Nothing
-            ' Clearing proc is what makes IsRunning false and stops the monitor from
-            ' restarting.
-            proc = Nothing
+                IsConnected = False
+                ReleaseHost()
+                reader = Nothing
+                writer = Nothing
+                ' Clearing proc is what makes IsRunning false and stops the monitor from
+                ' restarting.
+                proc = Nothing
+            End SyncLock
             RaiseEvent HostStateChanged(False, -1)
         Catch ex As Exception
             Logger.WriteDebug($"HamlibProcess - StopHost() error: {ex.Message}", LogLevel.Warn)
@@ -424,6 +440,16 @@ Public Class HamlibProcess
     Public Function IsRunning() As Boolean
         Return proc IsNot Nothing AndAlso Not proc.HasExited
     End Function
+
+    Private Sub ReleaseHost()
+        For Each item As IDisposable In New IDisposable() {reader, writer, proc}
+            Try
+                item?.Dispose()
+            Catch ex As Exception
+                Logger.WriteDebug($"HamlibProcess - ReleaseHost() error: {ex.Message}", LogLevel.Warn)
+            End Try
+        Next
+    End Sub
 
     Private Function GetHamlibHostPath() As String
         ' Resolved relative to the program's own folder, not the working directory (nor a hosting runner's folder, which Mono's Application.StartupPath gives).
