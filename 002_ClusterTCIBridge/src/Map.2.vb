@@ -432,7 +432,13 @@ Partial Public Class Map
             greatCircleLineColor = selectedStyle.DefaultCircleColor
         End If
         ' Apply the image adjustments
-        mapImage = AdjustImage(selectedStyle.DefaultImage, brightness, contrast)
+        SyncLock mapImageLock
+            Dim previousMapImage = mapImage
+            mapImage = AdjustImage(selectedStyle.DefaultImage, brightness, contrast)
+            If previousMapImage IsNot Nothing AndAlso previousMapImage IsNot mapImage Then
+                previousMapImage.Dispose()
+            End If
+        End SyncLock
         ' Save to INI if needed
         If _store Then
             INI_WriteValueToFile("Map", "Style", mapstyle, Form1.Current.inifile)
