@@ -84,16 +84,18 @@ Partial Public Class Map
 
             ' ITU zone overlay
             If ShowITU Then
-                Dim itu As Image = My.Resources.ituzones
-                e.Graphics.DrawImage(itu,
-                                     New Rectangle(imageLocation, New Size(targetWidth, targetHeight)))
+                Using itu As Image = My.Resources.ituzones
+                    e.Graphics.DrawImage(itu,
+                                         New Rectangle(imageLocation, New Size(targetWidth, targetHeight)))
+                End Using
             End If
 
             ' CQ overlay
             If ShowCQ Then
-                Dim cq As Image = My.Resources.cqzones
-                e.Graphics.DrawImage(cq,
-                                     New Rectangle(imageLocation, New Size(targetWidth, targetHeight)))
+                Using cq As Image = My.Resources.cqzones
+                    e.Graphics.DrawImage(cq,
+                                         New Rectangle(imageLocation, New Size(targetWidth, targetHeight)))
+                End Using
             End If
 
             If ShowTimezones AndAlso timezonesOverlayImage IsNot Nothing Then
