@@ -150,9 +150,11 @@ Partial Public Class Map
             shadowBrush.Dispose()
 
             ' Draw main text
+            textBrush.Dispose()
             textBrush = New SolidBrush(Color.Silver)
             g.DrawString(trackingText, font, textBrush, textPosition)
             textBrush.Dispose()
+            font.Dispose()
         End If
 
     End Sub
@@ -552,6 +554,10 @@ Partial Public Class Map
         g.DrawString($"Local Time: {localTime}", font, localTimeBrush, startX, startY)
         g.DrawString($"UTC Time:   {utcTime}", font, shadowBrush, startX + 1, startY + 21) ' Shadow effect
         g.DrawString($"UTC Time:   {utcTime}", font, utcTimeBrush, startX, startY + 20)
+        font.Dispose()
+        shadowBrush.Dispose()
+        localTimeBrush.Dispose()
+        utcTimeBrush.Dispose()
     End Sub
 
 
@@ -630,6 +636,7 @@ Partial Public Class Map
                     ' An alpha of 80 out of 255 lets the map show through the footprint.
                     g.FillPath(visibilityBrush, path)
                 End Using
+                path.Dispose()
             End If
         End If
 
