@@ -343,9 +343,9 @@ Partial Public Class Map
 
     Private Sub numAlphaPhone_ValueChanged(sender As Object, e As EventArgs) Handles numAlphaPhone.ValueChanged
         EnsureUpdateTimer()
-        ' The other pending values are first reset to the applied settings, so the next tick
-        ' writes this control's value on top of them.
-        SyncPendingPropagationUiValuesFromSettings()
+        ' When no update is pending, the other pending values are first reset to the applied
+        ' settings, so the next tick writes this control's value on top of them.
+        If Not updatePropTimer.Enabled Then SyncPendingPropagationUiValuesFromSettings()
         pendingPhoneAlpha = numAlphaPhone.Value
         updatePropTimer.Stop()
         updatePropTimer.Start()
@@ -353,7 +353,7 @@ Partial Public Class Map
 
     Private Sub numAlphaCW_ValueChanged(sender As Object, e As EventArgs) Handles numAlphaCW.ValueChanged
         EnsureUpdateTimer()
-        SyncPendingPropagationUiValuesFromSettings()
+        If Not updatePropTimer.Enabled Then SyncPendingPropagationUiValuesFromSettings()
         pendingCWAlpha = numAlphaCW.Value
         updatePropTimer.Stop()
         updatePropTimer.Start()
@@ -361,7 +361,7 @@ Partial Public Class Map
 
     Private Sub numAlphaDigi_ValueChanged(sender As Object, e As EventArgs) Handles numAlphaDigi.ValueChanged
         EnsureUpdateTimer()
-        SyncPendingPropagationUiValuesFromSettings()
+        If Not updatePropTimer.Enabled Then SyncPendingPropagationUiValuesFromSettings()
         pendingDigiAlpha = numAlphaDigi.Value
         updatePropTimer.Stop()
         updatePropTimer.Start()
@@ -369,7 +369,7 @@ Partial Public Class Map
 
     Private Sub numPropWidth_ValueChanged(sender As Object, e As EventArgs) Handles numPropWidth.ValueChanged
         EnsureUpdateTimer()
-        SyncPendingPropagationUiValuesFromSettings()
+        If Not updatePropTimer.Enabled Then SyncPendingPropagationUiValuesFromSettings()
         pendingPropWidth = numPropWidth.Value
         updatePropTimer.Stop()
         updatePropTimer.Start()
@@ -427,6 +427,7 @@ Partial Public Class Map
         Me.Invalidate()
 
         If cbFollowRadio.Checked Then
+            RemoveHandler RadioState.BandModeChanged, AddressOf OnBandModeChanged
             AddHandler RadioState.BandModeChanged, AddressOf OnBandModeChanged
             OnBandModeChanged(RadioState.CurrentBand, RadioState.CurrentModeGroup)
         Else
