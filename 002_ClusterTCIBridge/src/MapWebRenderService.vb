@@ -181,9 +181,10 @@ Public Class MapWebRenderService
             Return Nothing
         End If
 
+        Dim bmp As Bitmap = Nothing
         Try
 
-            Dim bmp As New Bitmap(map.originalImageSize.Width, map.originalImageSize.Height)
+            bmp = New Bitmap(map.originalImageSize.Width, map.originalImageSize.Height)
             Using g As Graphics = Graphics.FromImage(bmp)
                 ' Starts from transparent so that areas the base map leaves empty stay
                 ' see-through.
@@ -321,6 +322,7 @@ Public Class MapWebRenderService
             Return bmp
         Catch ex As Exception
             Logger.WriteDebug("MapWebRenderService - RenderCore FAILED at stage=" & currentStage & " (map=" & renderMap & ", spots=" & showSpots.ToString & ", prop=" & showPropagation.ToString & ", aurora=" & showAurora.ToString & ", greyline=" & showGreyline.ToString & ", beam=" & showBeam.ToString & ", iss=" & showISS.ToString & ") ex=" & ex.ToString, LogLevel.Error)
+            If bmp IsNot Nothing Then bmp.Dispose()
             ' Rethrown after logging; InvokeOnRenderThread wraps it for the calling thread.
             Throw
         End Try
