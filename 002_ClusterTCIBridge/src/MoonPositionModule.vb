@@ -30,7 +30,7 @@ Public Module MoonPositionModule
 
     Private Function RightAscension(l As Double, b As Double) As Double
 
-        Return ATan2(Cos(b) * Sin(l) * Cos(e) - Sin(b) * Sin(e), Cos(l))
+        Return ATan2(Cos(b) * Sin(l) * Cos(e) - Sin(b) * Sin(e), Cos(b) * Cos(l))
 
     End Function
 
