@@ -13,6 +13,8 @@ Public Module N1MMBridge
     ''' </summary>
     Private Const PersistVerifyAttempts As Integer = 4
     Private Const PersistVerifyDelayMs As Integer = 300
+    ' Callsign of the most recently scheduled persistence check.
+    Private latestPersistCallsign As String
 
     Private Delegate Function EnumWindowsProc(hWnd As IntPtr, lParam As IntPtr) As Boolean
     Private Delegate Function EnumChildProc(hWnd As IntPtr, lParam As IntPtr) As Boolean
@@ -455,6 +457,7 @@ Public Module N1MMBridge
         ' The edit-class setting is read once here. A setting change made while checks are running
         ' does not affect them. The work runs off the caller's thread so the sleeps do not block
         ' it.
+        latestPersistCallsign = callsign
         Task.Run(Sub() VerifyCallsignPersists(n1mmWindow, callsign, preferredEditClass, PersistVerifyAttempts))
     End Sub
 
@@ -476,6 +479,12 @@ Public Module N1MMBridge
             ' Surrounding spaces are trimmed, so padding alone does not trigger a restore.
             Dim currentText As String = GetWindowTextValue(editHandle).Trim()
             If String.Equals(currentText, callsign, StringComparison.OrdinalIgnoreCase) Then
+                Return
+            End If
+
+            ' Only a cleared box is restored, and only for the most recent call; a different call
+            ' in the box or a newer click ends this check.
+            If currentText.Length > 0 OrElse Not String.Equals(latestPersistCallsign, callsign, StringComparison.Ordinal) Then
                 Return
             End If
 
