@@ -166,7 +166,7 @@ Public Class N1MMImporter
                                                ' goes to FrequencyToBand untrimmed.
                                                Dim call1 = reader("Call").ToString().Trim().ToUpperInvariant()
                                                Dim mode = reader("Mode").ToString().Trim().ToUpperInvariant()
-                                               Dim band = reader("Band").ToString()
+                                               Dim band = Convert.ToString(reader("Band"), Globalization.CultureInfo.InvariantCulture)
                                                Dim fmtBand = FrequencyToBand(band)
                                                Dim modegroup = FrequencyManager.GetModeGroup(mode)
                                                If Not Globals.QsoData.WorkedCallsigns.ContainsKey(call1) Then
