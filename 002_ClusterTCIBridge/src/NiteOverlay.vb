@@ -44,12 +44,12 @@ Public Class NiteOverlay
     Private Function CalculateSunPosition(dateTime As Date) As PointF
 
         Dim mins As Double = dateTime.DayOfYear + (dateTime.Hour - 12) / 24
-        Dim decl As Single = CSng(23.44 * Math.Cos(2 * Math.PI * (mins + 10) / 365.25))
+        Dim decl As Single = CSng(-23.44 * Math.Cos(2 * Math.PI * (mins + 10) / 365.25))
         ' Converts time to degrees at 15 per hour and 1 per 4 minutes, so 18:30 gives 277.5 and
-        ' [long] = 97.5. Hour is never negative, so the lat - 180 branch always runs, giving -180
-        ' up to 179.75.
+        ' [long] = -97.5. Hour is never negative, so the 180 - lat branch always runs, giving 180
+        ' down to -179.75.
         Dim lat As Double = dateTime.Hour * 15 + dateTime.Minute / 4
-        Dim [long] As Single = CSng(If(lat < 0, lat + 180, lat - 180))
+        Dim [long] As Single = CSng(If(lat < 0, lat + 180, 180 - lat))
 
         Return New PointF([long], decl)
 
@@ -58,7 +58,7 @@ Public Class NiteOverlay
     ' Returns the center point of the shadow.
     Private Function GetShadowPosition() As PointF
 
-        Return New PointF(((sunPosition.X + 180) Mod 360 - 180), -sunPosition.Y)
+        Return New PointF(((sunPosition.X + 360) Mod 360 - 180), -sunPosition.Y)
 
     End Function
 
@@ -80,6 +80,7 @@ Public Class NiteOverlay
         ' FillEllipse takes the top-left corner, so the center is shifted by the radius on both
         ' axes.
         g.FillEllipse(fillBrush, CInt(shadowX - shadowSize), CInt(shadowY - shadowSize), CInt(shadowSize * 2), CInt(shadowSize * 2))
+        fillBrush.Dispose()
 
     End Sub
 
