@@ -188,11 +188,11 @@ Public Class RUMLogNGImporter
                                ' earlier exception leaves the previous run's files in place. The
                                ' CTY version is saved after all four writes, so it is recorded
                                ' only when they succeed.
-                               File.WriteAllLines(knownQsoHashFile, knownQsoHashes)
                                File.WriteAllText(workedCallsignsCache, JsonConvert.SerializeObject(QsoData.WorkedCallsigns))
                                File.WriteAllText(workedCountriesCache, JsonConvert.SerializeObject(QsoData.WorkedCountries))
 
                                File.WriteAllText(workedCountriesModegroupCache, JsonConvert.SerializeObject(QsoData.WorkedCountriesModegroup))
+                               File.WriteAllLines(knownQsoHashFile, knownQsoHashes)
                                ' Schreibe die aktuelle CTY-Version in die Datei
                                ' Nach erfolgreichem Import:
                                helper.SaveImporterCtyCacheVersion("RUMLogNGImporter", ctyManager, ctyCacheMetaFile)
