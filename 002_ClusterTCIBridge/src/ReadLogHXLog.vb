@@ -46,8 +46,9 @@ Public Class ReadLogHXLog
                                            Try
                                                ' An exact call entry takes precedence over the
                                                ' prefix scan.
+                                               Dim country_db As String = Nothing
                                                If countryDict.ContainsKey(call_db) Then
-                                                   Dim country_db = countryDict(call_db).Country.ToUpperInvariant()
+                                                   country_db = countryDict(call_db).Country.ToUpperInvariant()
                                                Else
                                                    ' Longest matching prefix wins, e.g. with keys "K"
                                                    ' and "KH6", call "KH6ABC" matches "KH6". Every key
@@ -55,10 +56,16 @@ Public Class ReadLogHXLog
                                                    Dim matchLength As Integer = 0
                                                    For Each prefix In countryDict.Keys
                                                        If call_db.StartsWith(prefix) AndAlso prefix.Length > matchLength Then
-                                                           Dim country_db = countryDict(prefix).Country.ToUpperInvariant()
+                                                           country_db = countryDict(prefix).Country.ToUpperInvariant()
                                                            matchLength = prefix.Length
                                                        End If
                                                    Next
+                                               End If
+                                               If Not WorkedCallsigns.ContainsKey(call_db) Then WorkedCallsigns(call_db) = New HashSet(Of (band As String, mode As String))
+                                               WorkedCallsigns(call_db).Add((bandWithSpace, mode_db))
+                                               If country_db IsNot Nothing Then
+                                                   If Not WorkedCountries.ContainsKey(country_db) Then WorkedCountries(country_db) = New HashSet(Of (band As String, mode As String))
+                                                   WorkedCountries(country_db).Add((bandWithSpace, mode_db))
                                                End If
                                            Catch ex As Exception
                                                ' A failure on one contact is logged and reading
