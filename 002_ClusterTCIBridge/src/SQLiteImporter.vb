@@ -75,12 +75,13 @@ Public Class SQLiteImporter
                 End If
 
                 ' Load worked callsigns/countries caches
+                Try
                 If File.Exists(workedCallsignsCache) Then
                     Using fs As New FileStream(workedCallsignsCache, FileMode.Open)
                         Dim formatter As New BinaryFormatter()
                         formatter.Binder = New CacheTypeBinder()
-                        ' A cache holding an unexpected type or shape throws. The outer Catch
-                        ' handles it, and LoadFinished stays False.
+                        ' A cache holding an unexpected type or shape throws. The Catch below
+                        ' discards the caches, and the load rebuilds them from the database.
                         Globals.QsoData.WorkedCallsigns = DirectCast(formatter.Deserialize(fs), Dictionary(Of String, HashSet(Of (band As String, Mode As String))))
                     End Using
                     Logger.WriteDebug("SQLiteImporter: Loaded WorkedCallsigns cache", 1)
@@ -103,6 +104,14 @@ Public Class SQLiteImporter
                     End Using
                     Logger.WriteDebug("SQLiteImporter: Loaded WorkedCountriesModegroup cache", 1)
                 End If
+                Catch ex As Exception
+                    Logger.WriteDebug("SQLiteImporter: Cache unreadable, rebuilding: " & ex.Message, 2)
+                    Globals.QsoData.ClearAll()
+                    knownQsoHashes.Clear()
+                    For Each f As String In {knownQsoHashFile, workedCallsignsCache, workedCountriesCache, workedCountriesModegroupCache}
+                        If File.Exists(f) Then File.Delete(f)
+                    Next
+                End Try
 
                 ' ============================================================
                 ' Open SQLite in Read-Only mode to avoid locks with WSJT-X
