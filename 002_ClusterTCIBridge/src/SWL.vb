@@ -506,9 +506,10 @@ Public Class SWL
                 label = $"{f.ToString} kHz"
             End If
 
-            Dim scaleBrush = New SolidBrush(scaleColor)
-            Using f2 As Font = New Font(Font.FontFamily, 8, FontStyle.Bold)
-                g.DrawString(label, f2, scaleBrush, x - 25, 3)
+            Using scaleBrush As New SolidBrush(scaleColor)
+                Using f2 As Font = New Font(Font.FontFamily, 8, FontStyle.Bold)
+                    g.DrawString(label, f2, scaleBrush, x - 25, 3)
+                End Using
             End Using
         Next
 
@@ -634,10 +635,10 @@ Public Class SWL
     ''' </summary>
     Private Function FrequencyFromScaleX(ByVal mouseX As Integer) As Double
 
-        ' Example with 30 px margins at width 799 and band 7000–7200: usable width is 739. x = 399
-        ' gives 7000 + 369/739 × 200 ≈ 7099.86 kHz.
-        Dim dualModeLeftPadding As Integer = 30
-        Dim dualModeRightPadding As Integer = 30
+        ' Example with 35 px margins at width 799 and band 7000–7200: usable width is 729. x = 399
+        ' gives 7000 + 364/729 × 200 ≈ 7099.86 kHz.
+        Dim dualModeLeftPadding As Integer = 35
+        Dim dualModeRightPadding As Integer = 35
         Dim dualModeUsableWidth As Integer = Math.Max(1, PanelScale.ClientSize.Width - dualModeLeftPadding - dualModeRightPadding)
         Dim clampedMouseX As Integer = Math.Max(dualModeLeftPadding, Math.Min(PanelScale.ClientSize.Width - dualModeRightPadding, mouseX))
 
@@ -662,8 +663,8 @@ Public Class SWL
 
         markerX = 0
 
-        Dim dualModeLeftPadding As Integer = 30
-        Dim dualModeRightPadding As Integer = 30
+        Dim dualModeLeftPadding As Integer = 35
+        Dim dualModeRightPadding As Integer = 35
         Dim dualModeUsableWidth As Integer = Math.Max(1, PanelScale.ClientSize.Width - dualModeLeftPadding - dualModeRightPadding)
 
         If currentBand Is Nothing Then
@@ -1417,8 +1418,8 @@ Public Class SWL
         If lastSentTuneFreqKhz.HasValue AndAlso Math.Abs(lastSentTuneFreqKhz.Value - tuneFreq) < 0.05 Then
             Exit Sub ' (Toleranz: 0,05 kHz) -> nicht erneut senden!
         End If
-        ' TCI takes Hz. 7099.9 kHz becomes "VFO:0,0,7099900;".
-        Dim tciCmd As String = "VFO:0,0," & (tuneFreq * 1000).ToString() & ";"
+        ' TCI takes Hz. 7099.9 kHz on VFO A becomes "VFO:0,0,7099900;".
+        Dim tciCmd As String = "VFO:0," & activeVFO.ToString(CultureInfo.InvariantCulture) & "," & Math.Round(tuneFreq * 1000).ToString("0", CultureInfo.InvariantCulture) & ";"
         Logger.WriteDebug($"SWL - sendDelayTimer_Tick(): sending tuneFreq={tuneFreq:#,0.0}", LogLevel.DebugLevel)
         ' Stored only when the send reports success, so a failed send is tried again on the next
         ' tick or click.
@@ -1445,7 +1446,7 @@ Public Class SWL
                 Exit Sub ' (Toleranz: 0,05 kHz) -> nicht erneut senden!
             End If
 
-            Dim tciCmd As String = "VFO:0,0," & (tuneFreq * 1000).ToString() & ";"
+            Dim tciCmd As String = "VFO:0," & activeVFO.ToString(CultureInfo.InvariantCulture) & "," & Math.Round(tuneFreq * 1000).ToString("0", CultureInfo.InvariantCulture) & ";"
 
             If Await Form1.Current.TCI.sendTciAsync(tciCmd, False) Then lastSentTuneFreqKhz = tuneFreq
             PanelScale.Refresh()
@@ -1468,7 +1469,7 @@ Public Class SWL
                 Dim station = row.Cells("station").Value
 
                 ' Daten aus der ausgewählten Zeile extrahieren
-                Dim frequency = row.Cells("frequency").Value * 1000
+                Dim frequency = CLng(row.Cells("frequency").Value * 1000)
 
                 'VFO ändern
                 Dim cmd As String = "VFO:0,0," & frequency & ";"
@@ -1496,7 +1497,7 @@ Public Class SWL
             Dim station = row.Cells("station").Value
 
             ' Daten aus der ausgewählten Zeile extrahieren
-            Dim frequency = row.Cells("frequency").Value * 1000
+            Dim frequency = CLng(row.Cells("frequency").Value * 1000)
 
             'VFO ändern
             Dim cmd As String = "VFO:0,0," & frequency & ";"
@@ -1530,10 +1531,10 @@ Public Class SWL
 
                 If activeVFO = 0 Then
 
-                    tciCmd = "VFO:0,0," & (mitteBand * 1000).ToString() & ";"
+                    tciCmd = "VFO:0,0," & CLng(mitteBand * 1000).ToString() & ";"
                 Else
 
-                    tciCmd = "VFO:0,1," & (mitteBand * 1000).ToString() & ";"
+                    tciCmd = "VFO:0,1," & CLng(mitteBand * 1000).ToString() & ";"
                 End If
 
                 Await Form1.Current.TCI.sendTciAsync(tciCmd, False)
