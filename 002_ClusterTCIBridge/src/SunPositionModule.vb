@@ -12,7 +12,7 @@ Module SunPositionModule
 
     ' --- Hilfsfunktion: Datum in Julianischen Tag umrechnen
     Private Function ToJulian(inputdate As DateTime) As Double
-        Return inputdate.ToOADate - 0.5 + J1970
+        Return (inputdate - New DateTime(1970, 1, 1)).TotalMilliseconds / dayMs - 0.5 + J1970
     End Function
 
     ' --- Hilfsfunktion: Datum in "Tage seit J2000"
