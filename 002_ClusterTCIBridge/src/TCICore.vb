@@ -9,6 +9,7 @@ Public Class TCICore
   Public listenerRunning As Boolean
   Private WithEvents fadeTimer As New System.Windows.Forms.Timer
   Dim ws As New ClientWebSocket
+  Private sendChain As Task = Task.FromResult(True)
 
   Dim fadeStep As Integer = 5
   Dim greenColor As Color = Color.Lime
@@ -56,8 +57,8 @@ Public Class TCICore
     comm = comm & " (Spotter " & spotter & ")"
     comm = helper.CleanComment(comm)
 
-    ' kHz to Hz, e.g. 14074.5 becomes 14074500. Integer overflows above about 2147483 kHz.
-    Dim lFreq As Integer = freqKHZ * 1000
+    ' kHz to Hz, e.g. 14074.5 becomes 14074500.
+    Dim lFreq As Long = freqKHZ * 1000
     Dim lFreq_str As String = lFreq.ToString("F0")
 
 
@@ -96,9 +97,10 @@ Public Class TCICore
       sendTci =  True
       Dim send As Byte() = System.Text.Encoding.UTF8.GetBytes(txt)
 
-      ' The send is not awaited, so True means the frame was handed to SendAsync, not that the
+      ' The send is not awaited, so True means the frame was queued for SendAsync, not that the
       ' radio received it.
-      Dim tt = ws.SendAsync(New ArraySegment(Of Byte)(send), WebSocketMessageType.Text, True, CancellationToken.None)
+      Dim sock = ws
+      sendChain = sendChain.ContinueWith(Function(t) sock.SendAsync(New ArraySegment(Of Byte)(send), WebSocketMessageType.Text, True, CancellationToken.None)).Unwrap()
       sendTci =  True
 
       Form1.writeConnStatus("running", "connected", "TCI")
@@ -439,6 +441,13 @@ Public Class TCICore
 
       If Form1.TCIDisabled = False Then
         writeDebug("TCICore: startListener() DIED !!!! Exception ex=" & ex.Message, 2)
+        Form1.writeConnStatus("error", "NO CONNECTION! (try reconnect)", "TCI")
+        Form1.commStateTCI = False
+        tcidevice = ""
+
+        If Form1.Timer2.Enabled = False Then
+          Form1.Timer2.Start()
+        End If
       Else
         writeDebug("TCICore: startListener() DIED with exception, but ok (TCI disabled)", 2)
 
