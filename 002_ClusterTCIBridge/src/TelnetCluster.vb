@@ -118,6 +118,7 @@ Public Class TelnetCluster
 
     Private reconnecting As Boolean = False
     Private listenerrunning As Boolean = False
+    Private pendingLineFragment As String = ""
 
 
     Dim fadeStep As Integer = 5
@@ -266,7 +267,9 @@ Public Class TelnetCluster
             ThisStream.Write(sendBytes, 0, sendBytes.Length)
         Catch ex As Exception
             ' Any send failure, including a stream that was never opened, leaves the link not
-            ' connected and closed. No exception reaches the caller.
+            ' connected and closed. No exception reaches the caller. A link that was up is
+            ' handed to the reconnect loop.
+            Dim wasConnected As Boolean = connected
             connected = False
             TelnetStatusTxt = "not connected"
             TelnetStatus = 2
@@ -275,6 +278,9 @@ Public Class TelnetCluster
                 StopTelnet() ' to avoid some problems with reconnect. Not nice!
             Catch
             End Try
+            If wasConnected AndAlso Not Form1.isShuttingDown Then
+                StartReconnectLoop()
+            End If
         End Try
     End Sub
 
@@ -874,6 +880,16 @@ Public Class TelnetCluster
                     Throw New InvalidOperationException("Exception on telnet-login")
                 End If
             Catch ex2 As OperationCanceledException
+                WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): TelnetConnectAsync() login timed out", Loglevel.Warn)
+                connectionexception = True
+                connected = False
+                Try
+                    TelnetClient?.Close()
+                Catch
+                End Try
+                If Not dupeLoginDetected Then
+                    StartCheckingConnectToTelnet("TelnetConnectAsync - Timeout")
+                End If
             Catch ex As Exception
                 WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): TelnetConnectAsync() error on connect. ex=" & ex.Message, Loglevel.Warn)
                 WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): TelnetConnectAsync() error on connect. ex=" & ex.StackTrace, Loglevel.Warn)
@@ -881,6 +897,10 @@ Public Class TelnetCluster
                 ' StartCheckingConnectToTelnet.
                 connectionexception = True
                 connected = False
+                Try
+                    TelnetClient?.Close()
+                Catch
+                End Try
                 If heartbeatTimer.Enabled = True Then
                     heartbeatTimer.Stop()
                 End If
@@ -921,9 +941,10 @@ Public Class TelnetCluster
 
                 ' A plain TCP connect is used as a reachability probe. It is closed right away and
                 ' the real login follows only if the probe succeeds.
-                Dim client As New TcpClient()
-                Await client.ConnectAsync(Me.TelnetHost, Me.TelnetPort)
-                client.Close()
+                Using client As New TcpClient()
+                    Await client.ConnectAsync(Me.TelnetHost, Me.TelnetPort)
+                    client.Close()
+                End Using
 
                 WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): Connection established. Try to connect", Loglevel.DebugLevel)
                 WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): Connection established - try to login now", Loglevel.DebugLevel)
@@ -1136,6 +1157,7 @@ Public Class TelnetCluster
         End If
 
         listenerrunning = True
+        pendingLineFragment = ""
 
         Try
             Dim returndata As String
@@ -1245,7 +1267,14 @@ Public Class TelnetCluster
                         End If
 
                         'loop through every returned line and check if it's a new spot
-                        Dim lines = returndata.Split(vbCr)
+                        Dim lines = (pendingLineFragment & returndata).Split(vbCr)
+                        ' A read that does not end with a line break holds the start of a line
+                        ' whose rest comes with the next read, so it is kept back until then.
+                        pendingLineFragment = ""
+                        If Not returndata.EndsWith(vbCr) AndAlso Not returndata.EndsWith(vbLf) Then
+                            pendingLineFragment = lines(lines.Length - 1)
+                            Array.Resize(lines, lines.Length - 1)
+                        End If
                         ' The raw log gets the whole read as one block, tagged with the connection
                         ' number. It is queued on the UI thread when called from elsewhere.
                         If Form1.gbRawHidden = False Then
