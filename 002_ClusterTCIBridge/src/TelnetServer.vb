@@ -15,6 +15,7 @@ Public Class TelnetServer
     Private connectedClients As New List(Of TcpClient) ' List to manage connected clients
     Private ve7ccFormatClients As New HashSet(Of TcpClient)
     Private isLogin As Boolean = False
+    Private clientWriters As New Dictionary(Of TcpClient, TextWriter)
 
     ' Method to start the telnet server
     Public Sub StartServer()
@@ -85,7 +86,7 @@ Public Class TelnetServer
 
             Dim networkStream As NetworkStream = tcpClient.GetStream()
             Dim asciiEncoding As New ASCIIEncoding()
-            Dim writer As New StreamWriter(networkStream, asciiEncoding) With {.AutoFlush = True}
+            Dim writer As TextWriter = TextWriter.Synchronized(New StreamWriter(networkStream, asciiEncoding) With {.AutoFlush = True})
             Dim reader As New StreamReader(networkStream, asciiEncoding)
 
             writer.WriteLine($"Welcome to Cluster-TCI-Bridge (c ZENRIDOR) telnet server! You are connected to {Form1.clusters.Count} clusters. {Form1.TelnetOutputForwardTo} will handle create/send spot")
@@ -104,12 +105,18 @@ Public Class TelnetServer
                     Return
                 End If
                 isLogin = True
+                SyncLock connectedClients
+                    clientWriters(tcpClient) = writer
+                End SyncLock
                 Logger.WriteDebug($"Telnet server: Client entered call: {userCall}", LogLevel.Info)
                 writer.WriteLine($"Hello {userCall}! Type 'exit' or 'bye' to quit.")
                 writer.WriteLine(BuildDxSpiderPrompt(userCall))
             Else
                 ' No login required, use a default call
                 isLogin = True
+                SyncLock connectedClients
+                    clientWriters(tcpClient) = writer
+                End SyncLock
                 userCall = "<nologin>"
                 writer.WriteLine(BuildDxSpiderPrompt(userCall))
             End If
@@ -153,6 +160,7 @@ Public Class TelnetServer
                 SyncLock connectedClients
                     connectedClients.Remove(tcpClient) ' Remove client from the list of connected clients
                     ve7ccFormatClients.Remove(tcpClient)
+                    clientWriters.Remove(tcpClient)
                     If connectedClients.Count = 0 Then
                         UpdateTelnetOutputColor(Color.White)
                     Else
@@ -163,6 +171,13 @@ Public Class TelnetServer
             End Try
         Catch ex As Exception
             Logger.WriteDebug("Telnet server: HandleClient Unexpected error: " & ex.ToString(), LogLevel.DebugLevel)
+            Dim failedClient As TcpClient = TryCast(client, TcpClient)
+            If failedClient IsNot Nothing Then
+                SyncLock connectedClients
+                    connectedClients.Remove(failedClient)
+                End SyncLock
+                failedClient.Close()
+            End If
         End Try
     End Sub
 
@@ -174,13 +189,13 @@ Public Class TelnetServer
             SyncLock connectedClients
                 If connectedClients.Count = 0 Then
                     Logger.WriteDebug("Telnet server: outbound message skipped - no connected clients", LogLevel.Trace)
-                ElseIf Not isLogin Then
+                ElseIf clientWriters.Count = 0 Then
                     Logger.WriteDebug($"Telnet server: outbound message waiting for login - connectedClients={connectedClients.Count}", LogLevel.Trace)
                 End If
                 For Each client As TcpClient In connectedClients
-                    If client.Connected And isLogin Then
+                    Dim writer As TextWriter = Nothing
+                    If client.Connected AndAlso clientWriters.TryGetValue(client, writer) Then
                         Try
-                            Dim writer As New StreamWriter(client.GetStream(), New ASCIIEncoding) With {.AutoFlush = True}
                             Dim outboundMessage As String = message
                             If ve7ccFormatClients.Contains(client) Then
                                 Dim ve7ccMessage As String = Nothing
@@ -308,9 +323,11 @@ Public Class TelnetServer
                     Logger.WriteDebug($"Telnet server: OUTGOING DX-Spot from {clientInfo} '{txt}' forwarded ONLY to {targetCluster.TelnetHost}", LogLevel.Info)
                 Else
                     Logger.WriteDebug($"Telnet server: No connected cluster found for outgoing DX-Spot from {clientInfo} '{txt}'", LogLevel.Warn)
+                    Return False
                 End If
             Else
                 ' Send the message to ALL connected clusters
+                If Not Form1.clusters.Any(Function(c) c.connected) Then Return False
                 For Each cluster In Form1.clusters
                     If cluster.connected Then ' Only send to connected clusters
                         cluster.SendData(txt, True)
