@@ -49,6 +49,7 @@ Public Class Test
 
     Private Sub pbMap_Paint(sender As Object, e As PaintEventArgs)
         If pbMap.Image IsNot Nothing Then
+            e.Graphics.Clear(pbMap.BackColor)
             ' Apply the transformation matrix to draw the image
             Try
                 ' If assigning the transform throws, the matrix falls back to identity and the
@@ -81,9 +82,9 @@ Public Class Test
         If isDragging Then
             Dim diffX As Integer = e.X - dragStartPoint.X
             Dim diffY As Integer = e.Y - dragStartPoint.Y
-            ' Append applies the shift after the existing scale, and the division shrinks it: at
-            ' zoom 2 a 10 px drag adds 5 px.
-            GlobaleMatrix.Translate(CSng(diffX / imageZoomFactor), CSng(diffY / imageZoomFactor), MatrixOrder.Append)
+            ' Append applies the shift after the existing scale, so it stays in screen pixels and
+            ' the map follows the cursor.
+            GlobaleMatrix.Translate(CSng(diffX), CSng(diffY), MatrixOrder.Append)
             ' Each move then adds only the step since the previous event, not the distance since
             ' the mouse went down.
             dragStartPoint = e.Location
@@ -112,10 +113,13 @@ Public Class Test
         Dim yRelative As Double = (e.Y - pbMap.Top) / pbMap.Height
 
         ' Anpassen der Matrix für das Zoomen
-        GlobaleMatrix.Reset()
-        ' Reset discards any pan made by dragging, so after each wheel step only the scale about
-        ' the top-left origin remains.
-        GlobaleMatrix.Scale(CSng(imageZoomFactor), CSng(imageZoomFactor), MatrixOrder.Append)
+        Dim px As Single = CSng(xRelative * pbMap.Width)
+        Dim py As Single = CSng(yRelative * pbMap.Height)
+        Dim scaleStep As Single = CSng(imageZoomFactor / imageRelativeZoomFactor)
+        ' Each wheel step scales about the cursor and keeps any pan made by dragging.
+        GlobaleMatrix.Translate(-px, -py, MatrixOrder.Append)
+        GlobaleMatrix.Scale(scaleStep, scaleStep, MatrixOrder.Append)
+        GlobaleMatrix.Translate(px, py, MatrixOrder.Append)
 
         ' Neu Zeichnen der PictureBox mit den neuen Parametern
         pbMap.Invalidate()
