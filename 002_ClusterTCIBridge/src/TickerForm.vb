@@ -107,12 +107,12 @@ Public Class TickerForm
         End If
 
         ' Moves 2 px per 30 ms tick, about 67 px per second. When the whole strip has left on the
-        ' left, it restarts at the right edge. For example, with a content width of 500 and a
-        ' canvas width of 1048, the offset runs from 1048 down to -500.
+        ' left, the offset advances by one strip plus the 80 px gap, so the second copy takes its
+        ' place. For example, with a content width of 500, the offset wraps from -500 to 80.
         _scrollOffset -= 2
 
         If _scrollOffset <= -_contentWidth Then
-            _scrollOffset = pnlTickerCanvas.ClientSize.Width
+            _scrollOffset += _contentWidth + 80
         End If
 
         pnlTickerCanvas.Invalidate()
