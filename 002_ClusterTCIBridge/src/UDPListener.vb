@@ -99,9 +99,10 @@ Module UDPListener
 
     ' Async loop with cancellation support
     Private Async Function udpListenLoop(token As CancellationToken) As Task
+        Dim client As UdpClient = RxUDPClient
         Try
             Do While Not token.IsCancellationRequested
-                Dim receivedResults As UdpReceiveResult = Await RxUDPClient.ReceiveAsync()
+                Dim receivedResults As UdpReceiveResult = Await client.ReceiveAsync()
                 ' ASCII decoding turns any byte above 127 into '?'.
                 Dim data As String = Encoding.ASCII.GetString(receivedResults.Buffer)
                 Logger.WriteDebug("UDPListener: udplistener received data", LogLevel.DebugLevel)
@@ -121,11 +122,13 @@ Module UDPListener
         Catch ex As Exception
             Logger.WriteDebug("UDPListener: udpListener exception - " & ex.Message, LogLevel.Error)
         Finally
-            ' However the loop ends, the client is closed and set to Nothing, so listening resumes
-            ' only through another startUDPListener.
-            If RxUDPClient IsNot Nothing Then
-                RxUDPClient.Close()
-                RxUDPClient = Nothing
+            ' However the loop ends, its own client is closed, and the shared field is set to Nothing
+            ' if it still refers to that client, so listening resumes only through another startUDPListener.
+            If client IsNot Nothing Then
+                client.Close()
+                If RxUDPClient Is client Then
+                    RxUDPClient = Nothing
+                End If
             End If
         End Try
 
