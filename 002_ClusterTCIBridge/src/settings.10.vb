@@ -172,7 +172,9 @@ Partial Public Class settings
                 e.PaintBackground(e.ClipBounds, False)
 
                 ' Setze den Hintergrund der Zelle auf die gewählte Farbe
-                e.Graphics.FillRectangle(New SolidBrush(e.CellStyle.BackColor), e.CellBounds)
+                Using cellBrush As New SolidBrush(e.CellStyle.BackColor)
+                    e.Graphics.FillRectangle(cellBrush, e.CellBounds)
+                End Using
 
                 ' Marking the event handled suppresses the default button painting, including the
                 ' "Select Color" caption.
@@ -640,12 +642,13 @@ Partial Public Class settings
         Tooltip2Label &= "The station list is loaded when needed. Missing data can be downloaded from eibispace.de." & vbCrLf
         Tooltip2Label &= "Online content is checked for updates; your local file is kept unless you accept an update."
         Dim menuiconlegend As New ContextMenuStrip
+        AddHandler menuiconlegend.Closed, Sub(s, ev) Me.BeginInvoke(New MethodInvoker(AddressOf menuiconlegend.Dispose))
         menuiconlegend.Items.Add(Tooltip2Label)
         menuiconlegend.Show(Label9, New System.Drawing.Point(0, Label9.Height))
     End Sub
 
     Private Sub lblBGColorSWL_Click(sender As Object, e As EventArgs) Handles lblBGColorSWL.Click
-        Dim swlColor As Color = Color.SteelBlue
+        Dim swlColor As Color = lblBGColorSWL.BackColor
         Dim SetColor As New ColorDialog() With {.Color = swlColor}
 
         If SetColor.ShowDialog() = DialogResult.OK Then swlColor = SetColor.Color
@@ -690,14 +693,14 @@ Partial Public Class settings
     End Sub
 
     Private Sub lblColorWorked_Click(sender As Object, e As EventArgs) Handles lblColorWorked.Click
-        Dim workedColor As Color = Color.MediumSeaGreen
+        Dim workedColor As Color = lblColorWorked.BackColor
         Dim SetColor As New ColorDialog() With {.Color = workedColor}
         If SetColor.ShowDialog() = DialogResult.OK Then workedColor = SetColor.Color
         lblColorWorked.BackColor = SetColor.Color
     End Sub
 
     Private Sub lblColorNewOne_Click(sender As Object, e As EventArgs) Handles lblColorNewOne.Click
-        Dim newOneColor As Color = Color.Red
+        Dim newOneColor As Color = lblColorNewOne.BackColor
         Dim SetColor As New ColorDialog() With {.Color = newOneColor}
         If SetColor.ShowDialog() = DialogResult.OK Then newOneColor = SetColor.Color
         lblColorNewOne.BackColor = SetColor.Color
