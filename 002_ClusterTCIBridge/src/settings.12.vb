@@ -293,7 +293,9 @@ Public Class xPanel
     ''' </summary>
     Protected Overrides Sub OnPaint(e As System.Windows.Forms.PaintEventArgs)
         ' Alpha 128 of 255 gives a black overlay at about half opacity.
-        e.Graphics.FillRectangle(New SolidBrush(Color.FromArgb(128, 0, 0, 0)), Me.ClientRectangle)
+        Using overlayBrush As New SolidBrush(Color.FromArgb(128, 0, 0, 0))
+            e.Graphics.FillRectangle(overlayBrush, Me.ClientRectangle)
+        End Using
     End Sub
 
     Protected Overrides Sub OnSizeChanged(e As System.EventArgs)
