@@ -210,7 +210,7 @@ Partial Public Class settings
             ' An empty or unknown saved id matches no item and leaves SelectedIndex at -1, so the
             ' first device is used instead.
             cbTtsAudioDevice.SelectedValue = deviceId
-            If cbTtsAudioDevice.SelectedIndex < 0 Then
+            If cbTtsAudioDevice.SelectedIndex < 0 AndAlso cbTtsAudioDevice.Items.Count > 0 Then
                 cbTtsAudioDevice.SelectedIndex = 0
             End If
         End If
