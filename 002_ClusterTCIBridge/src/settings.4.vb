@@ -14,7 +14,7 @@ Partial Public Class settings
             Case "udp_network", "network"
                 Return "127.0.0.1:5000"
             Case "device"
-                Return "\\\\.\\pipe\\dttsp"
+                Return "\\.\pipe\dttsp"
             Case Else
                 Return String.Empty
         End Select
