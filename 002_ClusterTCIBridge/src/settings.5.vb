@@ -278,7 +278,7 @@ Partial Public Class settings
                 If DataGridViewFreqColor.Columns(e.ColumnIndex).Name = "FreqFrom" OrElse DataGridViewFreqColor.Columns(e.ColumnIndex).Name = "FreqTo" Then
                     ' An empty value is accepted. Anything else must parse as Integer, which caps
                     ' a frequency at 2,147,483,647 Hz.
-                    Dim userInput As String = e.FormattedValue.ToString().Replace(" ", "") ' Remove spaces
+                    Dim userInput As String = e.FormattedValue.ToString().Replace(" ", "").Replace(System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator, "") ' Remove spaces and group separators
                     Dim parsed As Integer
                     If userInput <> "" AndAlso Not Integer.TryParse(userInput, parsed) Then
                         e.Cancel = True
@@ -315,7 +315,7 @@ Partial Public Class settings
         If DataGridViewFreqColor.Columns(e.ColumnIndex).Name = "FreqFrom" OrElse DataGridViewFreqColor.Columns(e.ColumnIndex).Name = "FreqTo" Then
             Dim value As Integer
             ' Spaces are stripped and the cell then stores an Integer rather than the typed text.
-            If e.Value IsNot Nothing AndAlso Integer.TryParse(e.Value.ToString().Replace(" ", ""), value) Then
+            If e.Value IsNot Nothing AndAlso Integer.TryParse(e.Value.ToString().Replace(" ", "").Replace(System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator, ""), value) Then
                 e.Value = value
                 e.ParsingApplied = True
             End If
