@@ -330,7 +330,7 @@ Partial Class settings
         ' is greyed out without it.
         If cbWebHires.Checked Then
             nupWebZoom.Enabled = True
-            If cbEnableISS.Checked Then
+            If INI_ReadValueFromFile("Misc", "EnableISS", "", Form1.inifile) = "1" Then
                 cbWebISS.Enabled = True
                 cbWebISS.BackColor = Color.Black
             Else
@@ -570,6 +570,7 @@ Partial Class settings
         ' but only when SQLitePath has a value.
         If String.IsNullOrEmpty(log4OMPath) And Not String.IsNullOrEmpty(sqlitePath) Then
             INI_WriteValueToFile("QSOImport", "Log4OMPath", sqlitePath, Form1.inifile)
+            log4OMPath = sqlitePath
         End If
         tbLog4OMPath.Text = log4OMPath
         Dim importLogHXPath As String = INI_ReadValueFromFile("QSOImport", "LogHXPath", "", Form1.inifile)
