@@ -60,8 +60,11 @@ Partial Public Class settings
         If File.Exists(xmlFilePath) Then
             Dim reader As New XmlTextReader(xmlFilePath)
             Dim ds As New DataSet()
-            ds.ReadXml(reader)
-            reader.Close()
+            Try
+                ds.ReadXml(reader)
+            Finally
+                reader.Close()
+            End Try
 
             ' The grid is cleared once the file exists, even when the file holds no rows. A
             ' missing file leaves the grid as it was.
@@ -125,10 +128,10 @@ Partial Public Class settings
 
         If colorDialog1.ShowDialog() = DialogResult.OK Then
             selectedColor = colorDialog1.Color
+            ' Cancelling the dialog keeps the current colour. ToArgb gives a signed integer, e.g.
+            ' SteelBlue 0xFF4682B4 becomes -12156236.
+            tbDefaultSpotColor.Text = selectedColor.ToArgb()
         End If
-        ' Cancelling the dialog still writes SteelBlue. ToArgb gives a signed integer, e.g.
-        ' SteelBlue 0xFF4682B4 becomes -12156236.
-        tbDefaultSpotColor.Text = selectedColor.ToArgb()
     End Sub
 
     Private Sub tbBGColor_TextChanged(sender As Object, e As EventArgs) Handles tbDefaultSpotColor.TextChanged
@@ -464,7 +467,7 @@ Partial Public Class settings
             Dim port As String = Convert.ToString(row("Port"))
             Dim user As String = Convert.ToString(row("User"))
             Dim password As String = Convert.ToString(row("Password"))
-            Dim autoStart As Boolean = CBool(row("AutoStart"))
+            Dim autoStart As Boolean = Not IsDBNull(row("AutoStart")) AndAlso CBool(row("AutoStart"))
 
             password = Encryptor.Encrypt(password, "YOUR_ENCRYPTION_KEY")
 
