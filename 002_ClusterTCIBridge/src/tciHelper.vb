@@ -513,6 +513,8 @@ Public Class TciHelper
             ' use CW or SDR Skimmer protocols
             'add spotter call to comment for CW or SR spotter protocol
             If Not String.IsNullOrEmpty(spotter) Then comm = comm & " (Spotter " & spotter & ")"
+            ' Commas and semicolons are stripped from the comment as they are from the call.
+            comm = If(comm, "").Replace(",", "").Replace(";", "")
 
         End If
 
