@@ -113,6 +113,7 @@ Public Class updater
                                                                    Form1.ShowInTaskbar = True
                                                                    Form1.Show()
                                                                End If
+                                                               mainTopMost = Form1.TopMost
                                                                Form1.TopMost = False
                                                                Form1.BringToFront()
                                                                Form1.Activate()
@@ -122,8 +123,6 @@ Public Class updater
 
                                                                Dim formLeft As Integer = Form1.Left
                                                                Dim formTop As Integer = Form1.Top
-
-                                                               mainTopMost = Form1.TopMost
 
                                                                lblTitle.Text = Application.ProductName & " - Update available"
 
