@@ -26,7 +26,7 @@ Partial Public Class Form1
         Dim dx As Object = selectedRow.Cells("dx").Value
         Dim freq As Object = selectedRow.Cells("freq").Value
         ' The cell value is scaled by 1000 before it is sent, so 14074 becomes 14074000.
-        Dim sFreq As Object = freq * 1000
+        Dim sFreq As Object = CLng(freq * 1000)
         Dim mode As Object = selectedRow.Cells("mode").Value
         Dim tuneMode As Object = FreqMan.GetModeDetail(CStr(mode), CDec(freq))
         Dim shiftPressed As Boolean = (ModifierKeys And Keys.Shift) = Keys.Shift
