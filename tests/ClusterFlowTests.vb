@@ -172,16 +172,23 @@ Public Class ClusterFlowTests
         relay.Close() : spotter.Close()
     End Sub
 
-    <Fact>
-    Public Sub SendSpotDialogAndStopButtonActOnTheirCluster()
-        ' In-process: a TelnetCluster as Form1 joins it (Form1.clusters), driven through the send spot dialog.
+    ''' <summary>In-process: a TelnetCluster as Form1 joins it (Form1.clusters), started and logged in.</summary>
+    Private Function InProcessCluster(port As Integer, user As String, number As Integer) As TelnetCluster
         Dim forms = GetType(Form1).Assembly.GetType("Cluster_TCI_Bridge.My.MyProject").GetProperty("Forms", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
-        Dim main = CType(forms.GetType().GetProperty("Form1").GetValue(forms), Form1)
-        main.inifile = Path.Combine(fx.Folder, "inproc.ini")
-        Dim c As New TelnetCluster("127.0.0.1", ClusterFlowFixture.NodePort, "DL3SND", "", False, 5)
+        CType(forms.GetType().GetProperty("Form1").GetValue(forms), Form1).inifile = Path.Combine(fx.Folder, "inproc.ini")
+        Dim c As New TelnetCluster("127.0.0.1", port, user, "", False, number)
         Form1.clusters = New List(Of TelnetCluster) From {c}
+        ' Started from the UI thread, as in the program: its continuations come back to this thread's Form1.
+        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         c.Start()
         ClusterFlowFixture.Wait(Function() c.connected AndAlso c.TelnetStatusTxt = "connected", 10)
+        Return c
+    End Function
+
+    <Fact>
+    Public Sub SendSpotDialogAndStopButtonActOnTheirCluster()
+        ' Driven through the send spot dialog.
+        Dim c = InProcessCluster(ClusterFlowFixture.NodePort, "DL3SND", 5)
         Dim spotter = NodeClient.Login(ClusterFlowFixture.NodePort, "SP2SS")
         Using f As New sendspot() With {.cluster = c}
             f.Show()
@@ -194,7 +201,34 @@ Public Class ClusterFlowTests
         c.StopTelnetManual()
         Assert.Equal("stopped", c.TelnetStatusTxt)
         Assert.False(c.connected)
-        Assert.Matches("(?s)\[Telnet5\][^\[]*LastConnectionState=success", File.ReadAllText(main.inifile))
+        Assert.Matches("(?s)\[Telnet5\][^\[]*LastConnectionState=success", File.ReadAllText(Path.Combine(fx.Folder, "inproc.ini")))
         spotter.Close()
+    End Sub
+
+    <Fact>
+    Public Sub SpotLineSplitAcrossTwoReadsIsTaken()
+        ' A node of this test's own whose spot line comes in two TCP segments.
+        Dim node As New TcpListener(IPAddress.Loopback, 0)
+        node.Start()
+        Dim login = Task.Run(Function()
+                                 Dim s = node.AcceptTcpClient().GetStream()
+                                 Dim nw As New StreamWriter(s, Encoding.ASCII) With {.AutoFlush = True}
+                                 nw.Write("login: ")
+                                 Call New StreamReader(s, Encoding.ASCII).ReadLine()
+                                 nw.Write("Hello DL3SPL" & vbCrLf)
+                                 Return nw
+                             End Function)
+        Dim c = InProcessCluster(CType(node.LocalEndpoint, IPEndPoint).Port, "DL3SPL", 6)
+        Dim w = login.Result
+        w.Write("DX de SP2SPL:    14012.0  SP9ONE       whole line                     1200Z" & vbCrLf)
+        ClusterFlowFixture.Wait(Function() c.SpotCount = 1, 10)
+        w.Write("DX de SP2SPL:    14013.0  SP9TWO       split")
+        ' The cluster reads the first part on its own (this thread runs its continuations while it waits).
+        Dim partTwoAt = Date.Now.AddSeconds(1)
+        ClusterFlowFixture.Wait(Function() Date.Now > partTwoAt, 5)
+        w.Write(" line                     1201Z" & vbCrLf)
+        ClusterFlowFixture.Wait(Function() c.SpotCount = 2, 10)
+        c.StopTelnetManual()
+        node.Stop()
     End Sub
 End Class
