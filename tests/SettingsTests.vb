@@ -67,8 +67,16 @@ Public Class SettingsTests
         user.Text = "DL2XYZ"
         Dim grid = Ctl(Of DataGridView)("DataGridViewTelnet")
         Assert.Equal("127.0.0.1", grid.Rows(0).Cells("Host").Value)
-        ' Typed into the only row, and applied without leaving it.
         Front(grid)
+        ' A second cluster typed into the new row, its AutoStart box left untouched.
+        Dim newRow = grid.NewRowIndex
+        For Each cell In {"Host=127.0.0.2", "Port=7300", "User=DL2NEW"}
+            grid.CurrentCell = grid.Rows(newRow).Cells(cell.Split("="c)(0))
+            grid.BeginEdit(True)
+            grid.EditingControl.Text = cell.Split("="c)(1)
+            grid.EndEdit()
+        Next
+        ' Typed into the first row, and applied without leaving it.
         grid.CurrentCell = grid.Rows(0).Cells("Password")
         grid.BeginEdit(True)
         grid.EditingControl.Text = "secret"
@@ -82,6 +90,7 @@ Public Class SettingsTests
         Dim stored = IniValue("Telnet", "Password")
         Assert.False(String.IsNullOrEmpty(stored))
         Assert.NotEqual("secret", stored)
+        Assert.Contains("Host=127.0.0.2", File.ReadAllText(ini))
         ' The program's own cluster reader gets the password back.
         Dim clusters = CType(Program().GetType("Cluster_TCI_Bridge.helper").GetMethod("getClustersFromIni").Invoke(Nothing, Nothing), List(Of TelnetCluster))
         Assert.Equal("secret", clusters.Single().TelnetPassword)
