@@ -18,6 +18,7 @@ Public Class SwlUdpTickerFixture
         File.WriteAllText(Path.Combine(Folder, "swl.csv"), String.Join(vbCrLf,
             "kHz:75;Time(UTC):93;Days:59;ITU:49;Station:201;Lng:49;Target:62;Remarks:135;P:35;Start:60;Stop:60;",
             "6070;0000-2400;;CAN;CFRX Toronto;E;NAm;;1;;;",
+            "7205;;;;a line without its time span is skipped;;;;;;;",
             "9420;0000-2400;;GRC;Voice of Greece;Gr;Eu;;1;;;",
             $"13760;{Date.UtcNow.AddHours(3):HH}00-{Date.UtcNow.AddHours(4):HH}00;;KRE;KCBS Pyongyang;K;Eu;;1;;;", ""))
         File.WriteAllText(Path.Combine(Folder, "Cluster-TCI-Bridge.ini"), String.Join(vbCrLf,
