@@ -2,7 +2,7 @@ Imports System.Data.SQLite
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' QSO log import (issue 10): Cluster-TCI-Bridge.exe started in a folder of its own with [QSOImport] Type set,
+''' QSO log import: Cluster-TCI-Bridge.exe started in a folder of its own with [QSOImport] Type set,
 ''' each log made here with a few QSOs (the schema each importer's SELECT reads), read back from its debug log;
 ''' and the worked/new colours of cluster spots as the program sends them to the stand-in TCI server.
 ''' Ports 27070-27073 (loopback) belong to these tests.

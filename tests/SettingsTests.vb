@@ -11,7 +11,7 @@ Imports Cluster_TCI_Bridge
 Public Class SettingsTests
     Implements IDisposable
 
-    Private ReadOnly ini As String = Path.Combine(Path.GetTempPath(), "i6settings_" & Guid.NewGuid().ToString("N") & ".ini")
+    Private ReadOnly ini As String = Path.Combine(Path.GetTempPath(), "ctbsettings-" & Guid.NewGuid().ToString("N") & ".ini")
     Private ReadOnly form As settings
 
     Private Shared Function Program() As Assembly
