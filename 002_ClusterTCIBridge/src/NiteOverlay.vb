@@ -43,13 +43,13 @@ Public Class NiteOverlay
 
     Private Function CalculateSunPosition(dateTime As Date) As PointF
 
-        Dim mins As Double = dateTime.DayOfYear + (dateTime.Hour - 12) / 24
-        Dim decl As Single = CSng(-23.44 * Math.Cos(2 * Math.PI * (mins + 10) / 365.25))
+        Dim days As Double = dateTime.DayOfYear + (dateTime.Hour - 12) / 24
+        Dim decl As Single = CSng(-23.44 * Math.Cos(2 * Math.PI * (days + 10) / 365.25))
         ' Converts time to degrees at 15 per hour and 1 per 4 minutes, so 18:30 gives 277.5 and
-        ' [long] = -97.5. Hour is never negative, so the 180 - lat branch always runs, giving 180
+        ' [long] = -97.5. Hour is never negative, so the 180 - timeDegrees branch always runs, giving 180
         ' down to -179.75.
-        Dim lat As Double = dateTime.Hour * 15 + dateTime.Minute / 4
-        Dim [long] As Single = CSng(If(lat < 0, lat + 180, 180 - lat))
+        Dim timeDegrees As Double = dateTime.Hour * 15 + dateTime.Minute / 4
+        Dim [long] As Single = CSng(If(timeDegrees < 0, timeDegrees + 180, 180 - timeDegrees))
 
         Return New PointF([long], decl)
 
