@@ -480,8 +480,8 @@ Partial Public Class Form1
     End Sub
 
     Public Sub SetTickerSpeed(speed As Integer, Optional persist As Boolean = False)
-        ' Speed is clamped to 1..DefaultTickerSpotLimit (10), so 15 becomes 10 and 0 becomes 1.
-        Dim normalized = Math.Max(1, Math.Min(DefaultTickerSpotLimit, speed))
+        ' Speed is clamped to 1..10, so 15 becomes 10 and 0 becomes 1.
+        Dim normalized = Math.Max(1, Math.Min(10, speed))
         TickerSpeed = normalized
 
         ' Settings are written only when persist is requested and an INI path is set. The

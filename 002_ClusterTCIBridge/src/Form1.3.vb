@@ -265,15 +265,13 @@ Partial Public Class Form1
         DataGridViewSpots.Top = 50
         DataGridViewSpots.Height = originalDataGridViewSpotsHeight - 30
         Dim stdfnt As Font = New Font("Arial", 9, FontStyle.Regular)
-        ' DefaultTickerSpotLimit (10) also serves as the pixel offset here and for lblADIFInfo, so
-        ' changing that constant moves these controls.
-        chkWorked = New CheckBox() With {.Text = "worked", .Left = DefaultTickerSpotLimit, .Top = 30, .AutoSize = True, .Font = stdfnt}
+        chkWorked = New CheckBox() With {.Text = "worked", .Left = 10, .Top = 30, .AutoSize = True, .Font = stdfnt}
         chkNewOne = New CheckBox() With {.Text = "new one", .Left = chkWorked.Right + 20, .Top = chkWorked.Top, .AutoSize = True, .Font = stdfnt}
         chkNewBand = New CheckBox() With {.Text = "new band", .Left = chkNewOne.Right + 20, .Top = chkWorked.Top, .AutoSize = True, .Font = stdfnt}
         chkNewBandMode = New CheckBox() With {.Text = "new band/mode", .Left = chkNewBand.Right + 20, .Top = chkWorked.Top, .AutoSize = True, .Font = stdfnt}
         GroupBoxSpots.Controls.Add(lblADIFInfo)
         lblADIFInfo.AutoSize = False
-        lblADIFInfo.Location = New Point(DefaultTickerSpotLimit, DefaultTickerSpotLimit)
+        lblADIFInfo.Location = New Point(10, 10)
         lblADIFInfo.Width = GroupBoxSpots.Width - 14
         lblADIFInfo.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         lblADIFInfo.TextAlign = ContentAlignment.MiddleRight

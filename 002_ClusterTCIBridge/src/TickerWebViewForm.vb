@@ -112,7 +112,7 @@ Partial Public Class TickerWebViewForm
         AddHandler _spotDownButton.Click, AddressOf SpotDownButton_Click
         _spotPanel.Controls.Add(_spotDownButton)
 
-        _spotValueLabel = New Label() With {.AutoSize = False, .Size = New Size(TitleBarHeight, 14), .TextAlign = ContentAlignment.MiddleCenter, .ForeColor = Color.Gainsboro, .Font = New Font("Consolas", 8.5F, FontStyle.Bold, GraphicsUnit.Point), .Location = New Point(64, 3), .Text = MaxTickerSpeed.ToString(CultureInfo.InvariantCulture)}
+        _spotValueLabel = New Label() With {.AutoSize = False, .Size = New Size(TitleBarHeight, 14), .TextAlign = ContentAlignment.MiddleCenter, .ForeColor = Color.Gainsboro, .Font = New Font("Consolas", 8.5F, FontStyle.Bold, GraphicsUnit.Point), .Location = New Point(64, 3), .Text = Form1.DefaultTickerSpotLimit.ToString(CultureInfo.InvariantCulture)}
         _spotPanel.Controls.Add(_spotValueLabel)
 
         _spotUpButton = CreateStepperButton(My.Resources.arrow_up)
@@ -165,7 +165,7 @@ Partial Public Class TickerWebViewForm
         SetTickerSpeed(If(_ownerForm IsNot Nothing, _ownerForm.TickerSpeed, 4))
         ' This already calls RefreshTickerEntries; before the page is ready that only builds and
         ' caches the payload.
-        SetTickerSpotLimit(If(_ownerForm IsNot Nothing, _ownerForm.TickerSpotLimit, MaxTickerSpeed))
+        SetTickerSpotLimit(If(_ownerForm IsNot Nothing, _ownerForm.TickerSpotLimit, Form1.DefaultTickerSpotLimit))
         ApplyScrollButtonVisual()
         ApplyTopMostButtonVisual()
         LayoutTitleBarControls()
@@ -713,12 +713,12 @@ Partial Public Class TickerWebViewForm
     Private Function GetTickerSpotLimit() As Integer
         Dim parsedLimit As Integer
         ' The spot limit lives only in this label's text. If the text does not parse, the limit
-        ' falls back to 10 (MaxTickerSpeed).
+        ' falls back to 10 (DefaultTickerSpotLimit).
         If Integer.TryParse(_spotValueLabel.Text, NumberStyles.Integer, CultureInfo.InvariantCulture, parsedLimit) Then
             Return ClampTickerSpotLimit(parsedLimit)
         End If
 
-        Return MaxTickerSpeed
+        Return Form1.DefaultTickerSpotLimit
     End Function
 
     Private Class TickerBrowserEntryPayload
