@@ -322,7 +322,7 @@ Public Class HamLib
                 Return match
 
             Else
-                Console.WriteLine($"GetCurrentRigInfo(): Model {_currentModel} not found in rig list", 2)
+                Console.WriteLine($"GetCurrentRigInfo(): Model {_currentModel} not found in rig list")
                 ' This placeholder is not cached, so each call with an unlisted model enumerates
                 ' all rigs again.
                 Return New RigInfo() With {.Model = _currentModel, .Manufacturer = "Unknown", .Name = "Unknown"}
@@ -348,7 +348,7 @@ Public Class HamLib
 
         ' Maps 1 to 2 and every other value to 1. For example, vfoInt 0 queries VFO 1 and vfoInt 1
         ' queries VFO 2.
-        Dim vfoIndex As UInteger = If(vfoInt = 1, 2, 1)
+        Dim vfo As UInteger = If(vfoInt = 1, RIG_VFO_B, RIG_VFO_A)
         Dim width As Long = 0
         Dim mode As ULong = 0
         ' -1 stays if the lambda throws before assigning rc, so that case reports "ERROR".
@@ -358,7 +358,7 @@ Public Class HamLib
         Try
             Dim t As Task(Of Boolean) = Task.Run(Function()
                                                      Try
-                                                         rc = rig_get_mode(_rig, vfoIndex, mode, width)
+                                                         rc = rig_get_mode(_rig, vfo, mode, width)
                                                          Return True
                                                      Catch ex As System.Exception
                                                          Console.WriteLine($"GetMode - inner exception: {ex.Message}")
@@ -393,16 +393,16 @@ Public Class HamLib
         ' becomes UNKNOWN(n).
         Select Case mode
 
-            Case 4 : Return "USB"
-            Case 8 : Return "LSB"
-            Case 2 : Return "CW"
-            Case 128 : Return "CWR"
-            Case 1 : Return "AM"
-            Case 32 : Return "FM"
-            Case 64 : Return "WFM"
-            Case 16 : Return "RTTY"
-            Case 2048 : Return "DIGU"
-            Case 1024 : Return "DIGL"
+            Case RigMode.RIG_MODE_USB : Return "USB"
+            Case RigMode.RIG_MODE_LSB : Return "LSB"
+            Case RigMode.RIG_MODE_CW : Return "CW"
+            Case RigMode.RIG_MODE_CWR : Return "CWR"
+            Case RigMode.RIG_MODE_AM : Return "AM"
+            Case RigMode.RIG_MODE_FM : Return "FM"
+            Case RigMode.RIG_MODE_WFM : Return "WFM"
+            Case RigMode.RIG_MODE_RTTY : Return "RTTY"
+            Case RigMode.RIG_MODE_PKTUSB : Return "DIGU"
+            Case RigMode.RIG_MODE_PKTLSB : Return "DIGL"
             Case Else : Return $"UNKNOWN({mode})"
 
         End Select
@@ -421,7 +421,7 @@ Public Class HamLib
         ' -999 stays if rig_get_freq never returned a code, and the result is then 0.
         Dim rc As Integer = -999
         ' For example, GetFrequency(0) reads VFO 1 and GetFrequency(1) reads VFO 2.
-        Dim vfo As Integer = If(vfoInt = 1, 2, 1) ' invert vfo
+        Dim vfo As Integer = If(vfoInt = 1, RIG_VFO_B, RIG_VFO_A) ' invert vfo
 
         ' do the blocking rig query in a separate task with timeout handling
         Try
@@ -472,7 +472,7 @@ Public Class HamLib
         Try
             ' Like GetFrequency, GetMode and SetMode, maps 1 to 2 and others to 1. Returns -1 with
             ' no handle, -99 on exception, otherwise the library's return code.
-            Return rig_set_freq(_rig, If(vfoIndex = 1, 2, 1), freqHz)
+            Return rig_set_freq(_rig, If(vfoIndex = 1, RIG_VFO_B, RIG_VFO_A), freqHz)
 
         Catch ex As System.Exception
             Return -99
@@ -483,7 +483,7 @@ Public Class HamLib
     Public Function SetMode(vfoIndex As Integer, mode As Integer) As Integer
         If _rig = IntPtr.Zero Then Return -1
         Try
-            Dim vfoForWrite As Integer = If(vfoIndex = 1, 2, 1)
+            Dim vfoForWrite As Integer = If(vfoIndex = 1, RIG_VFO_B, RIG_VFO_A)
             Dim width As Long = HamLib.RIG_PASSBAND_NOCHANGE
 
             Console.WriteLine($"DEBUG: rig_set_mode(vfo={vfoForWrite}, mode={mode}, width={width})")

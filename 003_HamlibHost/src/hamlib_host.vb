@@ -229,25 +229,25 @@ Module HamlibHost
             ' << 11. Aliases share one bit: CWL and CWU send CW, SAM sends the AM bit, and FT8 and
             ' FT4 send PKTUSB.
             Select Case modeName.ToUpperInvariant()
-                Case "USB" : modeValue = &H4
-                Case "LSB" : modeValue = &H8
-                Case "CW" : modeValue = &H2
-                Case "CWL" : modeValue = &H2
-                Case "CWU" : modeValue = &H2
-                Case "CWR" : modeValue = &H80  ' CW Reversed mode (RIG_MODE_CWR = 1 << 7)
-                Case "FM" : modeValue = &H20
-                Case "AM" : modeValue = &H1
-                Case "SAM" : modeValue = &H1
-                Case "DIGU" : modeValue = &H800
-                Case "DATAU" : modeValue = &H800
-                Case "PKTUSB" : modeValue = &H800
+                Case "USB" : modeValue = RigMode.RIG_MODE_USB
+                Case "LSB" : modeValue = RigMode.RIG_MODE_LSB
+                Case "CW" : modeValue = RigMode.RIG_MODE_CW
+                Case "CWL" : modeValue = RigMode.RIG_MODE_CW
+                Case "CWU" : modeValue = RigMode.RIG_MODE_CW
+                Case "CWR" : modeValue = RigMode.RIG_MODE_CWR  ' CW Reversed mode (RIG_MODE_CWR = 1 << 7)
+                Case "FM" : modeValue = RigMode.RIG_MODE_FM
+                Case "AM" : modeValue = RigMode.RIG_MODE_AM
+                Case "SAM" : modeValue = RigMode.RIG_MODE_AM
+                Case "DIGU" : modeValue = RigMode.RIG_MODE_PKTUSB
+                Case "DATAU" : modeValue = RigMode.RIG_MODE_PKTUSB
+                Case "PKTUSB" : modeValue = RigMode.RIG_MODE_PKTUSB
                 ' Additional digital modes
-                Case "FT8" : modeValue = &H800  ' Biased to USB
-                Case "FT4" : modeValue = &H800  ' Biased to USB
-                Case "DIGL" : modeValue = &H400
-                Case "DATAL" : modeValue = &H400
-                Case "PKTLSB" : modeValue = &H400
-                Case "RTTY" : modeValue = 16 ' RIG_MODE_RTTY = 1 << 4
+                Case "FT8" : modeValue = RigMode.RIG_MODE_PKTUSB  ' Biased to USB
+                Case "FT4" : modeValue = RigMode.RIG_MODE_PKTUSB  ' Biased to USB
+                Case "DIGL" : modeValue = RigMode.RIG_MODE_PKTLSB
+                Case "DATAL" : modeValue = RigMode.RIG_MODE_PKTLSB
+                Case "PKTLSB" : modeValue = RigMode.RIG_MODE_PKTLSB
+                Case "RTTY" : modeValue = RigMode.RIG_MODE_RTTY ' RIG_MODE_RTTY = 1 << 4
                 Case Else
                     WriteResponse($"MODESET_ERROR=UnknownMode:{modeName}")
                     Return
