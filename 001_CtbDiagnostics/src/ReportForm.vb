@@ -106,7 +106,7 @@ Partial Friend Class ReportForm
             dialog.OverwritePrompt = True
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
             ' The chosen path is captured in a local for the background task and the messages.
-            Dim gate = dialog.FileName
+            Dim zipPath = dialog.FileName
             ' Prevents a second run or closing the form while the ZIP is built off the UI thread.
             collectButton.Enabled = False
             enableButton.Enabled = False
@@ -115,9 +115,9 @@ Partial Friend Class ReportForm
             Try
                 ' Read here and passed in, so the worker only uses the captured value.
                 Dim appDirectory = AppDomain.CurrentDomain.BaseDirectory
-                Dim details = Await Task.Run(Function() ReportCollector.CreateZip(appDirectory, gate))
-                status.Text = "Report saved: " & gate & Environment.NewLine & details
-                MessageBox.Show(Me, "Your diagnostic ZIP is ready:" & Environment.NewLine & gate & Environment.NewLine & Environment.NewLine & "Please attach this ZIP to your reply to CTB support." & Environment.NewLine & details, "Diagnostic report ready", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Dim details = Await Task.Run(Function() ReportCollector.CreateZip(appDirectory, zipPath))
+                status.Text = "Report saved: " & zipPath & Environment.NewLine & details
+                MessageBox.Show(Me, "Your diagnostic ZIP is ready:" & Environment.NewLine & zipPath & Environment.NewLine & Environment.NewLine & "Please attach this ZIP to your reply to CTB support." & Environment.NewLine & details, "Diagnostic report ready", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Catch ex As Exception
                 status.Text = "Could not create report: " & ex.Message
                 MessageBox.Show(Me, status.Text, "Diagnostic report", MessageBoxButtons.OK, MessageBoxIcon.Error)
