@@ -150,8 +150,7 @@ Public Class CircleDetailData
         End If
 
         ' Moves the form only left or up, so its right and bottom edges stay on screen.
-        Dim location As Point = New Point(Math.Min(Me.Location.X, screenBounds.Right - Me.Width), Math.Min(Me.Location.Y, screenBounds.Bottom - Me.Height))
-        Me.Location = location
+        Me.Location = New Point(Math.Min(Me.Location.X, screenBounds.Right - Me.Width), Math.Min(Me.Location.Y, screenBounds.Bottom - Me.Height))
 
         checkMouseTimer.Interval = 100
 

@@ -38,10 +38,10 @@ Public Class Cluster
     Public Function ContainsPoint(point As Point, zoomFactor As Double, imageLocation As Point) As Boolean
         ' Get the screen position of the cluster center
 
-        Dim CirclePosition = Map.ConvertLatLonToXY(Lat, Lon, Map.originalImageSize.Width, Map.originalImageSize.Height, Map.imageZoomFactor)
+        Dim screenCenter = Map.ConvertLatLonToXY(Lat, Lon, Map.originalImageSize.Width, Map.originalImageSize.Height, Map.imageZoomFactor)
 
         ' Calculate the squared distance from the point to the cluster center
-        Dim distanceSquared As Double = (point.X - (CirclePosition.X + imageLocation.X)) ^ 2 + (point.Y - (CirclePosition.Y + imageLocation.Y)) ^ 2
+        Dim distanceSquared As Double = (point.X - (screenCenter.X + imageLocation.X)) ^ 2 + (point.Y - (screenCenter.Y + imageLocation.Y)) ^ 2
 
         ' Compare the squared distance to the squared CircleRadius
         Return distanceSquared <= CircleRadius ^ 2 * 1

@@ -42,7 +42,7 @@ Public Class GlobalSpotStore
 
             If timeToleranceMinutes > 0 Then
                 ' Round TIME based on the configured tolerance in minutes
-                Dim roundedMinute As Integer = Math.Round(CDbl(roundedTime.Minute) / timeToleranceMinutes) * timeToleranceMinutes
+                Dim roundedMinute As Integer = Math.Round(roundedTime.Minute / timeToleranceMinutes) * timeToleranceMinutes
                 ' Sixty minutes rolls over to the next hour. AddHours carries the change across
                 ' day boundaries.
                 If roundedMinute >= 60 Then

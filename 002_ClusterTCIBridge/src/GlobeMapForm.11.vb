@@ -67,7 +67,7 @@ Partial Public Class GlobeMapForm
         _isSpotterCallEnabled = helper.INI_ReadValueFromFile("GlobeMap", "ShowSpotterCall", "0", Form1.inifile) = "1"
         ' The default is formatted with the invariant culture so the saved text always uses "." as
         ' the decimal point, whatever the locale.
-        _autorotateSpeed = ClampAutorotateSpeed(helper.INI_ReadValueFromFile("GlobeMap", "AutorotateSpeed", 1.0D.ToString(CultureInfo.InvariantCulture), Form1.inifile))
+        _autorotateSpeed = ClampAutorotateSpeed(helper.INI_ReadValueFromFile("GlobeMap", "AutorotateSpeed", DefaultAutorotateSpeed.ToString(CultureInfo.InvariantCulture), Form1.inifile))
         _spotLimit = ClampSpotLimit(helper.INI_ReadValueFromFile("GlobeMap", "SpotLimit", DefaultGlobeSpotLimit.ToString(CultureInfo.InvariantCulture), Form1.inifile))
         _activeBandFilters = LoadActiveBandFilters()
         _activeModeFilters = LoadActiveModeFilters()
@@ -197,8 +197,8 @@ Partial Public Class GlobeMapForm
         ' 0.1 to 9999 or the assignment throws. ClampAutorotateSpeed must keep _autorotateSpeed
         ' inside that range.
         _autorotateSpeedNumeric = New NumericUpDown With {
-            .Minimum = 0.1D,
-            .Maximum = 9999.0D,
+            .Minimum = MinAutorotateSpeed,
+            .Maximum = MaxAutorotateSpeed,
             .DecimalPlaces = 1,
             .Increment = 1.0D,
             .Value = _autorotateSpeed,
@@ -222,8 +222,8 @@ Partial Public Class GlobeMapForm
         ' Value must lie within 1 to 300 or the assignment throws. ClampSpotLimit and
         ' DefaultGlobeSpotLimit (50) must stay inside that range.
         _spotLimitNumeric = New NumericUpDown With {
-            .Minimum = 1D,
-            .Maximum = 300D,
+            .Minimum = MinGlobeSpotLimit,
+            .Maximum = MaxGlobeSpotLimit,
             .Value = _spotLimit,
             .Width = 60,
             .BackColor = Color.FromArgb(35, 45, 58),

@@ -166,7 +166,7 @@ Partial Public Class GlobeMapForm
                     Dim visibleSpotCount As Integer = 0
                     ' The owner may already be closed; the visible count then stays 0.
                     If _ownerForm IsNot Nothing AndAlso Not _ownerForm.IsDisposed Then
-                        visibleSpotCount = _ownerForm.GetSpotTableStats().Item1
+                        visibleSpotCount = _ownerForm.GetSpotTableStats().VisibleCount
                     End If
 
                     UpdateSpotStatsLabel(_lastPayloadSpotCount, visibleSpotCount)

@@ -142,11 +142,11 @@ Partial Class GlobeMapForm
         ' location, and then the home and beam are sent as null.
         Dim hasHome = Math.Abs(homeLat) <= 90.0 AndAlso Math.Abs(homeLon) <= 180.0 AndAlso homeLat <> 999.0 AndAlso homeLon <> 999.0
         Dim beamColors = GetCurrentBeamColors()
-        Dim utcNow = GetCurrentGreylineUtc()
-        Dim sunPosition = GetSunGeographicPosition(utcNow)
-        Dim moonPosition = GetMoonGeographicPosition(utcNow)
-        Dim sunDistanceKm = GetSunDistanceKm(utcNow)
-        Dim moonDistanceKm = GetMoonDistanceKm(utcNow)
+        Dim greylineUtc = GetCurrentGreylineUtc()
+        Dim sunPosition = GetSunGeographicPosition(greylineUtc)
+        Dim moonPosition = GetMoonGeographicPosition(greylineUtc)
+        Dim sunDistanceKm = GetSunDistanceKm(greylineUtc)
+        Dim moonDistanceKm = GetMoonDistanceKm(greylineUtc)
         Dim issHasPosition As Boolean = False
         Dim issLat As Double = 0.0
         Dim issLon As Double = 0.0
@@ -202,9 +202,9 @@ Partial Class GlobeMapForm
             End If
         End If
 
-        Dim totalSpotCount As Integer = 0
+        Dim visibleSpotCount As Integer = 0
         If _ownerForm IsNot Nothing AndAlso Not _ownerForm.IsDisposed Then
-            totalSpotCount = _ownerForm.GetSpotTableStats().Item1
+            visibleSpotCount = _ownerForm.GetSpotTableStats().VisibleCount
         End If
         ' _spotLimit caps how many spots are sent. A missing owner yields an empty list.
         Dim visibleSpots = If(_ownerForm IsNot Nothing AndAlso Not _ownerForm.IsDisposed, _ownerForm.GetVisibleGlobeMapSpots(_spotLimit), New List(Of GlobeMapSpot)())
@@ -216,7 +216,7 @@ Partial Class GlobeMapForm
         ' The stats label is updated before the unchanged-payload check, so the counts refresh
         ' even when the spot update is skipped.
         _lastPayloadSpotCount = visibleSpots.Count
-        UpdateSpotStatsLabel(_lastPayloadSpotCount, totalSpotCount)
+        UpdateSpotStatsLabel(_lastPayloadSpotCount, visibleSpotCount)
         If _ownerForm IsNot Nothing AndAlso Not _ownerForm.IsDisposed Then
             _ownerForm.RecordUiSubsystemActivityExternal("GLOBE", "refresh payload spots=" & payload.spots.Count.ToString(CultureInfo.InvariantCulture))
         End If

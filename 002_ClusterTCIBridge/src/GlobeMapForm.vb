@@ -321,7 +321,7 @@ Partial Public Class GlobeMapForm
         Dim parsedValue As Decimal
         If Not Decimal.TryParse(rawValue, NumberStyles.Float, CultureInfo.InvariantCulture, parsedValue) AndAlso
            Not Decimal.TryParse(rawValue, NumberStyles.Float, CultureInfo.CurrentCulture, parsedValue) Then
-            parsedValue = 1.0D
+            parsedValue = DefaultAutorotateSpeed
         End If
 
         Return ClampAutorotateSpeed(parsedValue)
@@ -329,16 +329,15 @@ Partial Public Class GlobeMapForm
 
     ''' <summary>
     ''' Clamps to 0.1..9999 and rounds to one decimal, with midpoints going away from zero: 1.25
-    ''' becomes 1.3 and 1.24 becomes 1.2. These literals repeat Min/MaxAutorotateSpeed, so change
-    ''' both together.
+    ''' becomes 1.3 and 1.24 becomes 1.2. The bounds come from Min/MaxAutorotateSpeed.
     ''' </summary>
     Private Shared Function ClampAutorotateSpeed(value As Decimal) As Decimal
-        If value < 0.1D Then
-            Return 0.1D
+        If value < MinAutorotateSpeed Then
+            Return MinAutorotateSpeed
         End If
 
-        If value > 9999.0D Then
-            Return 9999.0D
+        If value > MaxAutorotateSpeed Then
+            Return MaxAutorotateSpeed
         End If
 
         Return Decimal.Round(value, 1, MidpointRounding.AwayFromZero)
@@ -610,21 +609,21 @@ Partial Public Class GlobeMapForm
                 textureGraphics.PixelOffsetMode = Drawing2D.PixelOffsetMode.HighQuality
                 textureGraphics.Clear(Color.Black)
 
-                For zoomRow As Integer = 0 To matrixHeight - 1
+                For tileRow As Integer = 0 To matrixHeight - 1
                     ' Edges come from cumulative positions rather than a fixed tile size, so
                     ' neighbouring tiles share a border with no gap or overlap. For example, 4096
                     ' px over 3 rows gives edges at 0, 1365, 2731 and 4096.
-                    Dim destTop As Integer = CInt(CDbl(zoomRow * textureHeight) / matrixHeight)
-                    Dim destBottom As Integer = CInt(CDbl((zoomRow + 1) * textureHeight) / matrixHeight)
-                    For zoomCol As Integer = 0 To matrixWidth - 1
-                        Dim destLeft As Integer = CInt(CDbl(zoomCol * textureWidth) / matrixWidth)
-                        Dim destRight As Integer = CInt(CDbl((zoomCol + 1) * textureWidth) / matrixWidth)
+                    Dim destTop As Integer = CInt(tileRow * textureHeight / matrixHeight)
+                    Dim destBottom As Integer = CInt((tileRow + 1) * textureHeight / matrixHeight)
+                    For tileCol As Integer = 0 To matrixWidth - 1
+                        Dim destLeft As Integer = CInt(tileCol * textureWidth / matrixWidth)
+                        Dim destRight As Integer = CInt((tileCol + 1) * textureWidth / matrixWidth)
                         ' Tiles are read from levelRoot\column\row plus the file extension of the
                         ' first tile found. A missing tile is skipped, so its cell stays black
                         ' from the Clear above.
                         Dim tilePath As String = IO.Path.Combine(levelRoot,
-                            zoomCol.ToString(CultureInfo.InvariantCulture),
-                            zoomRow.ToString(CultureInfo.InvariantCulture) & IO.Path.GetExtension(firstTilePath))
+                            tileCol.ToString(CultureInfo.InvariantCulture),
+                            tileRow.ToString(CultureInfo.InvariantCulture) & IO.Path.GetExtension(firstTilePath))
                         If Not IO.File.Exists(tilePath) Then
                             Continue For
                         End If

@@ -72,7 +72,7 @@ Public Class GreylineDrawer
                 DrawGreylineLegend(g, viewportBounds)
             End If
         Catch ex As Exception
-            Logger.WriteDebug("GreylineDrawer - DrawGreyline2: Error ex=" & ex.Message, 2)
+            Logger.WriteDebug("GreylineDrawer - DrawGreyline2: Error ex=" & ex.Message, LogLevel.Error)
         End Try
     End Sub
 
@@ -87,7 +87,7 @@ Public Class GreylineDrawer
             End If
             currentTime = currentTime.AddMinutes(15)
             If greylineColor = Nothing Then greylineColor = Color.FromArgb(128, 61, 59, 92)
-            Dim strongGreyline As Color = Color.FromArgb(70, CInt(greylineColor.R), CInt(greylineColor.G), CInt(greylineColor.B))
+            Dim strongGreyline As Color = Color.FromArgb(70, greylineColor.R, greylineColor.G, greylineColor.B)
             Dim points As Integer = 360
             ' A VB upper bound of points gives points + 1 elements. The last element is filled in
             ' after the loop.
@@ -98,10 +98,10 @@ Public Class GreylineDrawer
             For i As Integer = 0 To points - 1
                 Dim longitude As Double = (-180.0 + (360.0 / points) * i)
                 Dim solarHourAngle As Double = (currentTime.Hour + (currentTime.Minute / 60.0) + (longitude / 15.0) - 12) * 15.0
-                Dim solarLatitude As Double = -Math.Atan(-Math.Cos(solarHourAngle * Math.PI / 180) / Math.Tan(solarDeclination * Math.PI / 180)) * 180.0 / Math.PI
-                Dim y As Single = CSng((longitude + 180) * (mapWidth / 360)) + imageLocation.X
-                Dim x As Single = CSng((90.0 - solarLatitude) * (mapHeight / 180)) + imageLocation.Y
-                controlPoints(i) = New PointF(y, x)
+                Dim terminatorLatitude As Double = -Math.Atan(-Math.Cos(solarHourAngle * Math.PI / 180) / Math.Tan(solarDeclination * Math.PI / 180)) * 180.0 / Math.PI
+                Dim x As Single = CSng((longitude + 180) * (mapWidth / 360)) + imageLocation.X
+                Dim y As Single = CSng((90.0 - terminatorLatitude) * (mapHeight / 180)) + imageLocation.Y
+                controlPoints(i) = New PointF(x, y)
             Next
             If antialias = True Then
                 Dim darkBrush As Brush = New SolidBrush(greylineColor)
@@ -134,7 +134,7 @@ Public Class GreylineDrawer
             g.DrawCurve(strongerPen, controlPoints)
             strongerPen.Dispose()
         Catch ex As Exception
-            Logger.WriteDebug("GreylineDrawer - DrawGreyline2: Error ex=" & ex.Message, 2)
+            Logger.WriteDebug("GreylineDrawer - DrawGreyline2: Error ex=" & ex.Message, LogLevel.Error)
         End Try
     End Sub
 
@@ -142,14 +142,14 @@ Public Class GreylineDrawer
         Dim solarData = CalculateSolarData(utcTime)
         Dim sinSubsolarLatitude As Double = Math.Sin(solarData.latitude)
         Dim cosSubsolarLatitude As Double = Math.Cos(solarData.latitude)
-        Dim longitudeCosines(GreylineMaskWidth - 1) As Double
+        Dim hourAngleCosines(GreylineMaskWidth - 1) As Double
 
         For x As Integer = 0 To GreylineMaskWidth - 1
             ' Columns span -180 to +180 inclusive: x = 0 is -180 and x = 1439 is +180. Subtracting
             ' the subsolar longitude gives the hour angle. Its cosine depends only on the column,
             ' so it is computed once per column.
-            Dim longitude As Double = DegreesToRadians(NormalizeLongitude(-180.0 + (x * 360.0 / (GreylineMaskWidth - 1)) - solarData.longitude))
-            longitudeCosines(x) = Math.Cos(longitude)
+            Dim hourAngle As Double = DegreesToRadians(NormalizeLongitude(-180.0 + (x * 360.0 / (GreylineMaskWidth - 1)) - solarData.longitude))
+            hourAngleCosines(x) = Math.Cos(hourAngle)
         Next
 
         Dim mask As New Bitmap(GreylineMaskWidth, GreylineMaskHeight, Imaging.PixelFormat.Format32bppArgb)
@@ -171,8 +171,8 @@ Public Class GreylineDrawer
                 For x As Integer = 0 To GreylineMaskWidth - 1
                     ' This is the sine of the solar elevation at the pixel, from the spherical law
                     ' of cosines. CalculateTwilightFactor expects a sine, not an angle.
-                    Dim solarElevation As Double = sinLatitude * sinSubsolarLatitude + cosLatitude * cosSubsolarLatitude * longitudeCosines(x)
-                    Dim twilightFactor As Double = CalculateTwilightFactor(solarElevation)
+                    Dim sinSolarElevation As Double = sinLatitude * sinSubsolarLatitude + cosLatitude * cosSubsolarLatitude * hourAngleCosines(x)
+                    Dim twilightFactor As Double = CalculateTwilightFactor(sinSolarElevation)
                     Dim alpha As Integer = CInt(overlayColor.A * twilightFactor)
                     ' Daylight pixels are skipped and keep their zero bytes.
                     If alpha <= 0 Then Continue For
@@ -467,7 +467,7 @@ Public Class GreylineDrawer
             Next
             Return shiftedPoints
         Catch ex As Exception
-            Logger.WriteDebug("GreylineDrawer - InflateCurve: Error ex=" & ex.Message, 2)
+            Logger.WriteDebug("GreylineDrawer - InflateCurve: Error ex=" & ex.Message, LogLevel.Error)
             Return Nothing
         End Try
     End Function

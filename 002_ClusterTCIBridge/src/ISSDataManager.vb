@@ -466,8 +466,7 @@ Public Class ISSDataManager
         ' Semi-Major Axis (in km) berechnen
         Dim a As Double = (398600.4418 / (n_rad ^ 2)) ^ (1 / 3)
         ' Altitude above a spherical Earth of mean radius 6371 km, not above the WGS-84 ellipsoid.
-        Dim altitude As Double = a - R
-        Return altitude
+        Return a - R
     End Function
 
     ''' <summary>

@@ -41,8 +41,7 @@ Partial Public Class Map
 
         greylineDrawer = New GreylineDrawer()
 
-        Dim mapstyleini = INI_ReadValueFromFile("Map", "Style", "", Form1.inifile)
-        mapstyle = mapstyleini
+        mapstyle = INI_ReadValueFromFile("Map", "Style", "", Form1.inifile)
 
         ' This is overridden further down by the "OnTop" setting.
         Me.TopMost = True
@@ -243,8 +242,8 @@ Partial Public Class Map
         Dim propMBIni = INI_ReadValueFromFile("Map", "PropMinutesBack", "", Form1.inifile)
         Dim propWidthIni = INI_ReadValueFromFile("Map", "PropWidth", "", Form1.inifile)
 
-        Dim propmodeIni = INI_ReadValueFromFile("Map", "PropFollowRadio", "", Form1.inifile)
-        cbFollowRadio.Checked = (propmodeIni = "1")
+        Dim propFollowRadioIni = INI_ReadValueFromFile("Map", "PropFollowRadio", "", Form1.inifile)
+        cbFollowRadio.Checked = (propFollowRadioIni = "1")
 
         If String.IsNullOrEmpty(propOPmodeIni) Then
             propOPmodeIni = "PHONE"
@@ -294,8 +293,7 @@ Partial Public Class Map
     End Sub
     Private Sub MapMenuItem_Click(sender As Object, e As EventArgs)
         Dim menuItem = DirectCast(sender, ToolStripMenuItem)
-        Dim _mapName = CStr(menuItem.Tag)
-        mapstyle = _mapName
+        mapstyle = CStr(menuItem.Tag)
 
         ' Highlight and update map logic here
         DirectCast(MenuStrip1.Renderer, CustomMenuRenderer).SetSelectedSubMenuItem(menuItem)

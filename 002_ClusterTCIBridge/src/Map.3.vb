@@ -26,8 +26,7 @@ Partial Public Class Map
     ' Globale Variable, um die Position des aktiven Kreises zu speichern
     Private moonHoverData As MoonObserverModule.MoonObserverData
     ''' <summary>
-    ''' This value serves as a pixel margin, the marker half-size, the tooltip gap and the repaint
-    ''' batch size, so changing it changes all of these.
+    ''' The number of buffered spots after which the map repaints.
     ''' </summary>
     Private Const bufferThreshold As Integer = 10
     Public greatCirclePoints As List(Of PointF)
@@ -446,17 +445,17 @@ Partial Public Class Map
             moonHoverTooltip = New CustomTooltipForm()
         End If
 
-        ' bufferThreshold is reused here as a 10-pixel gap between the moon and the tooltip.
-        Dim tooltipLocation As Point = Me.PointToScreen(New Point(moonScreenBounds.Right + bufferThreshold,
-                                                                  moonScreenBounds.Top + bufferThreshold))
+        ' A 10-pixel gap between the moon and the tooltip.
+        Dim tooltipLocation As Point = Me.PointToScreen(New Point(moonScreenBounds.Right + 10,
+                                                                  moonScreenBounds.Top + 10))
         Dim screenBounds As Rectangle = Screen.FromControl(Me).WorkingArea
         Dim tooltipSize As New Size(190, 120)
 
         ' When the assumed 190 by 120 tooltip would run off the right edge, it is placed left of
         ' the moon instead.
         If tooltipLocation.X + tooltipSize.Width > screenBounds.Right Then
-            tooltipLocation.X = Me.PointToScreen(New Point(moonScreenBounds.Left - tooltipSize.Width - bufferThreshold,
-                                                          moonScreenBounds.Top + bufferThreshold)).X
+            tooltipLocation.X = Me.PointToScreen(New Point(moonScreenBounds.Left - tooltipSize.Width - 10,
+                                                          moonScreenBounds.Top + 10)).X
         End If
 
         If tooltipLocation.Y + tooltipSize.Height > screenBounds.Bottom Then
@@ -541,8 +540,8 @@ Partial Public Class Map
     End Sub
 
     Public Sub DrawCluster(g As Graphics, latitude As Double, longitude As Double, callsign As String, bgColor As Integer, fgColor As Integer, mapWidth As Integer, mapHeight As Integer, spotter As String, dxcountry As String, dxcontinent As String, freq As Double, mode As String, time As String, timestamp As Date, _drawCircle As Boolean, ByVal forWeb As Boolean)
-        ' The marker radius is tied to bufferThreshold.
-        Dim circleSize As Integer = bufferThreshold
+        ' The marker radius.
+        Dim circleSize As Integer = 10
         Dim spotKeyCallsignFreq = $"{callsign}_{freq}"
 
         ' Only the first row for a callsign on a frequency is taken. Rows arrive sorted oldest
@@ -570,25 +569,25 @@ Partial Public Class Map
             ' Compute target area in scaled image
             Dim position = ConvertLatLonToXY(latitude, longitude, originalImageSize.Width, originalImageSize.Height, imageZoomFactor)
             drawnClusters(clusterKey).CirclePosition = position
-            Dim targetRect = New Rectangle(position.X - bufferThreshold, position.Y - bufferThreshold, bufferThreshold * 2, bufferThreshold * 2)
+            Dim targetRect = New Rectangle(position.X - 10, position.Y - 10, 20, 20)
 
             ' While not zooming, a position whose 20 by 20 marker would cross a map edge is moved
             ' to 10 pixels inside that edge.
             If Not isZooming Then
                 If targetRect.Left < 0 Then
-                    position.X = bufferThreshold
+                    position.X = 10
                 End If
                 If targetRect.Right > mapWidth Then
-                    position.X = mapWidth - bufferThreshold
+                    position.X = mapWidth - 10
                 End If
                 If targetRect.Top < 0 Then
-                    position.Y = bufferThreshold
+                    position.Y = 10
                 End If
                 If targetRect.Bottom > mapHeight Then
-                    position.Y = mapHeight - bufferThreshold
+                    position.Y = mapHeight - 10
                 End If
             End If
-            targetRect.Location = New Point(position.X - bufferThreshold, position.Y - bufferThreshold)
+            targetRect.Location = New Point(position.X - 10, position.Y - 10)
 
             ' limit number of spots on screen
             If processedSpots.Count >= Globals.MapMaxSpotCount Then

@@ -10,13 +10,12 @@ Partial Public Class Map
         If _drawCircle Then
 
 
-            ' Radius of the count circle in pixels. This local hides the class constant of the
-            ' same value, so the circle is 20 × 20 centred on spotPosition.
-            Dim bufferThreshold = 10
+            ' Radius of the count circle in pixels, so the circle is 20 × 20 centred on spotPosition.
+            Dim circleRadius = 10
 
             ' Circle settings
-            Dim diameter As Integer = bufferThreshold * 2 ' Diameter is twice the radius (bufferThreshold)
-            Dim circleRectangle As New Rectangle(spotPosition.X - bufferThreshold, spotPosition.Y - bufferThreshold, diameter, diameter)
+            Dim diameter As Integer = circleRadius * 2 ' Diameter is twice the radius (circleRadius)
+            Dim circleRectangle As New Rectangle(spotPosition.X - circleRadius, spotPosition.Y - circleRadius, diameter, diameter)
 
             ' Fill the circle with the background color
             Using brush As New SolidBrush(backgroundColor)
@@ -406,7 +405,7 @@ Partial Public Class Map
 
     ''' <summary>
     ''' The step count is the straight-line pixel distance between the endpoints on screen, at least
-    ''' bufferThreshold (10). Example: endpoints 250 px apart give 250 steps and coincident
+    ''' 10. Example: endpoints 250 px apart give 250 steps and coincident
     ''' endpoints give 10, which also keeps the later division by steps away from zero. The distance
     ''' ignores the seam, so endpoints near opposite edges give a large count.
     ''' </summary>
@@ -416,7 +415,7 @@ Partial Public Class Map
         Dim pt1 As PointF = ConvertLatLonToXY(lat1, lon1, originalImageSize.Width, originalImageSize.Height, imageZoomFactor)
         Dim pt2 As PointF = ConvertLatLonToXY(lat2, lon2, originalImageSize.Width, originalImageSize.Height, imageZoomFactor)
         Dim distance As Double = Math.Sqrt((pt2.X - pt1.X) ^ 2 + (pt2.Y - pt1.Y) ^ 2)
-        Return Math.Max(bufferThreshold, CInt(distance))
+        Return Math.Max(10, CInt(distance))
     End Function
 
 

@@ -116,14 +116,14 @@ Partial Public Class Map
                 Dim speed As Double = velocityData.Item1
                 Dim altitudeRounded As Integer = CInt(velocityData.Item2)
 
-                Dim path As String = $"ISS (Dist: {distance} km)" & vbNewLine
+                Dim distanceLine As String = $"ISS (Dist: {distance} km)" & vbNewLine
                 Dim posLine As String = $"Lat: {latitude} Lon: {longitude}" & vbNewLine
                 Dim lookLine As String = $"AZ: {az} EL: {el}" & vbNewLine
 
-                Dim courseviewLine = $"Altitude: {altitudeRounded} km" & vbNewLine
+                Dim altitudeLine = $"Altitude: {altitudeRounded} km" & vbNewLine
 
                 Dim speedLine As String = $"Speed: {speed} km/h"
-                trackingText = path & posLine & lookLine & courseviewLine & speedLine
+                trackingText = distanceLine & posLine & lookLine & altitudeLine & speedLine
             Else
                 Dim lat As Double = ISSCoord.Latitude
                 Dim lon As Double = ISSCoord.Longitude
@@ -321,7 +321,7 @@ Partial Public Class Map
         Else
             textBrush = New SolidBrush(Color.Yellow)
         End If
-        Dim pointOnMape As Point = ConvertLatLonToXY(closestPrediction.Latitude, closestPrediction.Longitude,
+        Dim closestPointOnMap As Point = ConvertLatLonToXY(closestPrediction.Latitude, closestPrediction.Longitude,
                                                          originalImageSize.Width, originalImageSize.Height,
                                                          imageZoomFactor)
         DrawPredictedISSVisibilityOutline(g, closestPrediction.Latitude, closestPrediction.Longitude)
@@ -336,13 +336,13 @@ Partial Public Class Map
         Dim azimuthTextLine As String = "Azimuth: " & Math.Round(azimuth, 2).ToString("F1") & "°"
         Dim elevationTextLine As String = "Elevation: " & Math.Round(elevation, 2).ToString("F1") & "°"
 
-        Dim providerText As String = PredTimeTextLine & vbNewLine &
+        Dim predictionText As String = PredTimeTextLine & vbNewLine &
                                   distanceTextLine & vbNewLine &
                                   azimuthTextLine & vbNewLine &
                                   elevationTextLine
 
-        Dim textSize As SizeF = g.MeasureString(providerText, font)
-        Dim textPositionX As Integer = pointOnMape.X
+        Dim textSize As SizeF = g.MeasureString(predictionText, font)
+        Dim textPositionX As Integer = closestPointOnMap.X
         Dim textPosition As PointF
 
         If textPositionX + textSize.Width > Width Then
@@ -350,17 +350,17 @@ Partial Public Class Map
         End If
 
         ' The text block sits 45 px above the chosen track point.
-        textPosition = New PointF(textPositionX, pointOnMape.Y - 45)
+        textPosition = New PointF(textPositionX, closestPointOnMap.Y - 45)
         Dim shadowBrush As New SolidBrush(Color.Black)
         Dim shadowPosition As PointF = New PointF(textPosition.X + 1, textPosition.Y + 1)
-        g.DrawString(providerText, font, shadowBrush, shadowPosition)
+        g.DrawString(predictionText, font, shadowBrush, shadowPosition)
         shadowBrush.Dispose()
 
-        g.DrawString(providerText, font, textBrush, textPosition)
+        g.DrawString(predictionText, font, textBrush, textPosition)
 
         Dim pen As New Pen(Color.Red, 1)
-        ' A red tick 2 × bufferThreshold (20 px) tall marks the chosen point.
-        g.DrawLine(pen, pointOnMape.X, pointOnMape.Y - bufferThreshold, pointOnMape.X, pointOnMape.Y + bufferThreshold)
+        ' A red tick 20 px tall marks the chosen point.
+        g.DrawLine(pen, closestPointOnMap.X, closestPointOnMap.Y - 10, closestPointOnMap.X, closestPointOnMap.Y + 10)
 
         font.Dispose()
         textBrush.Dispose()
@@ -475,9 +475,9 @@ Partial Public Class Map
             Using font As New Font("Arial", 8.5, FontStyle.Bold)
 
                 ' These are the shared stock brushes, so they are not disposed here.
-                Dim textColor As Brush = Brushes.Black
+                Dim shadowBrush As Brush = Brushes.Black
 
-                Dim textBoxColor As Brush = Brushes.Orange
+                Dim textBrush As Brush = Brushes.Orange
 
                 Dim textSize As SizeF = g.MeasureString(infoText, font)
                 Dim textPosition As PointF
@@ -487,7 +487,7 @@ Partial Public Class Map
                     ' If the text fits to the right of the sun within the unzoomed map width, it
                     ' goes there with a 10 px gap. Otherwise it goes to the left with a 10 px gap.
                     textPosition = New PointF(
-                                     posOnMap.X + sunImageWidth \ 2 + bufferThreshold,
+                                     posOnMap.X + sunImageWidth \ 2 + 10,
                                        posOnMap.Y - CLng(textSize.Height) \ 2)
 
                 Else
@@ -496,12 +496,12 @@ Partial Public Class Map
                 End If
 
                 ' Draw shadow
-                Dim shadowOffset As New PointF(textPosition.X + 1, textPosition.Y + 1)
+                Dim shadowPosition As New PointF(textPosition.X + 1, textPosition.Y + 1)
 
                 ' Draw main text
-                g.DrawString(infoText, font, textColor, shadowOffset)
+                g.DrawString(infoText, font, shadowBrush, shadowPosition)
                 ' The black copy offset by 1 px acts as a shadow under the orange text.
-                g.DrawString(infoText, font, textBoxColor, textPosition)
+                g.DrawString(infoText, font, textBrush, textPosition)
             End Using
         End If
 
@@ -547,7 +547,7 @@ Partial Public Class Map
         Dim shadowBrush As New SolidBrush(Color.Black)
         Dim localTimeBrush As New SolidBrush(Color.Lime)
         Dim utcTimeBrush As New SolidBrush(Color.Yellow)
-        Dim startX As Integer = bufferThreshold
+        Dim startX As Integer = 10
         ' The two lines start 50 px above the bottom edge and sit 20 px apart.
         Dim startY As Integer = ClientSize.Height - startX - 40  ' Position at the bottom left
         g.DrawString($"Local Time: {localTime}", font, shadowBrush, startX + 1, startY + 1) ' Shadow effect
@@ -571,9 +571,9 @@ Partial Public Class Map
 
         If Form1.ISSManager.TLEDataAvailable Then
             Dim visibilityRadius As Double = 2250 ' Visibility radius in kilometers
-            Dim apex = 80
+            Dim outlinePointCount = 80
             Dim ISSCoord = Form1.ISSManager.GetISSPosition()
-            Dim visibilityPoints = Form1.ISSManager.GetISSVisibilityPoints(visibilityRadius, ISSCoord.Latitude, ISSCoord.Longitude, apex)
+            Dim visibilityPoints = Form1.ISSManager.GetISSVisibilityPoints(visibilityRadius, ISSCoord.Latitude, ISSCoord.Longitude, outlinePointCount)
 
             If visibilityPoints IsNot Nothing AndAlso visibilityPoints.Count >= 3 Then
                 ' Create a GraphicsPath for the polygon

@@ -134,7 +134,7 @@ Partial Public Class Map
         Return Nothing
     End Function
 
-    Private Sub NumericUpDown1_ValueChanged(sender As Object, e As EventArgs) Handles numAzimuth.ValueChanged
+    Private Sub numAzimuth_ValueChanged(sender As Object, e As EventArgs) Handles numAzimuth.ValueChanged
         Form1.beamAzimuth = numAzimuth.Value
         Me.Invalidate()  'trigger redraw
     End Sub
@@ -251,7 +251,7 @@ Partial Public Class Map
             helper.INI_WriteValueToFile("Map", "Propagation", "0", Form1.inifile)
             PropagationGlobals.CurrentSettings.PropEnabled = False
             Me.Invalidate()
-            TSMenuProp.BackColor = Color.FromArgb(50, 65, 75)
+            TSMenuProp.BackColor = MenuStripTheme.MenuBackColor
             pnlProp.Visible = False
         Else
             helper.INI_WriteValueToFile("Map", "Propagation", "1", Form1.inifile)
@@ -304,7 +304,7 @@ Partial Public Class Map
         Me.Invalidate()
     End Sub
 
-    Private Sub Label5_Click(sender As Object, e As EventArgs) Handles lblDigiColor.Click
+    Private Sub lblDigiColor_Click(sender As Object, e As EventArgs) Handles lblDigiColor.Click
         Dim DigiColor As Color = PropagationGlobals.CurrentSettings.DigiColor
         ' Open color dialog for user to pick a color
         Dim colorDialog As ColorDialog = New ColorDialog()

@@ -113,7 +113,7 @@ Public Class MapWebRenderService
         pendingRenderException = Nothing
         pendingRenderResult = Nothing
 
-        pendingPost = CType(Sub()
+        pendingPost = Sub()
                                          ' Taken and cleared on the render thread, so one post
                                          ' runs its action at most once.
                                          Dim localAction As Func(Of Map, Object) = pendingRenderAction
@@ -128,7 +128,7 @@ Public Class MapWebRenderService
                                          Finally
                                              renderCompletedEvent.Set()
                                          End Try
-                                     End Sub, Action)
+                                     End Sub
         renderRequestedEvent.Set()
 
         ' Waits with no timeout until the Finally block below sets the event.
@@ -203,7 +203,7 @@ Public Class MapWebRenderService
                 ' Item1 is the base image, and this method disposes it after drawing. Item2 is the
                 ' style's default greyline color. Without a brightness or contrast in the request
                 ' the style's stored or default values stay.
-                Dim mapResult = If(indivBrightness = SlowRenderStageThresholdMs AndAlso indivContrast = SlowRenderStageThresholdMs,
+                Dim mapResult = If(indivBrightness = 1000 AndAlso indivContrast = 1000,
                     map.setMapWeb(renderMap), map.setMapWeb(renderMap, webBrightness, webContrast))
                 stageSw.Stop()
                 LogSlowStage("setMapWeb", stageSw.ElapsedMilliseconds, renderMap)
@@ -252,7 +252,7 @@ Public Class MapWebRenderService
 
                 If showGreyline Then
                     Dim greylineColor = mapGreylineColor
-                    If indivGreylineColor <> SlowRenderStageThresholdMs Then greylineColor = Color.FromArgb(indivGreylineColor)
+                    If indivGreylineColor <> 1000 Then greylineColor = Color.FromArgb(indivGreylineColor)
                     currentStage = "DrawWebGreyline"
                     Logger.WriteExtended("Render BEFORE DrawWebGreyline")
                     stageSw.Restart()
@@ -349,7 +349,7 @@ Public Class MapWebRenderService
     ''' used, and 1.0 when the style has no entry.
     ''' </summary>
     Private Shared Function ResolveBrightness(renderMap As String, indivBrightness As Integer) As Single
-        If indivBrightness <> SlowRenderStageThresholdMs Then
+        If indivBrightness <> 1000 Then
             Return indivBrightness / 100.0F
         End If
 
@@ -362,7 +362,7 @@ Public Class MapWebRenderService
     End Function
 
     Private Shared Function ResolveContrast(renderMap As String, indivContrast As Integer) As Single
-        If indivContrast <> SlowRenderStageThresholdMs Then
+        If indivContrast <> 1000 Then
             Return indivContrast / 100.0F
         End If
 
@@ -379,7 +379,7 @@ Public Class MapWebRenderService
     ''' center line.
     ''' </summary>
     Private Shared Function ResolveBeamColor(renderMap As String, overrideArgb As Integer, outerBeam As Boolean) As Color
-        If overrideArgb <> SlowRenderStageThresholdMs Then
+        If overrideArgb <> 1000 Then
             Return Color.FromArgb(overrideArgb)
         End If
 

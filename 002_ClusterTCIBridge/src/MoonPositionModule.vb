@@ -63,30 +63,30 @@ Public Module MoonPositionModule
         Dim Dec As Double
 
         ' Argument of Latitude (Mean distance from the node)
-        Dim beta As Double = rad * (93.272 + 13.22935 * days)
+        Dim argumentOfLatitude As Double = rad * (93.272 + 13.22935 * days)
 
         ' Ecliption Latitude
-        b = rad * (5.128 * Math.Sin(beta))
+        b = rad * (5.128 * Math.Sin(argumentOfLatitude))
 
         ' Berechnung der Rektaszension und Deklination (RA und DEC) des Mondes
         Ra = RightAscension(l, b)
         Dec = Declination(l, b)
 
-        ' Berechnung des Greenwich-Meridiansternzeit (GMT)
-        Dim gmt As Double = rad * (280.16 + 360.9856235 * days) Mod (2 * Math.PI)
+        ' Berechnung des Greenwich-Meridiansternzeit (GMST)
+        Dim gmst As Double = rad * (280.16 + 360.9856235 * days) Mod (2 * PI)
         ' VB Mod keeps the sign of the dividend, so dates before J2000 give a negative angle that
         ' needs lifting into 0..2π.
-        If gmt < 0 Then gmt += 2 * Math.PI
+        If gmst < 0 Then gmst += 2 * PI
 
         ' Berechnung der terrestrischen Länge (Longitude) des Mondes
-        Dim longitude As Double = (Ra - gmt) * 180 / Math.PI
+        Dim longitude As Double = (Ra - gmst) * 180 / PI
 
         ' Normalisierung der Länge auf den Bereich [-180, 180]
         If longitude > 180 Then longitude -= 360
         If longitude < -180 Then longitude += 360
 
         ' Berechnung der terrestrischen Breite (Latitude) des Mondes
-        Dim latitude As Double = Dec * 180 / Math.PI
+        Dim latitude As Double = Dec * 180 / PI
 
         ' Rückgabe der geografischen Koordinaten des Mondes als Tupel
         Return (latitude, longitude)
@@ -103,10 +103,7 @@ Public Module MoonPositionModule
         Dim M As Double = rad * (134.963 + 13.064993 * days)
 
         ' Berechnung der mittleren Entfernung des Mondes von der Erde
-        Dim r As Double = 385001 - 20905 * Math.Cos(M)
-
-
-        Return r
+        Return 385001 - 20905 * Math.Cos(M)
     End Function
 
 End Module

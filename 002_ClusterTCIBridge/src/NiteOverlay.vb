@@ -87,9 +87,9 @@ Public Class NiteOverlay
     ' Returns the radius of the shadow for a specified viewing angle.
     Private Function GetShadowRadiusFromAngle(angle As Double) As Double
 
-        Dim radians As Double = ((shadowRadius * 2) * Math.PI) / 360 * angle
+        Dim arcLength As Double = ((shadowRadius * 2) * Math.PI) / 360 * angle
 
-        Return shadowRadius - radians
+        Return shadowRadius - arcLength
 
     End Function
 

@@ -215,11 +215,11 @@ WHERE TimestampUtc >= @cutoff
                             ' Tuple includes Modegroup as 6th element (index 5)
                             Dim dxLat = reader.GetDouble(0)
                             Dim dxLon = reader.GetDouble(1)
-                            Dim spotLat = reader.GetDouble(2)
-                            Dim spotLon = reader.GetDouble(3)
+                            Dim spotterLat = reader.GetDouble(2)
+                            Dim spotterLon = reader.GetDouble(3)
                             Dim band As String = If(reader.IsDBNull(4), "", reader.GetString(4))
                             Dim modegroup As String = If(reader.IsDBNull(5), "", reader.GetString(5))
-                            result.Add((dxLat, dxLon, spotLat, spotLon, band, modegroup))
+                            result.Add((dxLat, dxLon, spotterLat, spotterLon, band, modegroup))
                         End While
                     End Using
                 End Using

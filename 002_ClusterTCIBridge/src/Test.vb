@@ -93,19 +93,19 @@ Public Class Test
     End Sub
 
     Private Sub Map_MouseWheel(sender As Object, e As MouseEventArgs)
-        Const ZERO_STEP_DOUBLE As Double = 0.1
+        Const ZOOM_STEP As Double = 0.1
         Const MIN_ZOOM As Double = 1
         Const MAX_ZOOM As Double = 5
 
         ' Berechne den Relativen Zoom
-        Dim imageRelativeZoomFactor As Double = imageZoomFactor
+        Dim previousZoomFactor As Double = imageZoomFactor
         ' Berechne den neuen Zoom-Faktor
         If e.Delta > 0 AndAlso (imageZoomFactor < MAX_ZOOM) Then
             ' Zoom-in is allowed while the factor is below 5, and zoom-out only if the result
             ' stays at least 1. Ten notches up from 1 give about 2.
-            imageZoomFactor += ZERO_STEP_DOUBLE
-        ElseIf e.Delta < 0 AndAlso (imageZoomFactor - ZERO_STEP_DOUBLE >= MIN_ZOOM) Then
-            imageZoomFactor -= ZERO_STEP_DOUBLE
+            imageZoomFactor += ZOOM_STEP
+        ElseIf e.Delta < 0 AndAlso (imageZoomFactor - ZOOM_STEP >= MIN_ZOOM) Then
+            imageZoomFactor -= ZOOM_STEP
         End If
 
         ' Berechnung der relativen Mausposition zur PictureBox
@@ -115,7 +115,7 @@ Public Class Test
         ' Anpassen der Matrix für das Zoomen
         Dim px As Single = CSng(xRelative * pbMap.Width)
         Dim py As Single = CSng(yRelative * pbMap.Height)
-        Dim scaleStep As Single = CSng(imageZoomFactor / imageRelativeZoomFactor)
+        Dim scaleStep As Single = CSng(imageZoomFactor / previousZoomFactor)
         ' Each wheel step scales about the cursor and keeps any pan made by dragging.
         GlobaleMatrix.Translate(-px, -py, MatrixOrder.Append)
         GlobaleMatrix.Scale(scaleStep, scaleStep, MatrixOrder.Append)

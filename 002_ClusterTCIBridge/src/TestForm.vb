@@ -153,7 +153,7 @@ Public Class TestForm
 
     Private Sub Form_MouseWheel(sender As Object, e As MouseEventArgs)
         ' Anzahl der Schritte anpassen
-        Dim numSteps As Double = 0.1
+        Dim zoomStep As Double = 0.1
 
         ' Neuen Zoomfaktor berechnen
         Dim oldZoomFactor As Double = zoomFactor
@@ -163,10 +163,10 @@ Public Class TestForm
         ' below the minimum snaps to it.
         If e.Delta > 0 Then
             ' Zoomfaktor erhöhen
-            newZoomFactor = zoomFactor + numSteps
-        ElseIf (zoomFactor - numSteps) >= minZoomFactor Then
+            newZoomFactor = zoomFactor + zoomStep
+        ElseIf (zoomFactor - zoomStep) >= minZoomFactor Then
             ' Zoomfaktor verringern, aber nicht über das Startbild hinaus
-            newZoomFactor = zoomFactor - numSteps
+            newZoomFactor = zoomFactor - zoomStep
         Else
             newZoomFactor = minZoomFactor
         End If

@@ -18,10 +18,10 @@ Module Webserver
     Private currentWebPort As String = ""
 
     ' --- Neue globale Variablen für Web-Karten-Rendering ---
-    Private renderGl As Boolean
+    Private renderGreyline As Boolean
     Private renderTwilightLines As Boolean
     Private renderGreylineLegend As Boolean
-    Private renderSp As Boolean
+    Private renderSpots As Boolean
     Private renderMap As String
     Private isRunning As Boolean
     Private Blobs As Boolean
@@ -100,10 +100,10 @@ Module Webserver
             ' Versuche zunächst, Werte aus Form1 zu übernehmen (falls Serverstart im Kontext der Form erfolgt)
             ' WICHTIG: Hier liegt der Fehler/Ursache: Pro Anfrage müssen diese aus Form1 geholt werden!
             ' -> Die Parameter-Abarbeitung erfolgt in ProcessRequest und nicht hier.
-            renderGl = My.Forms.Form1.webrendergreyline
+            renderGreyline = My.Forms.Form1.webrendergreyline
             renderTwilightLines = My.Forms.Form1.webrendertwilightlines
             renderGreylineLegend = My.Forms.Form1.webgreylinelegend
-            renderSp = My.Forms.Form1.webrenderspots
+            renderSpots = My.Forms.Form1.webrenderspots
             renderMap = My.Forms.Form1.webmap
             Blobs = My.Forms.Form1.webblobs
             Lat = My.Forms.Form1.weblat
@@ -175,10 +175,10 @@ Module Webserver
             Using memStream As New IO.MemoryStream()
                 ' 1. Lokale Defaults holen (nur als Fallback)
                 Dim useRenderMap As String = renderMap
-                Dim useRenderGl As Boolean = renderGl
+                Dim useRenderGreyline As Boolean = renderGreyline
                 Dim useRenderTwilightLines As Boolean = renderTwilightLines
                 Dim useRenderGreylineLegend As Boolean = renderGreylineLegend
-                Dim useRenderSp As Boolean = renderSp
+                Dim useRenderSpots As Boolean = renderSpots
                 ' Hires is stored as -1 or 0 by StartWebServer, so any nonzero value means hires.
                 Dim useHires As Boolean = Not (Hires = 0)
                 Dim useBlobs As Boolean = Blobs
@@ -218,10 +218,10 @@ Module Webserver
                     If Not String.IsNullOrEmpty(args("map")) Then useRenderMap = args("map")
                     ' Only the exact text "1" switches a flag on. Any other non-empty value, such
                     ' as "true", switches it off. An empty or missing value keeps the default.
-                    If Not String.IsNullOrEmpty(args("greyline")) Then useRenderGl = (args("greyline") = "1")
+                    If Not String.IsNullOrEmpty(args("greyline")) Then useRenderGreyline = (args("greyline") = "1")
                     If Not String.IsNullOrEmpty(args("twilightlines")) Then useRenderTwilightLines = (args("twilightlines") = "1")
                     If Not String.IsNullOrEmpty(args("greylinelegend")) Then useRenderGreylineLegend = (args("greylinelegend") = "1")
-                    If Not String.IsNullOrEmpty(args("spots")) Then useRenderSp = (args("spots") = "1")
+                    If Not String.IsNullOrEmpty(args("spots")) Then useRenderSpots = (args("spots") = "1")
                     If Not String.IsNullOrEmpty(args("hires")) Then useHires = (args("hires") = "1")
                     If Not String.IsNullOrEmpty(args("blobs")) Then useBlobs = (args("blobs") = "1")
                     If Not String.IsNullOrEmpty(args("lat")) Then useLat = args("lat")
@@ -317,7 +317,7 @@ Module Webserver
                 ' --- ENDE Request-Parameterauswertung ---
 
                 ' Greyline Parameter-Logik anwenden
-                If Not useRenderGl Then
+                If Not useRenderGreyline Then
                     useRenderTwilightLines = False
                     useRenderGreylineLegend = False
                 ElseIf Not useRenderTwilightLines Then
@@ -341,7 +341,7 @@ Module Webserver
                 ' Hole Bild von GetMapImage mit lokalen Parametern
                 logStage("BEFORE GetMapImage")
                 Dim renderPerfRequest As Stopwatch = Stopwatch.StartNew()
-                Using mapImage = GetMapImage(useRenderGl, useRenderTwilightLines, useRenderGreylineLegend, useRenderSp, useRenderMap, useHires, useBlobs, useLat, useLon, useZoom, useIss, useBeam, spotTable, useBrightness, useContrast, useGreylineColor, useBeamColor, useBeamColorCenter, useProp, useAurora, usePropBand, usePropMode, usePropWidth, usePropMinutes)
+                Using mapImage = GetMapImage(useRenderGreyline, useRenderTwilightLines, useRenderGreylineLegend, useRenderSpots, useRenderMap, useHires, useBlobs, useLat, useLon, useZoom, useIss, useBeam, spotTable, useBrightness, useContrast, useGreylineColor, useBeamColor, useBeamColorCenter, useProp, useAurora, usePropBand, usePropMode, usePropWidth, usePropMinutes)
                     renderPerfRequest.Stop()
                     logStage("AFTER GetMapImage; imageNothing=" & Convert.ToString(mapImage Is Nothing))
 
