@@ -184,7 +184,7 @@ Public Class LogHXImporter
                                                QsoData.WorkedCallsigns(callsign).Add((band, mode))
 
                                                ' CTY auflösen
-                                               Dim resolvedcallinfo As String = "UNKNOWN"
+                                               Dim country As String = "UNKNOWN"
                                                ' A missing country manager, an empty country or a
                                                ' failed lookup files the QSO under "UNKNOWN". A
                                                ' failure on one callsign does not stop the import.
@@ -192,7 +192,7 @@ Public Class LogHXImporter
                                                    If ctyManager IsNot Nothing Then
                                                        Dim ctyInfo As CTYResolvedInfo = ctyManager.ResolveCallsign(callsign)
                                                        If Not String.IsNullOrWhiteSpace(ctyInfo.Country) Then
-                                                           resolvedcallinfo = ctyInfo.Country.ToUpperInvariant()
+                                                           country = ctyInfo.Country.ToUpperInvariant()
                                                        End If
                                                    End If
                                                Catch ex As Exception
@@ -200,20 +200,20 @@ Public Class LogHXImporter
                                                End Try
 
                                                ' WorkedCountries updaten
-                                               If Not QsoData.WorkedCountries.ContainsKey(resolvedcallinfo) Then
-                                                   QsoData.WorkedCountries(resolvedcallinfo) = New HashSet(Of (Band As String, Mode As String))
+                                               If Not QsoData.WorkedCountries.ContainsKey(country) Then
+                                                   QsoData.WorkedCountries(country) = New HashSet(Of (Band As String, Mode As String))
                                                End If
 
-                                               QsoData.WorkedCountries(resolvedcallinfo).Add((band, mode))
+                                               QsoData.WorkedCountries(country).Add((band, mode))
 
                                                ' WorkedCountriesModegroup updaten
-                                               If Not QsoData.WorkedCountriesModegroup.ContainsKey(resolvedcallinfo) Then
-                                                   QsoData.WorkedCountriesModegroup(resolvedcallinfo) = New HashSet(Of (Band As String, Mode As String))
+                                               If Not QsoData.WorkedCountriesModegroup.ContainsKey(country) Then
+                                                   QsoData.WorkedCountriesModegroup(country) = New HashSet(Of (Band As String, Mode As String))
                                                End If
 
                                                ' In this table the Mode field of the pair holds the
                                                ' mode group, not the mode.
-                                               QsoData.WorkedCountriesModegroup(resolvedcallinfo).Add((band, modegroup))
+                                               QsoData.WorkedCountriesModegroup(country).Add((band, modegroup))
 
                                                count += 1
                                            End While

@@ -150,16 +150,16 @@ Public Class N1MMImporter
                                                    Globals.QsoData.CurrentCount = i
                                                    progress?.Report(i)
                                                End If
-                                               Dim qsoHashStr = reader("ID").ToString()
+                                               Dim qsoId = reader("ID").ToString()
                                                ' Skipped rows still count toward i and therefore
                                                ' toward QSOCount.
-                                               If knownQsoHashes.Contains(qsoHashStr) Then
+                                               If knownQsoHashes.Contains(qsoId) Then
                                                    i += 1
                                                    Continue While
                                                End If
                                                ' Added before processing, so a repeated ID later in
                                                ' the same result set is skipped too.
-                                               knownQsoHashes.Add(qsoHashStr)
+                                               knownQsoHashes.Add(qsoId)
 
                                                ' Call and mode are trimmed and upper-cased so keys
                                                ' match regardless of case or padding. The band text

@@ -7,20 +7,20 @@ Public Class ReadLogHXLog
         ' Read once on the calling thread, so the background work uses this reference throughout.
         Dim countryDict = Form1.countryDictionary
         Await Task.Run(Sub()
-                           Logger.WriteDebug("ReadLogHXLog LoadAsync: Task started", 0)
+                           Logger.WriteDebug("ReadLogHXLog LoadAsync: Task started", LogLevel.DebugLevel)
                            Try
                                ' A missing file only logs and returns; the worked dictionaries are
                                ' left as they were.
                                If Not System.IO.File.Exists(filePath) Then
-                                   Logger.WriteDebug($"ReadLogHXLog LoadAsync: File '{filePath}' does not exist", 2)
+                                   Logger.WriteDebug($"ReadLogHXLog LoadAsync: File '{filePath}' does not exist", LogLevel.Error)
                                    Return
                                Else
-                                   Logger.WriteDebug($"ReadLogHXLog LoadAsync: File '{filePath}' found. All ok so far", 1)
+                                   Logger.WriteDebug($"ReadLogHXLog LoadAsync: File '{filePath}' found. All ok so far", LogLevel.Info)
                                End If
 
                                ' Timing starts before the connection opens, so the logged duration
                                ' includes opening and querying.
-                               Dim db45Start = DateTime.UtcNow
+                               Dim readStart = DateTime.UtcNow
                                Dim conStr = $"Provider=Microsoft.ACE.OLEDB.12.0;Data Source={filePath};Persist Security Info=False;"
 
                                Using con = New OleDbConnection(conStr)
@@ -33,7 +33,7 @@ Public Class ReadLogHXLog
                                        Dim qsoCount = 0
                                        While reader.Read()
                                            qsoCount += 1
-                                           If qsoCount Mod 10000 = 0 Then Logger.WriteDebug($"ReadLogHXLog LoadAsync: {qsoCount} QSOs processed...", 1)
+                                           If qsoCount Mod 10000 = 0 Then Logger.WriteDebug($"ReadLogHXLog LoadAsync: {qsoCount} QSOs processed...", LogLevel.Info)
                                            Dim call_db = reader("CALL").ToString().Trim().ToUpperInvariant()
                                            Dim band_db = reader("BANDADIF").ToString().Trim().ToUpperInvariant()
                                            ' Puts a space before a trailing M, e.g. "20M" becomes
@@ -70,22 +70,22 @@ Public Class ReadLogHXLog
                                            Catch ex As Exception
                                                ' A failure on one contact is logged and reading
                                                ' continues with the next row.
-                                               Logger.WriteDebug($"ReadLogHXLog LoadAsync: Error on {call_db}: {ex.Message}", 2)
+                                               Logger.WriteDebug($"ReadLogHXLog LoadAsync: Error on {call_db}: {ex.Message}", LogLevel.Error)
                                            End Try
 
 
                                        End While
 
-                                       Dim db45End = DateTime.UtcNow
-                                       Dim db45DurationSec = (db45End - db45Start).TotalSeconds
-                                       Logger.WriteDebug($"ReadLogHXLog LoadAsync: Country-matched DB read complete. QSO count = {qsoCount}", 1)
-                                       Logger.WriteDebug($"ReadLogHXLog LoadAsync: Took {db45DurationSec:F1} seconds (excluding dictionary insert)", 1)
+                                       Dim readEnd = DateTime.UtcNow
+                                       Dim readDurationSec = (readEnd - readStart).TotalSeconds
+                                       Logger.WriteDebug($"ReadLogHXLog LoadAsync: Country-matched DB read complete. QSO count = {qsoCount}", LogLevel.Info)
+                                       Logger.WriteDebug($"ReadLogHXLog LoadAsync: Took {readDurationSec:F1} seconds (excluding dictionary insert)", LogLevel.Info)
                                    End Using
                                End Using
                            Catch e As Exception
                                ' All failures end here and are not rethrown, so awaiting callers
                                ' never see an exception.
-                               Logger.WriteDebug("ReadLogHXLog LoadAsync: failed: " & e.ToString, 2)
+                               Logger.WriteDebug("ReadLogHXLog LoadAsync: failed: " & e.ToString, LogLevel.Error)
                            End Try
                        End Sub)
     End Function

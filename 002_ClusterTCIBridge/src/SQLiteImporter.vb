@@ -43,25 +43,25 @@ Public Class SQLiteImporter
         Globals.QsoData.ClearAll()
 
         If Not File.Exists(sqliteFilePath) Then
-            Logger.WriteDebug("SQLiteImporter: File not found: " & sqliteFilePath, 2)
+            Logger.WriteDebug("SQLiteImporter: File not found: " & sqliteFilePath, LogLevel.Error)
             Return
         End If
         ' The folder must exist before the caches are written at the end of the load.
         If Not Directory.Exists(cacheFolder) Then
             Directory.CreateDirectory(cacheFolder)
-            Logger.WriteDebug("SQLiteImporter: cache-hash folder created at " & cacheFolder, 1)
+            Logger.WriteDebug("SQLiteImporter: cache-hash folder created at " & cacheFolder, LogLevel.Info)
         End If
 
-        ' Load known-QSO dictionary for callsign→country matching
-        Dim knownQSOs As Dictionary(Of String, CountryInfo) = Form1.countryDictionary
+        ' Load country dictionary (prefix → CountryInfo) for callsign→country matching
+        Dim countryDictionary As Dictionary(Of String, CountryInfo) = Form1.countryDictionary
         ' Sorting keys by length, longest first, makes the prefix loop take the most specific
         ' match: with "KH6" and "K" both present, "KH6ABC" resolves to "KH6". The list is
         ' built once, outside the row loop.
-        Dim sortedKeys As List(Of String) = knownQSOs.Keys.OrderByDescending(Function(k) k.Length).ToList
+        Dim sortedKeys As List(Of String) = countryDictionary.Keys.OrderByDescending(Function(k) k.Length).ToList
 
         Await Task.Run(
         Sub()
-            Logger.WriteDebug($"SQLiteImporter: Task started (ImporterVersion={ImporterVersion})", 0)
+            Logger.WriteDebug($"SQLiteImporter: Task started (ImporterVersion={ImporterVersion})", LogLevel.DebugLevel)
 
             Dim totalStopwatch As New Stopwatch()
             totalStopwatch.Start()
@@ -69,9 +69,9 @@ Public Class SQLiteImporter
             Try
                 ' Load known-QSO hash cache for delta detection
                 If File.Exists(knownQsoHashFile) Then
-                    Logger.WriteDebug("SQLiteImporter: Loading known QSO hashes...", 1)
+                    Logger.WriteDebug("SQLiteImporter: Loading known QSO hashes...", LogLevel.Info)
                     knownQsoHashes.UnionWith(File.ReadAllLines(knownQsoHashFile))
-                    Logger.WriteDebug($"SQLiteImporter: Loaded {knownQsoHashes.Count} known QSO hashes", 1)
+                    Logger.WriteDebug($"SQLiteImporter: Loaded {knownQsoHashes.Count} known QSO hashes", LogLevel.Info)
                 End If
 
                 ' Load worked callsigns/countries caches
@@ -84,7 +84,7 @@ Public Class SQLiteImporter
                         ' discards the caches, and the load rebuilds them from the database.
                         Globals.QsoData.WorkedCallsigns = DirectCast(formatter.Deserialize(fs), Dictionary(Of String, HashSet(Of (band As String, Mode As String))))
                     End Using
-                    Logger.WriteDebug("SQLiteImporter: Loaded WorkedCallsigns cache", 1)
+                    Logger.WriteDebug("SQLiteImporter: Loaded WorkedCallsigns cache", LogLevel.Info)
                 End If
 
                 If File.Exists(workedCountriesCache) Then
@@ -93,7 +93,7 @@ Public Class SQLiteImporter
                         formatter.Binder = New CacheTypeBinder()
                         Globals.QsoData.WorkedCountries = DirectCast(formatter.Deserialize(fs), Dictionary(Of String, HashSet(Of (band As String, Mode As String))))
                     End Using
-                    Logger.WriteDebug("SQLiteImporter: Loaded WorkedCountries cache", 1)
+                    Logger.WriteDebug("SQLiteImporter: Loaded WorkedCountries cache", LogLevel.Info)
                 End If
 
                 If File.Exists(workedCountriesModegroupCache) Then
@@ -102,10 +102,10 @@ Public Class SQLiteImporter
                         formatter.Binder = New CacheTypeBinder()
                         Globals.QsoData.WorkedCountriesModegroup = DirectCast(formatter.Deserialize(fs), Dictionary(Of String, HashSet(Of (band As String, Mode As String))))
                     End Using
-                    Logger.WriteDebug("SQLiteImporter: Loaded WorkedCountriesModegroup cache", 1)
+                    Logger.WriteDebug("SQLiteImporter: Loaded WorkedCountriesModegroup cache", LogLevel.Info)
                 End If
                 Catch ex As Exception
-                    Logger.WriteDebug("SQLiteImporter: Cache unreadable, rebuilding: " & ex.Message, 2)
+                    Logger.WriteDebug("SQLiteImporter: Cache unreadable, rebuilding: " & ex.Message, LogLevel.Error)
                     Globals.QsoData.ClearAll()
                     knownQsoHashes.Clear()
                     For Each f As String In {knownQsoHashFile, workedCallsignsCache, workedCountriesCache, workedCountriesModegroupCache}
@@ -164,7 +164,7 @@ Public Class SQLiteImporter
                                 End If
                                 Globals.QsoData.WorkedCallsigns(callsign).Add((band, mode))
 
-                                ' Find country via knownQSOs dictionary
+                                ' Find country via countryDictionary
                                 Dim country As String = "UNKNOWN"
                                 ' A matching error only affects the country. The callsign
                                 ' entry above is already recorded and the row is not dropped.
@@ -173,18 +173,18 @@ Public Class SQLiteImporter
                                     ' prefix. With no match, the country stays "UNKNOWN", is
                                     ' stored as its own key and is included in
                                     ' WorkedCountriesCount.
-                                    If knownQSOs.ContainsKey(callsign) Then
-                                        country = knownQSOs(callsign).Country.ToUpperInvariant()
+                                    If countryDictionary.ContainsKey(callsign) Then
+                                        country = countryDictionary(callsign).Country.ToUpperInvariant()
                                     Else
                                         For Each key As String In sortedKeys
                                             If callsign.StartsWith(key) Then
-                                                country = knownQSOs(key).Country.ToUpperInvariant()
+                                                country = countryDictionary(key).Country.ToUpperInvariant()
                                                 Exit For
                                             End If
                                         Next
                                     End If
                                 Catch ex As Exception
-                                    Logger.WriteDebug($"SQLiteImporter: Matching error {callsign}: {ex.Message}", 2)
+                                    Logger.WriteDebug($"SQLiteImporter: Matching error {callsign}: {ex.Message}", LogLevel.Error)
                                 End Try
 
                                 ' Fill WorkedCountries
@@ -218,7 +218,7 @@ Public Class SQLiteImporter
                 ' ============================================================
                 ' Save caches to disk
                 ' ============================================================
-                Logger.WriteDebug("SQLiteImporter: Saving caches...", 1)
+                Logger.WriteDebug("SQLiteImporter: Saving caches...", LogLevel.Info)
 
                 ' The full set is written, both old and new ids, so the next load skips every
                 ' row seen here.
@@ -251,10 +251,10 @@ Public Class SQLiteImporter
                                   $"Callsigns={Globals.QsoData.WorkedCallsigns.Count}, " &
                                   $"Countries={Globals.QsoData.WorkedCountries.Count}, " &
                                   $"Modegroups={Globals.QsoData.WorkedCountriesModegroup.Count} " &
-                                  $"in {totalStopwatch.Elapsed.TotalSeconds:N1} seconds", 1)
+                                  $"in {totalStopwatch.Elapsed.TotalSeconds:N1} seconds", LogLevel.Info)
 
             Catch ex As Exception
-                Logger.WriteDebug("SQLiteImporter failed: " & ex.ToString(), 2)
+                Logger.WriteDebug("SQLiteImporter failed: " & ex.ToString(), LogLevel.Error)
                 Globals.QsoData.LoadFinished = False
             End Try
         End Sub
