@@ -68,10 +68,10 @@ Module CustomFont
 
                 Case "Gomarice"
                     _gomarice_super_g_type_2 = New Text.PrivateFontCollection
-                    Dim mempixelLCD7 As IntPtr = Marshal.AllocCoTaskMem(My.Resources.gomarice_super_g_type_2.Length)
-                    Marshal.Copy(My.Resources.gomarice_super_g_type_2, 0, mempixelLCD7, My.Resources.gomarice_super_g_type_2.Length)
-                    _gomarice_super_g_type_2.AddMemoryFont(mempixelLCD7, My.Resources.gomarice_super_g_type_2.Length)
-                    Marshal.FreeCoTaskMem(mempixelLCD7)
+                    Dim memGomarice As IntPtr = Marshal.AllocCoTaskMem(My.Resources.gomarice_super_g_type_2.Length)
+                    Marshal.Copy(My.Resources.gomarice_super_g_type_2, 0, memGomarice, My.Resources.gomarice_super_g_type_2.Length)
+                    _gomarice_super_g_type_2.AddMemoryFont(memGomarice, My.Resources.gomarice_super_g_type_2.Length)
+                    Marshal.FreeCoTaskMem(memGomarice)
 
                 Case "LCDMU" ' Added LCDMU font loading
                     _lcdmu = New PrivateFontCollection

@@ -31,41 +31,41 @@ Public Class CustomMenuRenderer
         Dim bounds As New Rectangle(Point.Empty, e.Item.Size)
         Dim backColor As Color = MenuStripTheme.MenuBackColor
         Dim isSelected As Boolean = False
-        Dim leaveSelectedSelf As Boolean = False
+        Dim showAsActive As Boolean = False
 
         ' Items are matched by reference, and the state flags are read at paint time. After
         ' changing one of those flags, the menu must be invalidated to show the new highlight.
         If e.Item Is OnTopItem AndAlso OnTopItem IsNot Nothing AndAlso owner IsNot Nothing AndAlso owner.TopMost Then
-            leaveSelectedSelf = True
+            showAsActive = True
         ElseIf e.Item Is AutostartItem AndAlso AutostartItem IsNot Nothing AndAlso Map.autostart Then
-            leaveSelectedSelf = True
+            showAsActive = True
         ElseIf MapsMenu IsNot Nothing AndAlso MapsMenu.DropDownItems.Contains(e.Item) AndAlso e.Item Is SelectedSubMenuItem Then
-            leaveSelectedSelf = True
+            showAsActive = True
         ElseIf e.Item Is GreylineItem AndAlso GreylineItem IsNot Nothing AndAlso Map.greyline Then
-            leaveSelectedSelf = True
+            showAsActive = True
         ElseIf e.Item Is ISSMenuItem AndAlso ISSMenuItem IsNot Nothing AndAlso Map.ShowISS Then
-            leaveSelectedSelf = True
+            showAsActive = True
         ElseIf e.Item Is BeamMenuItem AndAlso BeamMenuItem IsNot Nothing AndAlso Map.ShowBeam Then
-            leaveSelectedSelf = True
+            showAsActive = True
         ElseIf e.Item Is CQMenuItem AndAlso CQMenuItem IsNot Nothing AndAlso Map.ShowCQ Then
-            leaveSelectedSelf = True
+            showAsActive = True
         ElseIf e.Item Is ITUMenuItem AndAlso ITUMenuItem IsNot Nothing AndAlso Map.ShowITU Then
-            leaveSelectedSelf = True
+            showAsActive = True
         ElseIf e.Item Is PropMenuItem AndAlso PropMenuItem IsNot Nothing AndAlso PropagationGlobals.CurrentSettings.PropEnabled Then
-            leaveSelectedSelf = True
+            showAsActive = True
         ElseIf e.Item Is AuroraMenuItem AndAlso AuroraMenuItem IsNot Nothing AndAlso Map.ShowAurora Then
-            leaveSelectedSelf = True
+            showAsActive = True
         ElseIf e.Item Is TimezonesMenuItem AndAlso TimezonesMenuItem IsNot Nothing AndAlso Map.ShowTimezones Then
-            leaveSelectedSelf = True
+            showAsActive = True
         ElseIf e.Item Is CitiesMenuItem AndAlso CitiesMenuItem IsNot Nothing AndAlso Map.ShowCities Then
-            leaveSelectedSelf = True
+            showAsActive = True
         ElseIf SelectedSubMenuItem IsNot Nothing AndAlso e.Item Is SelectedSubMenuItem Then
-            leaveSelectedSelf = True
+            showAsActive = True
         End If
 
         ' The active colour takes precedence over hover, so pointing at an item that is switched
         ' on does not change its colour.
-        If leaveSelectedSelf OrElse e.Item.Pressed Then
+        If showAsActive OrElse e.Item.Pressed Then
             backColor = MenuStripTheme.MenuActiveColor
         ElseIf e.Item.Selected Then
             backColor = MenuStripTheme.MenuHoverColor

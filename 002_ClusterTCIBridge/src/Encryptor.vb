@@ -14,10 +14,10 @@ Public Class Encryptor
                 Return ""
             End If
 
-            Dim bytesEightrophy() As Byte = System.Text.Encoding.ASCII.GetBytes(strEntropy)
+            Dim entropyBytes() As Byte = System.Text.Encoding.ASCII.GetBytes(strEntropy)
             Dim b() As Byte = Security.Cryptography.ProtectedData.Protect(
                          System.Text.Encoding.UTF8.GetBytes(strText.ToCharArray),
-                         bytesEightrophy,
+                         entropyBytes,
                          Security.Cryptography.DataProtectionScope.CurrentUser)
             Return Convert.ToBase64String(b)
         Catch ex As Exception
@@ -36,10 +36,10 @@ Public Class Encryptor
                 Return ""
             End If
 
-            Dim bytesEightrophy() As Byte = System.Text.Encoding.ASCII.GetBytes(strEntropy)
+            Dim entropyBytes() As Byte = System.Text.Encoding.ASCII.GetBytes(strEntropy)
             Dim b() As Byte = Security.Cryptography.ProtectedData.Unprotect(
                          Convert.FromBase64String(strText),
-                         bytesEightrophy,
+                         entropyBytes,
                          Security.Cryptography.DataProtectionScope.CurrentUser)
             ' The bytes are read back as UTF-8 to mirror the encoding used in Encrypt.
             Return System.Text.Encoding.UTF8.GetString(b)

@@ -298,10 +298,10 @@ Public Class CustomTooltipForm
         MyBase.OnPaint(e)
 
         ' Draw the tooltip text
-        Using borderPen As New SolidBrush(Color.WhiteSmoke)
-            Using borderFont As New Font("Arial", 8)
+        Using textBrush As New SolidBrush(Color.WhiteSmoke)
+            Using textFont As New Font("Arial", 8)
                 ' Drawn at (5,5) to line up with the label's 5-pixel padding.
-                e.Graphics.DrawString(Me.labelText.Text, borderFont, borderPen, New PointF(5, 5))
+                e.Graphics.DrawString(Me.labelText.Text, textFont, textBrush, New PointF(5, 5))
             End Using
         End Using
     End Sub

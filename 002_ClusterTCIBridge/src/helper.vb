@@ -881,9 +881,7 @@ Module helper
         Dim locator3 As String = Chr(97 + lonIndex3) & Chr(97 + latIndex3)
 
         ' Kombiniere die QTH-Locator-Teile.
-        Dim qthLocator As String = locator1 & locator2 & locator3
-
-        Return qthLocator
+        Return locator1 & locator2 & locator3
     End Function
 
 
@@ -902,7 +900,7 @@ Module helper
         Dim r As Integer = KatFarbe.R
         Dim g As Integer = KatFarbe.G
         Dim b As Integer = KatFarbe.B
-        Return ((CInt(r) << 16) Or (CInt(g) << 8) Or CInt(b))
+        Return ((r << 16) Or (g << 8) Or b)
 
 
     End Function
@@ -1542,11 +1540,11 @@ Module helper
 
     Public Function GetContrastcolorNew(col As Color) As Color
         'Return complimentary color
-        Dim compli As Double
+        Dim brightness As Double
         ' Same weighting with a higher threshold of 170. Grey 150 gets white here but black from
         ' GetContrastColorSpecial.
-        compli = (0.299 * col.R) + (0.587 * col.G) + (0.114 * col.B)
-        If compli > 170 Then
+        brightness = (0.299 * col.R) + (0.587 * col.G) + (0.114 * col.B)
+        If brightness > 170 Then
             Return Color.Black
         Else
             Return Color.White
@@ -1583,54 +1581,54 @@ Module helper
 
     Public Function GetCountryFromCallsign(ByVal callsign As String) As String
         ' Konvertiere das Rufzeichen in Großbuchstaben
-        Dim call_Renamed As String = callsign.ToUpper()
+        Dim upperCall As String = callsign.ToUpper()
         ' Select Case True takes the first Case that holds. Specific prefixes must therefore stay
         ' above the catch-all K, N and W line; anything unmatched is "World".
         Select Case True
             ' Überprüfe verschiedene Präfixe und gib das entsprechende Land zurück
-            Case call_Renamed.StartsWith("AH0") OrElse call_Renamed.StartsWith("KH0") OrElse call_Renamed.StartsWith("NH0") OrElse call_Renamed.StartsWith("WH0")
+            Case upperCall.StartsWith("AH0") OrElse upperCall.StartsWith("KH0") OrElse upperCall.StartsWith("NH0") OrElse upperCall.StartsWith("WH0")
                 Return "Mariana Islands"
-            Case call_Renamed.StartsWith("AH1") OrElse call_Renamed.StartsWith("KH1") OrElse call_Renamed.StartsWith("NH1") OrElse call_Renamed.StartsWith("WH1")
+            Case upperCall.StartsWith("AH1") OrElse upperCall.StartsWith("KH1") OrElse upperCall.StartsWith("NH1") OrElse upperCall.StartsWith("WH1")
                 Return "American Phoenix (Baker/Howland Islands)"
-            Case call_Renamed.StartsWith("AH2") OrElse call_Renamed.StartsWith("KH2") OrElse call_Renamed.StartsWith("NH2") OrElse call_Renamed.StartsWith("WH2") OrElse call_Renamed.StartsWith("KG6")
+            Case upperCall.StartsWith("AH2") OrElse upperCall.StartsWith("KH2") OrElse upperCall.StartsWith("NH2") OrElse upperCall.StartsWith("WH2") OrElse upperCall.StartsWith("KG6")
                 Return "Guam"
-            Case call_Renamed.StartsWith("AH3") OrElse call_Renamed.StartsWith("KH3") OrElse call_Renamed.StartsWith("NH3") OrElse call_Renamed.StartsWith("WH3")
+            Case upperCall.StartsWith("AH3") OrElse upperCall.StartsWith("KH3") OrElse upperCall.StartsWith("NH3") OrElse upperCall.StartsWith("WH3")
                 Return "Johnston Island"
-            Case call_Renamed.StartsWith("AH4") OrElse call_Renamed.StartsWith("KH4") OrElse call_Renamed.StartsWith("NH4") OrElse call_Renamed.StartsWith("WH4")
+            Case upperCall.StartsWith("AH4") OrElse upperCall.StartsWith("KH4") OrElse upperCall.StartsWith("NH4") OrElse upperCall.StartsWith("WH4")
                 Return "Midway Island"
-            Case call_Renamed.StartsWith("AH5") OrElse call_Renamed.StartsWith("KH5") OrElse call_Renamed.StartsWith("NH5") OrElse call_Renamed.StartsWith("WH5")
+            Case upperCall.StartsWith("AH5") OrElse upperCall.StartsWith("KH5") OrElse upperCall.StartsWith("NH5") OrElse upperCall.StartsWith("WH5")
                 Return "Palmyra Island"
-            Case call_Renamed.StartsWith("AH5K") OrElse call_Renamed.StartsWith("KH5K") OrElse call_Renamed.StartsWith("NH5K") OrElse call_Renamed.StartsWith("WH5K")
+            Case upperCall.StartsWith("AH5K") OrElse upperCall.StartsWith("KH5K") OrElse upperCall.StartsWith("NH5K") OrElse upperCall.StartsWith("WH5K")
                 Return "Kingman Reef"
-            Case call_Renamed.StartsWith("AH6") OrElse call_Renamed.StartsWith("AH7") OrElse call_Renamed.StartsWith("KH6") OrElse call_Renamed.StartsWith("KH7") OrElse call_Renamed.StartsWith("NH6") OrElse call_Renamed.StartsWith("NH7") OrElse call_Renamed.StartsWith("WH6") OrElse call_Renamed.StartsWith("WH7")
+            Case upperCall.StartsWith("AH6") OrElse upperCall.StartsWith("AH7") OrElse upperCall.StartsWith("KH6") OrElse upperCall.StartsWith("KH7") OrElse upperCall.StartsWith("NH6") OrElse upperCall.StartsWith("NH7") OrElse upperCall.StartsWith("WH6") OrElse upperCall.StartsWith("WH7")
                 Return "Hawaii"
-            Case call_Renamed.StartsWith("AH7K") OrElse call_Renamed.StartsWith("KH7K") OrElse call_Renamed.StartsWith("NH7K") OrElse call_Renamed.StartsWith("WH7K")
+            Case upperCall.StartsWith("AH7K") OrElse upperCall.StartsWith("KH7K") OrElse upperCall.StartsWith("NH7K") OrElse upperCall.StartsWith("WH7K")
                 Return "Kure Island"
-            Case call_Renamed.StartsWith("AH8") OrElse call_Renamed.StartsWith("KH8") OrElse call_Renamed.StartsWith("NH8") OrElse call_Renamed.StartsWith("WH8")
+            Case upperCall.StartsWith("AH8") OrElse upperCall.StartsWith("KH8") OrElse upperCall.StartsWith("NH8") OrElse upperCall.StartsWith("WH8")
                 Return "American Samoa"
-            Case call_Renamed.StartsWith("AH9") OrElse call_Renamed.StartsWith("KH9") OrElse call_Renamed.StartsWith("NH9") OrElse call_Renamed.StartsWith("WH9")
+            Case upperCall.StartsWith("AH9") OrElse upperCall.StartsWith("KH9") OrElse upperCall.StartsWith("NH9") OrElse upperCall.StartsWith("WH9")
                 Return "Wake Island"
-            Case call_Renamed.StartsWith("AL7") OrElse call_Renamed.StartsWith("KL7") OrElse call_Renamed.StartsWith("WL7")
+            Case upperCall.StartsWith("AL7") OrElse upperCall.StartsWith("KL7") OrElse upperCall.StartsWith("WL7")
                 Return "Alaska"
-            Case call_Renamed.StartsWith("KL9KA") AndAlso call_Renamed <= "KHZ"
+            Case upperCall.StartsWith("KL9KA") AndAlso upperCall <= "KHZ"
                 Return "US Military Personnel in Korea"
-            Case call_Renamed.StartsWith("KA2CC")
+            Case upperCall.StartsWith("KA2CC")
                 Return "Japan"
-            Case call_Renamed.StartsWith("KC4")
+            Case upperCall.StartsWith("KC4")
                 Return "Antarctica"
-            Case call_Renamed.StartsWith("KG4")
+            Case upperCall.StartsWith("KG4")
                 Return "Guantanamo Bay"
-            Case call_Renamed.StartsWith("KP1") OrElse call_Renamed.StartsWith("NP1") OrElse call_Renamed.StartsWith("WP1")
+            Case upperCall.StartsWith("KP1") OrElse upperCall.StartsWith("NP1") OrElse upperCall.StartsWith("WP1")
                 Return "Navassa Island"
-            Case call_Renamed.StartsWith("KP2") OrElse call_Renamed.StartsWith("KV4") OrElse call_Renamed.StartsWith("NP2") OrElse call_Renamed.StartsWith("WP2")
+            Case upperCall.StartsWith("KP2") OrElse upperCall.StartsWith("KV4") OrElse upperCall.StartsWith("NP2") OrElse upperCall.StartsWith("WP2")
                 Return "Virgin Islands"
-            Case call_Renamed.StartsWith("KP4") OrElse call_Renamed.StartsWith("NP4") OrElse call_Renamed.StartsWith("WP4")
+            Case upperCall.StartsWith("KP4") OrElse upperCall.StartsWith("NP4") OrElse upperCall.StartsWith("WP4")
                 Return "Puerto Rico"
-            Case call_Renamed.StartsWith("KP5") OrElse call_Renamed.StartsWith("NP5") OrElse call_Renamed.StartsWith("WP5")
+            Case upperCall.StartsWith("KP5") OrElse upperCall.StartsWith("NP5") OrElse upperCall.StartsWith("WP5")
                 Return "Desecheo Island"
-            Case call_Renamed.StartsWith("KX") OrElse call_Renamed.StartsWith("V73")
+            Case upperCall.StartsWith("KX") OrElse upperCall.StartsWith("V73")
                 Return "Marshall Islands"
-            Case call_Renamed.StartsWith("AA") OrElse call_Renamed.StartsWith("AK") OrElse call_Renamed.StartsWith("K") OrElse call_Renamed.StartsWith("N") OrElse call_Renamed.StartsWith("W")
+            Case upperCall.StartsWith("AA") OrElse upperCall.StartsWith("AK") OrElse upperCall.StartsWith("K") OrElse upperCall.StartsWith("N") OrElse upperCall.StartsWith("W")
                 Return "United States"
             Case Else
                 Return "World"

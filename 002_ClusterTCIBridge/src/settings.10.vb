@@ -190,14 +190,14 @@ Partial Public Class settings
         DataGridViewCallsignColor.SuspendLayout()
 
         Dim configPath As String = Path.Combine(Application.StartupPath, "colorconfigcallsign.xml")
-        Dim exportDataGridViewCallsignColorFromGrid As New XmlWriterSettings()
-        exportDataGridViewCallsignColorFromGrid.Indent = True
-        exportDataGridViewCallsignColorFromGrid.IndentChars = "  "
-        exportDataGridViewCallsignColorFromGrid.NewLineOnAttributes = False
+        Dim writerSettings As New XmlWriterSettings()
+        writerSettings.Indent = True
+        writerSettings.IndentChars = "  "
+        writerSettings.NewLineOnAttributes = False
 
         ' XmlWriter.Create replaces any existing file at this path, so the file always holds
         ' exactly the rows currently in the grid.
-        Using writer As XmlWriter = XmlWriter.Create(configPath, exportDataGridViewCallsignColorFromGrid)
+        Using writer As XmlWriter = XmlWriter.Create(configPath, writerSettings)
             writer.WriteStartDocument()
             writer.WriteStartElement("CallsignColors")
 
@@ -508,18 +508,18 @@ Partial Public Class settings
     End Sub
 
     Private Sub Label17_Click(sender As Object, e As EventArgs) Handles Label17.Click
-        Dim Tooltip2Label As String = "To open the webimage in a browser use: http://youripaddress:yourport" & vbCrLf
-        Tooltip2Label &= "i.e http://127.0.0.1:8123" & vbCrLf
-        Tooltip2Label &= "Additional parameters: ?map=<mapname> ?spots=0|1  ?greyline=0|1  ?hires=0|1  ?blobs=0|1  ?aurora=0|1" & vbCrLf
-        Tooltip2Label &= "?lat=   ?lon=   ?zoom=  ?iss=0|1" & vbCrLf
+        Dim helpText As String = "To open the webimage in a browser use: http://youripaddress:yourport" & vbCrLf
+        helpText &= "i.e http://127.0.0.1:8123" & vbCrLf
+        helpText &= "Additional parameters: ?map=<mapname> ?spots=0|1  ?greyline=0|1  ?hires=0|1  ?blobs=0|1  ?aurora=0|1" & vbCrLf
+        helpText &= "?lat=   ?lon=   ?zoom=  ?iss=0|1" & vbCrLf
         ' Parameters given in the browser URL take precedence over the values from these settings.
-        Tooltip2Label &= "i.e. http://127.0.0.1:8123/?map=map_topo&&spots=1&&greyline=1&&hires=1&&blobs=1&lat=48&lon=16&zoom=2&iss=1" & vbCrLf
-        Tooltip2Label &= "(this will override the parameters from Settings)"
+        helpText &= "i.e. http://127.0.0.1:8123/?map=map_topo&&spots=1&&greyline=1&&hires=1&&blobs=1&lat=48&lon=16&zoom=2&iss=1" & vbCrLf
+        helpText &= "(this will override the parameters from Settings)"
 
         ' A new ContextMenuStrip with a single item serves as a multi-line popup under the label.
-        Dim menuiconlegend As New ContextMenuStrip
-        menuiconlegend.Items.Add(Tooltip2Label)
-        menuiconlegend.Show(Label17, New System.Drawing.Point(0, Label17.Height))
+        Dim helpMenu As New ContextMenuStrip
+        helpMenu.Items.Add(helpText)
+        helpMenu.Show(Label17, New System.Drawing.Point(0, Label17.Height))
     End Sub
 
     Private Sub Button1_Click_2(sender As Object, e As EventArgs) Handles Button1.Click
@@ -636,22 +636,22 @@ Partial Public Class settings
     End Sub
 
     Private Sub Label9_Click(sender As Object, e As EventArgs) Handles Label9.Click
-        Dim Tooltip2Label As String = "Send spots for currently on-air SWL stations to Thetis via TCI." & vbCrLf
-        Tooltip2Label &= "Automatic sending runs every 30 minutes; the first run is one minute after initialization." & vbCrLf
-        Tooltip2Label &= "The SWL menu and station-list window remain available when this option is off." & vbCrLf
-        Tooltip2Label &= "The station list is loaded when needed. Missing data can be downloaded from eibispace.de." & vbCrLf
-        Tooltip2Label &= "Online content is checked for updates; your local file is kept unless you accept an update."
-        Dim menuiconlegend As New ContextMenuStrip
-        AddHandler menuiconlegend.Closed, Sub(s, ev) Me.BeginInvoke(New MethodInvoker(AddressOf menuiconlegend.Dispose))
-        menuiconlegend.Items.Add(Tooltip2Label)
-        menuiconlegend.Show(Label9, New System.Drawing.Point(0, Label9.Height))
+        Dim helpText As String = "Send spots for currently on-air SWL stations to Thetis via TCI." & vbCrLf
+        helpText &= "Automatic sending runs every 30 minutes; the first run is one minute after initialization." & vbCrLf
+        helpText &= "The SWL menu and station-list window remain available when this option is off." & vbCrLf
+        helpText &= "The station list is loaded when needed. Missing data can be downloaded from eibispace.de." & vbCrLf
+        helpText &= "Online content is checked for updates; your local file is kept unless you accept an update."
+        Dim helpMenu As New ContextMenuStrip
+        AddHandler helpMenu.Closed, Sub(s, ev) Me.BeginInvoke(New MethodInvoker(AddressOf helpMenu.Dispose))
+        helpMenu.Items.Add(helpText)
+        helpMenu.Show(Label9, New System.Drawing.Point(0, Label9.Height))
     End Sub
 
     Private Sub lblBGColorSWL_Click(sender As Object, e As EventArgs) Handles lblBGColorSWL.Click
         Dim swlColor As Color = lblBGColorSWL.BackColor
-        Dim SetColor As New ColorDialog() With {.Color = swlColor}
+        Dim colorDialog As New ColorDialog() With {.Color = swlColor}
 
-        If SetColor.ShowDialog() = DialogResult.OK Then swlColor = SetColor.Color
+        If colorDialog.ShowDialog() = DialogResult.OK Then swlColor = colorDialog.Color
         ' Assigning the Integer converts it to its decimal text, which raises TextChanged and
         ' recolors the swatch.
         tbSWLSpotcolor.Text = swlColor.ToArgb()
@@ -670,40 +670,40 @@ Partial Public Class settings
 
 
     Private Sub Label24_Click(sender As Object, e As EventArgs) Handles Label24.Click
-        Dim Tooltip2Label As String = "This will enable receiving azimuth-data via UDP (ie. PSTRotator). Default port is 12001" + vbCrLf
+        Dim helpText As String = "This will enable receiving azimuth-data via UDP (ie. PSTRotator). Default port is 12001" + vbCrLf
 
-        Dim menuiconlegend As New ContextMenuStrip
-        menuiconlegend.Items.Add(Tooltip2Label)
-        menuiconlegend.Show(Label24, New System.Drawing.Point(0, Label24.Height))
+        Dim helpMenu As New ContextMenuStrip
+        helpMenu.Items.Add(helpText)
+        helpMenu.Show(Label24, New System.Drawing.Point(0, Label24.Height))
     End Sub
 
     Private Sub Label27_Click(sender As Object, e As EventArgs) Handles Label27.Click
-        Dim Tooltip2Label As String = "This will enable pass through for receiving data via UDP from PSTRotator." + vbCrLf
+        Dim helpText As String = "This will enable pass through for receiving data via UDP from PSTRotator." + vbCrLf
 
-        Dim menuiconlegend As New ContextMenuStrip
-        menuiconlegend.Items.Add(Tooltip2Label)
-        menuiconlegend.Show(Label27, New System.Drawing.Point(0, Label27.Height))
+        Dim helpMenu As New ContextMenuStrip
+        helpMenu.Items.Add(helpText)
+        helpMenu.Show(Label27, New System.Drawing.Point(0, Label27.Height))
     End Sub
 
     Private Sub Label31_Click(sender As Object, e As EventArgs) Handles Label31.Click
-        Dim Tooltip2Label As String = "Select the desired telnet-server to which a create spot command (i.e. from a logger) will be forwarded to" + vbCrLf
-        Dim menuiconlegend As New ContextMenuStrip
-        menuiconlegend.Items.Add(Tooltip2Label)
-        menuiconlegend.Show(Label31, New System.Drawing.Point(0, Label31.Height))
+        Dim helpText As String = "Select the desired telnet-server to which a create spot command (i.e. from a logger) will be forwarded to" + vbCrLf
+        Dim helpMenu As New ContextMenuStrip
+        helpMenu.Items.Add(helpText)
+        helpMenu.Show(Label31, New System.Drawing.Point(0, Label31.Height))
     End Sub
 
     Private Sub lblColorWorked_Click(sender As Object, e As EventArgs) Handles lblColorWorked.Click
         Dim workedColor As Color = lblColorWorked.BackColor
-        Dim SetColor As New ColorDialog() With {.Color = workedColor}
-        If SetColor.ShowDialog() = DialogResult.OK Then workedColor = SetColor.Color
-        lblColorWorked.BackColor = SetColor.Color
+        Dim colorDialog As New ColorDialog() With {.Color = workedColor}
+        If colorDialog.ShowDialog() = DialogResult.OK Then workedColor = colorDialog.Color
+        lblColorWorked.BackColor = colorDialog.Color
     End Sub
 
     Private Sub lblColorNewOne_Click(sender As Object, e As EventArgs) Handles lblColorNewOne.Click
         Dim newOneColor As Color = lblColorNewOne.BackColor
-        Dim SetColor As New ColorDialog() With {.Color = newOneColor}
-        If SetColor.ShowDialog() = DialogResult.OK Then newOneColor = SetColor.Color
-        lblColorNewOne.BackColor = SetColor.Color
+        Dim colorDialog As New ColorDialog() With {.Color = newOneColor}
+        If colorDialog.ShowDialog() = DialogResult.OK Then newOneColor = colorDialog.Color
+        lblColorNewOne.BackColor = colorDialog.Color
     End Sub
 
 End Class

@@ -376,8 +376,8 @@ Partial Public Class settings
 
             ' Beam center color (ARGB integer)
             If Not IsDBNull(r("BeamCenterColor")) Then
-                Dim beamColor As Integer = Convert.ToInt32(r("BeamCenterColor"))
-                helper.INI_WriteValueToFile(section, "ColorBeamCenter", beamColor.ToString(), Form1.inifile)
+                Dim beamCenterColor As Integer = Convert.ToInt32(r("BeamCenterColor"))
+                helper.INI_WriteValueToFile(section, "ColorBeamCenter", beamCenterColor.ToString(), Form1.inifile)
             End If
 
             ' Greyline transparency

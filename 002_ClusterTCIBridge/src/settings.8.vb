@@ -220,7 +220,7 @@ Partial Class settings
             ' The hex literal has no suffix and exceeds Integer.MaxValue, so VB stores it as a
             ' negative Integer: &HFF004F9D becomes -16756835, the signed ARGB form that
             ' Color.ToArgb returns. The text box therefore shows "-16756835".
-            tcispotcolor = CInt(&HFF004F9D) ' = Color.FromArgb(0, 79, 157).ToArgb()
+            tcispotcolor = &HFF004F9D ' = Color.FromArgb(0, 79, 157).ToArgb()
         End If
         tbDefaultSpotColor.Text = tcispotcolor
 
@@ -443,7 +443,7 @@ Partial Class settings
         If swlspotcolor = "" Then
             ' Like the TCI spot colour, the default is kept as a signed ARGB Integer with alpha
             ' 255, so the text box shows a negative number.
-            swlspotcolor = CInt(&HFF626262)
+            swlspotcolor = &HFF626262
         End If
         tbSWLSpotcolor.Text = swlspotcolor
 
@@ -473,7 +473,7 @@ Partial Class settings
             End If
             numTickerSpeed.Value = tickerSpeed
         Else
-            numTickerSpeed.Value = Math.Max(CInt(numTickerSpeed.Minimum), Math.Min(CInt(numTickerSpeed.Maximum), 4))
+            numTickerSpeed.Value = Math.Max(CInt(numTickerSpeed.Minimum), Math.Min(CInt(numTickerSpeed.Maximum), Form1.DefaultTickerSpeed))
         End If
         Dim udpRXEnabled As String = INI_ReadValueFromFile("UDPRX", "Enabled", "", Form1.inifile)
         cbUDPRXEnabled.Checked = (udpRXEnabled = "1")

@@ -167,29 +167,27 @@ Partial Public Class settings
                     End If
 
                     If DataGridViewFreqColor.Columns(cell.ColumnIndex).Name = "ColorDisplay" Then
-                        Dim currentCell = cell
-                        Dim cellStyle = currentCell.Style
+                        Dim cellStyle = cell.Style
                         If cellStyle.BackColor = Color.Empty Then
                             Dim msg As String = "Please select a color before proceeding."
                             Dim caption As String = "No Color Selected"
                             Dim buttons As MessageBoxButtons = MessageBoxButtons.OK
 
                             MessageBox.Show(msg, caption, buttons, MessageBoxIcon.Error)
-                            DataGridViewFreqColor.CurrentCell = currentCell
+                            DataGridViewFreqColor.CurrentCell = cell
                             Return False
                         End If
                     End If
                     ' Rows loaded without a text colour fail here until one is picked.
                     If DataGridViewFreqColor.Columns(cell.ColumnIndex).Name = "TextColorDisplay" Then
-                        Dim currentCell = cell
-                        Dim cellStyle = currentCell.Style
+                        Dim cellStyle = cell.Style
                         If cellStyle.BackColor = Color.Empty Then
                             Dim msg As String = "Please select a text color before proceeding."
                             Dim caption As String = "No text color Selected"
                             Dim buttons As MessageBoxButtons = MessageBoxButtons.OK
 
                             MessageBox.Show(msg, caption, buttons, MessageBoxIcon.Error)
-                            DataGridViewFreqColor.CurrentCell = currentCell
+                            DataGridViewFreqColor.CurrentCell = cell
                             Return False
                         End If
 

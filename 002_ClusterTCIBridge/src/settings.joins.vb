@@ -71,16 +71,16 @@ Partial Public Class settings
 
     Private Sub lblColorNewBand_Click(sender As Object, e As EventArgs) Handles lblColorNewBand.Click, lblColorNewBandMode.Click
         Dim lbl As Label = DirectCast(sender, Label)
-        Dim SetColor As New ColorDialog() With {.Color = lbl.BackColor}
-        If SetColor.ShowDialog() = DialogResult.OK Then lbl.BackColor = SetColor.Color
+        Dim colorDialog As New ColorDialog() With {.Color = lbl.BackColor}
+        If colorDialog.ShowDialog() = DialogResult.OK Then lbl.BackColor = colorDialog.Color
     End Sub
 
     Private Sub Label8_Click(sender As Object, e As EventArgs) Handles Label8.Click
-        Dim Tooltip2Label As String = "This will enable querying the current position of the ISS (internet needed)." & vbCrLf
-        Tooltip2Label &= "The ISS is then shown on the map and can be rendered by the webserver (?iss=1)."
-        Dim menuiconlegend As New ContextMenuStrip
-        menuiconlegend.Items.Add(Tooltip2Label)
-        menuiconlegend.Show(Label8, New System.Drawing.Point(0, Label8.Height))
+        Dim helpText As String = "This will enable querying the current position of the ISS (internet needed)." & vbCrLf
+        helpText &= "The ISS is then shown on the map and can be rendered by the webserver (?iss=1)."
+        Dim helpMenu As New ContextMenuStrip
+        helpMenu.Items.Add(helpText)
+        helpMenu.Show(Label8, New System.Drawing.Point(0, Label8.Height))
     End Sub
 
     ''' <summary>
