@@ -74,8 +74,6 @@ Public Class AdvancedThetisSpotData
             .DateTimeFormat = "yyyy-MM-ddTHH:mm:ssZ"
         })
 
-        Dim data = JsonConvert.SerializeObject(Me, settings)
-
-        Return data
+        Return JsonConvert.SerializeObject(Me, settings)
     End Function
 End Class

@@ -32,7 +32,7 @@ Partial Public Class Form1
 
             ' Phase tracking helps narrow down exact hang points.
             SetUiPhase("FlushPendingClusterStatusUpdates:enter")
-            Logger.WriteDebug(String.Concat("Form1 - FlushPendingClusterStatusUpdates ENTER"), LogLevel.DebugLevel)
+            Logger.WriteDebug("Form1 - FlushPendingClusterStatusUpdates ENTER", LogLevel.DebugLevel)
 
             ' Drain the queue under the lock so async status updates can keep collapsing into one UI pass without touching controls off-thread.
             Dim pendingSnapshots As List(Of ClusterStatusSnapshot)
@@ -60,7 +60,7 @@ Partial Public Class Form1
                 ' new values.
                 Dim clusterStatus As TelnetStatusInfo = telnetStatusList.FirstOrDefault(Function(s) s.Id = snapshot.Id)
                 If clusterStatus Is Nothing Then
-                    Logger.WriteDebug(String.Concat("Form1 - FlushPendingClusterStatusUpdates: no statusentry for id " & snapshot.Id & " found"), LogLevel.Warn)
+                    Logger.WriteDebug("Form1 - FlushPendingClusterStatusUpdates: no statusentry for id " & snapshot.Id & " found", LogLevel.Warn)
                     Continue For
                 End If
 
@@ -178,7 +178,7 @@ Partial Public Class Form1
             If Me.IsDisposed OrElse Me.IsHandleCreated = False Then Return
 
             SetUiPhase("FlushPendingSpotEntries:enter")
-            Logger.WriteDebug(String.Concat("Form1 - FlushPendingSpotEntries ENTER"), LogLevel.DebugLevel)
+            Logger.WriteDebug("Form1 - FlushPendingSpotEntries ENTER", LogLevel.DebugLevel)
 
             Dim flushEntries As List(Of Object())
             Dim hasMorePending As Boolean

@@ -504,15 +504,15 @@ Partial Public Class Form1
 
     Public Sub SetTickerSpotLimit(limit As Integer, Optional persist As Boolean = False)
         ' The spot limit is clamped to 1..50.
-        Dim lSingle As Integer = Math.Max(1, Math.Min(50, limit))
-        TickerSpotLimit = lSingle
+        Dim normalizedLimit As Integer = Math.Max(1, Math.Min(50, limit))
+        TickerSpotLimit = normalizedLimit
 
         If persist AndAlso Not String.IsNullOrWhiteSpace(inifile) Then
-            INI_WriteValueToFile("Ticker", "SpotLimit", lSingle.ToString(), inifile)
+            INI_WriteValueToFile("Ticker", "SpotLimit", normalizedLimit.ToString(), inifile)
         End If
 
         If tickerWindow IsNot Nothing Then
-            tickerWindow.SetTickerSpotLimit(lSingle)
+            tickerWindow.SetTickerSpotLimit(normalizedLimit)
         End If
     End Sub
 
@@ -602,8 +602,8 @@ Partial Public Class Form1
             If row.Cells("freq").Value IsNot Nothing AndAlso Not IsDBNull(row.Cells("freq").Value) Then
                 ' The value is formatted with invariant culture and two decimals, so 14074 becomes
                 ' "14074.00 kHz" on any system locale.
-                Dim hz As Double = CType(row.Cells("freq").Value, Double)
-                frequency = hz.ToString("0.00", CultureInfo.InvariantCulture) & " kHz"
+                Dim freqKHz As Double = CType(row.Cells("freq").Value, Double)
+                frequency = freqKHz.ToString("0.00", CultureInfo.InvariantCulture) & " kHz"
             End If
 
             ' Mode

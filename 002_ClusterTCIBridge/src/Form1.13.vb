@@ -186,8 +186,8 @@ Partial Public Class Form1
     End Function
 
     Private Function SelectSpotRow(callsign As String, country As String) As DataGridViewRow
-        Dim callsignText As String = Convert.ToString(callsign).Trim()
-        Dim countryText As String = Convert.ToString(country).Trim()
+        Dim callsignText As String = callsign.Trim()
+        Dim countryText As String = country.Trim()
 
         If String.IsNullOrWhiteSpace(callsignText) Then
             Return Nothing

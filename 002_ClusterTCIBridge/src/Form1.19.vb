@@ -68,7 +68,7 @@ Partial Public Class Form1
                     Dim LastReportDate As DateTime? = Nothing
                     Dim StartDate As DateTime? = Nothing
                     Dim EndDate As DateTime? = Nothing
-                    Dim Weight As Double = 0
+                    Dim frequency As Double = 0
 
                     'Parse start ddmm
                     If Not String.IsNullOrWhiteSpace(field(9)) AndAlso field(9).Length = 4 Then
@@ -124,16 +124,16 @@ Partial Public Class Form1
                     End If
 
                     'Parse frequency field(0) Double
-                    If Not Double.TryParse(field(0), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, Weight) Then Continue For
+                    If Not Double.TryParse(field(0), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, frequency) Then Continue For
 
                     ' field(1) must hold "start-end" with a '-', or the line is skipped.
                     If Not field(1).Contains("-") Then Continue For
-                    Dim LocaltimeStart As TimeSpan = ParseTime(field(1).Split("-"c)(0))
-                    Dim LocaltimeEnd As TimeSpan = ParseTime(field(1).Split("-"c)(1))
+                    Dim startTimeUtc As TimeSpan = ParseTime(field(1).Split("-"c)(0))
+                    Dim endTimeUtc As TimeSpan = ParseTime(field(1).Split("-"c)(1))
                     Dim swl As New SWLData With {
-                        .Frequency = Weight,
-                        .Starttime = LocaltimeStart,
-                        .Endtime = LocaltimeEnd,
+                        .Frequency = frequency,
+                        .Starttime = startTimeUtc,
+                        .Endtime = endTimeUtc,
                         .Days = field(2),
                         .ITUCountry = field(3),
                         .Station = field(4),
@@ -149,7 +149,7 @@ Partial Public Class Form1
                         .EndDate = EndDate,
                         .Country = helper.SWLCountryDictionary.GetValueOrDefault(field(3), ""),
                         .Language = helper.SWLLanguageCodes.GetValueOrDefault(field(5), ""),
-                        .Band = helper.GetSWLBandForFrequency(Weight)
+                        .Band = helper.GetSWLBandForFrequency(frequency)
                     }
 
                     ' SWLDataList is not cleared here, so each loaded file adds to the total shown
@@ -229,16 +229,16 @@ Partial Public Class Form1
                     Dim loopingCompleted As Boolean = True
 
                     For Each swl In matches
-                        Dim nr As String = swl.Item1.Station
-                        Dim mode As String = "SWL"      'Mode
+                        Dim station As String = swl.Item1.Station
+                        Dim spotter As String = "SWL"      'Spotter
                         Dim freq As Double = swl.Item1.Frequency
-                        Dim wwwLines As New List(Of String)
-                        If Not String.IsNullOrWhiteSpace(swl.Item1.Country) Then wwwLines.Add(swl.Item1.Country.Trim)
-                        If Not String.IsNullOrWhiteSpace(swl.Item1.Language) Then wwwLines.Add(swl.Item1.Language.Trim)
-                        Dim wwwText As String = String.Join(" ", wwwLines)
-                        Dim toCallsign As Integer = swl.Item2
+                        Dim commentParts As New List(Of String)
+                        If Not String.IsNullOrWhiteSpace(swl.Item1.Country) Then commentParts.Add(swl.Item1.Country.Trim)
+                        If Not String.IsNullOrWhiteSpace(swl.Item1.Language) Then commentParts.Add(swl.Item1.Language.Trim)
+                        Dim commentText As String = String.Join(" ", commentParts)
+                        Dim secondsLeftOnAir As Integer = swl.Item2
                         Dim spotGuid As Guid = swl.Item1.GUID
-                        Dim bemerkung As String = "AM"
+                        Dim mode As String = "AM"
 
                         ' An entry whose GUID is already recorded is skipped, so a station still
                         ' on air at the next run is not spotted again. GUIDs are created at load
@@ -252,7 +252,7 @@ Partial Public Class Form1
                                 Try
                                     ' The call is not awaited, so only an exception thrown before
                                     ' it returns stops the GUID from being recorded.
-                                    TCI.sendSpotAsync(True, nr, freq, mode, wwwText, SWLSpotColor, bemerkung, 999S, "", swl.Item1.Country, DateTime.UtcNow, Nothing, True, toCallsign, "", Nothing)
+                                    TCI.sendSpotAsync(True, station, freq, spotter, commentText, SWLSpotColor, mode, 999S, "", swl.Item1.Country, DateTime.UtcNow, Nothing, True, secondsLeftOnAir, "", Nothing)
 
                                     sentSWLGuids.Add(spotGuid) 'Remember guid once the spot was handed to TCI
                                     ' A 100 ms gap between spots means, for example, 50 spots take
@@ -270,7 +270,7 @@ Partial Public Class Form1
                     Next
 
                     If loopingCompleted = True Then
-                        Logger.WriteDebug($"Form1 - PerioPeriodicSWLSpotSendTaskAsyncdicSWLTaskAsync: Looping done! Send {counter} swl spots.", LogLevel.Info)
+                        Logger.WriteDebug($"Form1 - PeriodicSWLSpotSendTaskAsync: Looping done! Send {counter} swl spots.", LogLevel.Info)
                     Else
                         Logger.WriteDebug($"Form1 - PeriodicSWLSpotSendTaskAsync: Looping aborted! Maybe TCI offline. Not all swl spots sent!", LogLevel.Warn)
                     End If

@@ -72,7 +72,7 @@ Partial Public Class Form1
     ''' <param name="operation">Operation to run.</param>
     ''' <param name="message">Message to go in label1</param>
     Private Async Function RunWithImporterOverlayAsync(operation As Func(Of Task), message As String) As Task
-        Dim swloading As swlloading = Nothing
+        Dim importerOverlay As swlloading = Nothing
         ' Any synchronous work the importer does before its first await runs here, so the three
         ' seconds start only after operation() returns.
         Dim operationTask As Task = operation() '' Start the importer.
@@ -86,15 +86,15 @@ Partial Public Class Form1
         ''' display the overlay with the message.
 
         If completedTask Is timerTask AndAlso Not operationTask.IsCompleted Then
-            swloading = New swlloading With {
+            importerOverlay = New swlloading With {
                     .StartPosition = FormStartPosition.CenterScreen,
                     .Opacity = 0.7
                }
-            swloading.Label2.Text = Application.ProductName
-            swloading.Label1.Text = message
-            swloading.Show()
+            importerOverlay.Label2.Text = Application.ProductName
+            importerOverlay.Label1.Text = message
+            importerOverlay.Show()
             ' The overlay is painted at once rather than on the next idle message.
-            swloading.Refresh()
+            importerOverlay.Refresh()
         End If
 
         Try
@@ -103,8 +103,8 @@ Partial Public Class Form1
         Finally
             ' The user may already have closed the overlay, and a closed form shown with Show is
             ' disposed.
-            If swloading IsNot Nothing AndAlso Not swloading.IsDisposed Then
-                swloading.Close()
+            If importerOverlay IsNot Nothing AndAlso Not importerOverlay.IsDisposed Then
+                importerOverlay.Close()
             End If
         End Try
     End Function

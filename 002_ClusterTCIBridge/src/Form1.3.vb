@@ -212,7 +212,7 @@ Partial Public Class Form1
         Logger.WriteDebug($"THREAD EXCEPTION: {e.Exception}" &
                           $" | ActiveControl={activeCtrl}" &
                           $" | ProcessMemMB={memMB}" &
-                          $" | GCMemMB={gcMB}", 5)
+                          $" | GCMemMB={gcMB}", LogLevel.State)
     End Sub
 
     Private Sub OnUnhandledException(sender As Object, e As UnhandledExceptionEventArgs)

@@ -13,9 +13,9 @@ Partial Public Class Form1
     ''' </summary>
     Sub PositionGroupboxes()
         Me.SuspendLayout()
-        Dim HieghtMinimizeAmt As Integer 'tracks the total height reduction from minimized groupboxes
-        Dim HieghtMinimizeStartValue As Integer = 600 'tracks the starting value
-        HieghtMinimizeAmt = HieghtMinimizeStartValue
+        Dim minimumHeight As Integer 'tracks the total height reduction from minimized groupboxes
+        Dim baseMinimumHeight As Integer = 600 'tracks the starting value
+        minimumHeight = baseMinimumHeight
 
         If gbTCIHidden Then 'Radio Controls
             'move the telnet, telnet messages and raw spots to the vacated space
@@ -26,7 +26,7 @@ Partial Public Class Form1
             ' Keeps the raw panel directly under the enlarged spots group.
             GroupBoxRaw.Location = New Point(11, GroupBoxSpots.Location.Y + GroupBoxSpots.Height) 'raw spots
 
-            HieghtMinimizeAmt -= GroupBoxRadio.Height
+            minimumHeight -= GroupBoxRadio.Height
             GroupBoxRadio.Visible = False 'hide the groupbox
             GroupBoxSpots.PerformLayout()
             DataGridViewSpots.PerformLayout()
@@ -39,7 +39,7 @@ Partial Public Class Form1
             GroupBoxSpots.Height += GroupBoxTelnet.Height
             GroupBoxRaw.Location = New Point(11, GroupBoxSpots.Location.Y + GroupBoxSpots.Height) 'raw spots
 
-            HieghtMinimizeAmt -= GroupBoxTelnet.Height
+            minimumHeight -= GroupBoxTelnet.Height
             GroupBoxTelnet.Visible = False 'hide the groupbox
             GroupBoxSpots.PerformLayout()
             DataGridViewSpots.PerformLayout()
@@ -52,7 +52,7 @@ Partial Public Class Form1
             GroupBoxSpots.Height = pbDonate.Top - GroupBoxSpots.Top - buffer
 
             GroupBoxRaw.Visible = False 'hide the groupbox
-            HieghtMinimizeAmt -= GroupBoxRaw.Height
+            minimumHeight -= GroupBoxRaw.Height
 
             GroupBoxSpots.PerformLayout()
             DataGridViewSpots.PerformLayout()
@@ -60,7 +60,7 @@ Partial Public Class Form1
 
         ' Width stays 650; height is 600 minus each hidden panel, e.g. radio 120 and raw 100
         ' hidden gives 380.
-        Me.MinimumSize = New Size(650, HieghtMinimizeAmt)
+        Me.MinimumSize = New Size(650, minimumHeight)
 
         ' The grid leaves 73 pixels of the group for the spot controls when shown, 45 otherwise.
         If spotsControlsVisible Then

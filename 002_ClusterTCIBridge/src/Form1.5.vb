@@ -96,10 +96,10 @@ Partial Public Class Form1
         If Integer.TryParse(INI_ReadValueFromFile("Ticker", "Speed", "", inifile), tickerSpeed) Then
             SetTickerSpeed(tickerSpeed, False)
         Else
-            ' On a missing or non-numeric speed, 4 is applied and written back so the next start
-            ' reads it.
-            SetTickerSpeed(4, False)
-            INI_WriteValueToFile("Ticker", "Speed", 4.ToString(), inifile)
+            ' On a missing or non-numeric speed, DefaultTickerSpeed is applied and written back so
+            ' the next start reads it.
+            SetTickerSpeed(DefaultTickerSpeed, False)
+            INI_WriteValueToFile("Ticker", "Speed", DefaultTickerSpeed.ToString(), inifile)
         End If
         'Read Ticker Spotlimit from ini or set and write default
         Dim tickerSpotLimitValue As Integer
@@ -174,14 +174,14 @@ Partial Public Class Form1
         'UDP Output
         udpoutip = INI_ReadValueFromFile("UDP", "IP", "", inifile)
         udpoutport = INI_ReadValueFromFile("UDP", "Port", "", inifile)
-        Dim luUDPOutSendAll = INI_ReadValueFromFile("UDP", "SendAll", "", inifile)
+        Dim udpOutSendAllStr = INI_ReadValueFromFile("UDP", "SendAll", "", inifile)
 
         If INI_ReadValueFromFile("UDP", "Enabled", "", inifile) = "1" Then
             udpoutactivated = True
         Else
             udpoutactivated = False
         End If
-        If luUDPOutSendAll = "1" Then
+        If udpOutSendAllStr = "1" Then
             UDPOutSendAll = True
         Else
             UDPOutSendAll = False
@@ -737,8 +737,8 @@ Partial Public Class Form1
         Dim spotlimitstr As String = INI_ReadValueFromFile("Map", "MaxSpots", "", inifile)
         Dim spotlimit As Integer
         ' Out-of-range values are replaced, not clamped. Both 500 and anything below
-        ' DefaultTickerSpotLimit become 200.
-        If Integer.TryParse(spotlimitstr, spotlimit) AndAlso spotlimit <= 200 AndAlso spotlimit >= DefaultTickerSpotLimit Then
+        ' 10 become 200.
+        If Integer.TryParse(spotlimitstr, spotlimit) AndAlso spotlimit <= 200 AndAlso spotlimit >= 10 Then
             MapMaxSpotCount = spotlimit
         Else
             MapMaxSpotCount = 200

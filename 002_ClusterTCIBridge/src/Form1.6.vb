@@ -434,7 +434,7 @@ Partial Public Class Form1
         End If
 
         ' Same lookup, but from the flags-png-50h image set.
-        Dim img = countryFlagResolver.GetFlagImageForCountry(country, "flags-png-50h")
+        Dim img = countryFlagResolver.GetFlagImageForCountry(country, CountryFlagResolver.TickerFlagResourceFolder)
 
         If img Is Nothing AndAlso Not String.IsNullOrWhiteSpace(country) Then
             Dim code = countryFlagResolver.DebugGetFlagCodeForCountry(country)
@@ -590,7 +590,7 @@ Partial Public Class Form1
             End If
 
             ' Formatiere die Frequenz alubenerecht
-            formatted = formatted.PadLeft(DefaultTickerSpotLimit)
+            formatted = formatted.PadLeft(10)
 
             Using sf As New StringFormat()
                 sf.Alignment = StringAlignment.Near

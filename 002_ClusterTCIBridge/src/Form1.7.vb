@@ -190,10 +190,8 @@ Partial Public Class Form1
             .SelectionMode = DataGridViewSelectionMode.CellSelect
             .MultiSelect = False
             .ClearSelection()
-            ' The red component here is SpotTableFlushChunkSize (25), which makes the colour
-            ' the same as the cell background, so selected cells look unselected. Changing
-            ' that constant also recolours every use of it in this method.
-            .DefaultCellStyle.SelectionBackColor = Color.FromArgb(SpotTableFlushChunkSize, 35, 45)
+            ' The colour is the same as the cell background, so selected cells look unselected.
+            .DefaultCellStyle.SelectionBackColor = Color.FromArgb(25, 35, 45)
             .DefaultCellStyle.SelectionForeColor = .DefaultCellStyle.ForeColor
 
             .RowHeadersVisible = False
@@ -205,7 +203,7 @@ Partial Public Class Form1
             .RowTemplate.Height = 20
             .GridColor = Color.SlateGray
 
-            .DefaultCellStyle.BackColor = Color.FromArgb(SpotTableFlushChunkSize, 35, 45)
+            .DefaultCellStyle.BackColor = Color.FromArgb(25, 35, 45)
             .AlternatingRowsDefaultCellStyle.BackColor = Color.FromArgb(37, 44, 54)
 
             ' Berechtigung ändern, dass eine Spalte vergrößert werden kann.
@@ -224,7 +222,7 @@ Partial Public Class Form1
             .Columns("StatusTxt").DefaultCellStyle.SelectionBackColor = .DefaultCellStyle.BackColor
             .Columns("StatusTxt").DefaultCellStyle.SelectionForeColor = .DefaultCellStyle.ForeColor
 
-            .BackgroundColor = Color.FromArgb(SpotTableFlushChunkSize, 35, 45)
+            .BackgroundColor = Color.FromArgb(25, 35, 45)
 
             ' Set column header colors
             .ColumnHeadersDefaultCellStyle.BackColor = Color.FromArgb(50, 55, 74)
@@ -236,7 +234,7 @@ Partial Public Class Form1
         ' default cell styles.
         For Each row As DataGridViewRow In DataGridViewCluster.Rows
             For Each cell As DataGridViewCell In row.Cells
-                cell.Style.BackColor = Color.FromArgb(SpotTableFlushChunkSize, 35, 45)
+                cell.Style.BackColor = Color.FromArgb(25, 35, 45)
             Next
         Next
 
@@ -250,9 +248,9 @@ Partial Public Class Form1
         btnStopColumn.UseColumnTextForButtonValue = True
         btnStopColumn.Width = 24
         btnStopColumn.FlatStyle = FlatStyle.Flat
-        btnStopColumn.DefaultCellStyle.BackColor = Color.FromArgb(SpotTableFlushChunkSize, 35, 45)
+        btnStopColumn.DefaultCellStyle.BackColor = Color.FromArgb(25, 35, 45)
         btnStopColumn.DefaultCellStyle.ForeColor = Color.White
-        btnStopColumn.DefaultCellStyle.SelectionBackColor = Color.FromArgb(SpotTableFlushChunkSize, 35, 45)
+        btnStopColumn.DefaultCellStyle.SelectionBackColor = Color.FromArgb(25, 35, 45)
         btnStopColumn.DefaultCellStyle.SelectionForeColor = Color.White
         DataGridViewCluster.Columns.Add(btnStopColumn)
 
@@ -263,9 +261,9 @@ Partial Public Class Form1
         btnStartColumn.UseColumnTextForButtonValue = True
         btnStartColumn.Width = 24
         btnStartColumn.FlatStyle = FlatStyle.Flat
-        btnStartColumn.DefaultCellStyle.BackColor = Color.FromArgb(SpotTableFlushChunkSize, 35, 45)
+        btnStartColumn.DefaultCellStyle.BackColor = Color.FromArgb(25, 35, 45)
         btnStartColumn.DefaultCellStyle.ForeColor = Color.White
-        btnStartColumn.DefaultCellStyle.SelectionBackColor = Color.FromArgb(SpotTableFlushChunkSize, 35, 45)
+        btnStartColumn.DefaultCellStyle.SelectionBackColor = Color.FromArgb(25, 35, 45)
         btnStartColumn.DefaultCellStyle.SelectionForeColor = Color.White
         DataGridViewCluster.Columns.Add(btnStartColumn)
 

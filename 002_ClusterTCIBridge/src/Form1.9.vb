@@ -55,7 +55,7 @@ Partial Public Class Form1
                             frequencyColorMappings.Add(mapping)
                         Next
 
-                        Logger.WriteDebug("Form1: readColorXML() Loaded " & frequencyColorMappings.ToArray().Length & " color mappings", LogLevel.DebugLevel)
+                        Logger.WriteDebug("Form1: readColorXML() Loaded " & frequencyColorMappings.Count & " color mappings", LogLevel.DebugLevel)
                     Else
                         Logger.WriteDebug("Form1: readColorXML() The XML-file is empty or does not contain a valid table", LogLevel.DebugLevel)
                     End If
@@ -295,9 +295,7 @@ Partial Public Class Form1
                 Dim dxCallsign As String = DataGridViewSpots.Rows(e.RowIndex).Cells("dx").Value.ToString()
 
                 ' Öffnen Sie die Standard-Webseite mit dem Suchergebnis für den DX-Callsign in QRZ.com
-                Dim qrzcomDB As String = "https://www.qrz.com/db/" & dxCallsign
-
-                Dim url As String = qrzcomDB
+                Dim url As String = "https://www.qrz.com/db/" & dxCallsign
 
                 ' Shell execute opens the lookup URL in the default browser.
                 Dim psi As New ProcessStartInfo(url) With {

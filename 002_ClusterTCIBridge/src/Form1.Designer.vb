@@ -132,7 +132,7 @@ Partial Class Form1
         'LblRX0
         '
         Me.LblRX0.Font = New System.Drawing.Font("Consolas", 11.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.LblRX0.Location = New System.Drawing.Point(94, SpotTableFlushChunkSize)
+        Me.LblRX0.Location = New System.Drawing.Point(94, 25)
         Me.LblRX0.Name = "LblRX0"
         Me.LblRX0.Size = New System.Drawing.Size(128, 18)
         Me.LblRX0.TabIndex = 5
@@ -417,7 +417,7 @@ Partial Class Form1
         'pbISSState
         '
         Me.pbISSState.Cursor = System.Windows.Forms.Cursors.Hand
-        Me.pbISSState.Location = New System.Drawing.Point(281, SpotTableFlushChunkSize)
+        Me.pbISSState.Location = New System.Drawing.Point(281, 25)
         Me.pbISSState.MaximumSize = New System.Drawing.Size(32, 32)
         Me.pbISSState.MinimumSize = New System.Drawing.Size(32, 32)
         Me.pbISSState.Name = "pbISSState"
@@ -489,7 +489,7 @@ Partial Class Form1
         Me.LblTCIStatus.Font = New System.Drawing.Font("Microsoft Sans Serif", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.LblTCIStatus.Location = New System.Drawing.Point(80, 72)
         Me.LblTCIStatus.Name = "LblTCIStatus"
-        Me.LblTCIStatus.Size = New System.Drawing.Size(SpotTableFlushChunkSize, 16)
+        Me.LblTCIStatus.Size = New System.Drawing.Size(25, 16)
         Me.LblTCIStatus.TabIndex = 22
         Me.LblTCIStatus.Text = "- - -"
         '

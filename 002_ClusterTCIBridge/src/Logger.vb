@@ -163,7 +163,7 @@ Public Class Logger
             _debugConsole = value
             If _debugConsole Then
                 OpenConsole()
-                WriteToConsole("Debugging console enabled.", 0)
+                WriteToConsole("Debugging console enabled.", LogLevel.DebugLevel)
             Else
                 ' The console stays while the keep flag is set, and OpenConsole always sets
                 ' it.
@@ -286,7 +286,7 @@ Public Class Logger
         Catch ex As Exception
             ' This error only reaches the console when DebugConsole is on; otherwise it is
             ' dropped. With no writer, WriteDebug skips file output.
-            WriteToConsole(String.Format("Error initializing log file: {0}", ex.Message), 2)
+            WriteToConsole(String.Format("Error initializing log file: {0}", ex.Message), LogLevel.Error)
         End Try
     End Sub
 
@@ -306,7 +306,7 @@ Public Class Logger
                 _logFilePath = ""
             End SyncLock
         Catch ex As Exception
-            WriteToConsole(String.Format("Error closing log file: {0}", ex.Message), 2)
+            WriteToConsole(String.Format("Error closing log file: {0}", ex.Message), LogLevel.Error)
         End Try
     End Sub
 

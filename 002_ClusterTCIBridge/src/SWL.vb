@@ -102,7 +102,7 @@ Public Class SWL
         Dim onTop As String = Nothing
         Dim autostart As String = Nothing
         Dim filterBand As String = Nothing
-        Dim outActiveVFO As String = Nothing
+        Dim savedActiveVFO As String = Nothing
 
         Form1.RestorePosition(Me, Application.ProductName)
 
@@ -118,9 +118,9 @@ Public Class SWL
 
         filterBand = helper.INI_ReadValueFromFile("SWL", "FilterBand", "", Form1.inifile)
 
-        outActiveVFO = helper.INI_ReadValueFromFile("SWL", "ActiveVFO", "", Form1.inifile)
+        savedActiveVFO = helper.INI_ReadValueFromFile("SWL", "ActiveVFO", "", Form1.inifile)
 
-        If outActiveVFO = "0" Or outActiveVFO = "" Then
+        If savedActiveVFO = "0" Or savedActiveVFO = "" Then
             ' allBands is still empty here, because FormatAndFillCBBand runs later. The band
             ' lookup in this first call therefore finds no band. FreqInitTimer_Tick repeats the
             ' call once the bands are loaded.
@@ -250,17 +250,17 @@ Public Class SWL
         freqInitTimer.Start()
 
         ' Fenster aus dem Tag-Property holen und schließen:
-        Dim wpfFenster As Form = TryCast(Me.Tag, Form)
+        Dim loadingForm As Form = TryCast(Me.Tag, Form)
 
         ' Closes the form passed in Tag once this window has loaded. Invoke is used when that form
         ' belongs to another thread.
-        If wpfFenster IsNot Nothing AndAlso Not wpfFenster.IsDisposed Then
-            If wpfFenster.InvokeRequired Then
-                wpfFenster.Invoke(New MethodInvoker(Sub()
-                                                        wpfFenster.Close()
+        If loadingForm IsNot Nothing AndAlso Not loadingForm.IsDisposed Then
+            If loadingForm.InvokeRequired Then
+                loadingForm.Invoke(New MethodInvoker(Sub()
+                                                        loadingForm.Close()
                                                     End Sub))
             Else
-                wpfFenster.Close()
+                loadingForm.Close()
             End If
         End If
 
@@ -1526,15 +1526,15 @@ Public Class SWL
 
             Try
                 Dim newFreq As Double = band.LowKhz
-                Dim mitteBand As Double = (band.LowKhz + band.HighKhz) / 2
+                Dim bandCenterKhz As Double = (band.LowKhz + band.HighKhz) / 2
                 Dim tciCmd As String
 
                 If activeVFO = 0 Then
 
-                    tciCmd = "VFO:0,0," & CLng(mitteBand * 1000).ToString() & ";"
+                    tciCmd = "VFO:0,0," & CLng(bandCenterKhz * 1000).ToString() & ";"
                 Else
 
-                    tciCmd = "VFO:0,1," & CLng(mitteBand * 1000).ToString() & ";"
+                    tciCmd = "VFO:0,1," & CLng(bandCenterKhz * 1000).ToString() & ";"
                 End If
 
                 Await Form1.Current.TCI.sendTciAsync(tciCmd, False)

@@ -25,7 +25,7 @@ Public Class TCICore
   Private Const TotalDuration As Integer = 401 ' ms
   Private Const FadeDuration As Integer = 400 ' ms
 
-  Dim counterTimer As Integer = 0
+  Dim fadeElapsedMs As Integer = 0
 
   Public Sub Initialize()
     fadeTimer.Interval = TimerInterval
@@ -114,7 +114,7 @@ Public Class TCICore
       End If
 
       SetLEDTCIColor(greenColor)
-      ' counterTimer is not reset here, so a send during a flash keeps the current fade position
+      ' fadeElapsedMs is not reset here, so a send during a flash keeps the current fade position
       ' rather than starting a new full flash.
       fading = True
       fadeTimer.Start()
@@ -141,15 +141,15 @@ Public Class TCICore
   End Function
 
   ''' <summary>
-  ''' Each tick adds 50 ms, so counterTimer runs 50, 100 … 400, giving alpha 0.125 … 1.0 from green
+  ''' Each tick adds 50 ms, so fadeElapsedMs runs 50, 100 … 400, giving alpha 0.125 … 1.0 from green
   ''' to grey. At 450 it reaches TotalDuration, the timer stops and the LED is left dark grey: about
   ''' 9 ticks per flash.
   ''' </summary>
   Private Sub fadeTimer_Tick(sender As Object, e As EventArgs) Handles fadeTimer.Tick
 
     If fading Then
-      counterTimer += TimerInterval
-      Dim currentTime As Integer = counterTimer Mod TotalDuration
+      fadeElapsedMs += TimerInterval
+      Dim currentTime As Integer = fadeElapsedMs Mod TotalDuration
 
       Dim alpha As Double
       If currentTime <= FadeDuration Then
@@ -161,8 +161,8 @@ Public Class TCICore
       Dim interpolatedColor As Color = interpolateColor(greenColor, darkGreyColor, alpha)
       SetLEDTCIColor(interpolatedColor)
 
-      If counterTimer >= TotalDuration Then
-        counterTimer = 0
+      If fadeElapsedMs >= TotalDuration Then
+        fadeElapsedMs = 0
         fadeTimer.Stop()
         SetLEDTCIColor(darkGreyColor)
       End If
@@ -327,7 +327,7 @@ Public Class TCICore
       ' started to retry.
       If ws.State = WebSocketState.Connecting Then
         Form1.writeConnStatus("", "connecting", "TCI")
-        Await Task.Delay(TimerInterval)
+        Await Task.Delay(50)
 
       Else
         Form1.writeConnStatus("error", "NO CONNECTION! (try reconnect)", "TCI")

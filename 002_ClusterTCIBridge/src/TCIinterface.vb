@@ -98,7 +98,7 @@ Public Module TCIinterface
         End If
 
         txt = txt.Trim(";"c)
-        ' Tcp Ip Message bei Semikolon aufteilen in oCmd
+        ' Tcp Ip Message bei Semikolon aufteilen
 
         If txt = "stop" Then Logger.WriteDebug("TCIInterface() received 'stop'", LogLevel.DebugLevel)
         ' falls 'stop' empfangen, Debugmeldung schreiben
@@ -106,14 +106,14 @@ Public Module TCIinterface
         ' falls 'start' empfangen, Debugmeldung schreiben
 
         If txt.IndexOf(":") >= 0 Then
-            Dim oCmd As Integer
+            Dim colonIndex As Integer
 
             ' Tcp Ip Nachricht Array für Typ und content teilen
-            oCmd = txt.IndexOf(":"c)
-            If oCmd >= 0 Then
+            colonIndex = txt.IndexOf(":"c)
+            If colonIndex >= 0 Then
                 ' The type is lowercased, so the Case labels below must be lowercase.
-                typ = txt.Substring(0, oCmd).Trim.ToLowerInvariant()
-                content = Split(txt.Substring(oCmd + 1), ",")
+                typ = txt.Substring(0, colonIndex).Trim.ToLowerInvariant()
+                content = Split(txt.Substring(colonIndex + 1), ",")
 
                 ' Spot and click events are logged at Info level so payload formats can be traced.
                 If typ.Contains("spot") OrElse typ.Contains("click") Then

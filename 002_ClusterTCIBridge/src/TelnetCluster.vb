@@ -128,7 +128,7 @@ Public Class TelnetCluster
     Private Const TimerInterval As Integer = 50 ' milliseconds
     Private Const TotalDuration As Integer = 401 ' milliseconds 
     Private Const FadeDuration As Integer = 400 ' milliseconds
-    Private counterTimer As Integer = 0
+    Private fadeElapsedMs As Integer = 0
     Dim heartbeatTick As Integer = 0
 
     Private Function GetIniSectionName() As String
@@ -557,11 +557,11 @@ Public Class TelnetCluster
 
     Private Sub fadeTimer_Tick(sender As Object, e As EventArgs) Handles fadeTimer.Tick
         If fading Then
-            counterTimer += TimerInterval
+            fadeElapsedMs += TimerInterval
             ' Each tick adds 50 ms, so ticks at 50 to 400 ms give alpha 0.125 to 1.0, going from
             ' green to dark grey. The ninth tick, at 450, passes TotalDuration, so the timer stops
             ' and the LED ends on dark grey.
-            Dim currentTime As Integer = counterTimer Mod TotalDuration
+            Dim currentTime As Integer = fadeElapsedMs Mod TotalDuration
             Dim alpha As Double
 
             If currentTime <= FadeDuration Then
@@ -579,8 +579,8 @@ Public Class TelnetCluster
             Dim newColor As Color = interpolateColor(firstColor, secondColor, alpha)
             SetLEDTelnetColor(newColor)
 
-            If counterTimer >= TotalDuration Then
-                counterTimer = 0
+            If fadeElapsedMs >= TotalDuration Then
+                fadeElapsedMs = 0
                 fadeTimer.Stop()
                 SetLEDTelnetColor(secondColor) ' Ensure it ends on darkgrey
             End If
@@ -626,9 +626,7 @@ Public Class TelnetCluster
         Dim g As Double = (1 - alpha) * Convert.ToInt32(firstColor.G) + alpha * Convert.ToInt32(secondColor.G)
 
         ' Construct the new color with the interpolated RGB components
-        Dim newColor As Color = Color.FromArgb(255, Convert.ToByte(r), Convert.ToByte(g), Convert.ToByte(b))
-
-        Return newColor
+        Return Color.FromArgb(255, Convert.ToByte(r), Convert.ToByte(g), Convert.ToByte(b))
     End Function
 
 
@@ -991,7 +989,7 @@ Public Class TelnetCluster
             Do
                 Await Task.Delay(500)
 
-                Dim available As Boolean = Await Task.Run(
+                Dim peerClosed As Boolean = Await Task.Run(
                     Function()
                         ' Poll waits up to 1000000 µs, which is 1 s. A socket that is readable
                         ' with nothing available means the peer closed or the socket failed. One
@@ -999,7 +997,7 @@ Public Class TelnetCluster
                         Return TelnetClient.Client.Poll(1000000, SelectMode.SelectRead) AndAlso TelnetClient.Available = 0
                     End Function)
 
-                If available Then
+                If peerClosed Then
                     ' Stream scheint tot – sofort reagieren
                     Dim buf(1) As Byte
                     If Form1.isShuttingDown Then Exit Do
@@ -1223,7 +1221,7 @@ Public Class TelnetCluster
                             Exit While
                         End Try
 
-                        Await Task.Delay(TimerInterval)
+                        Await Task.Delay(50)
 
                         returndata = System.Text.Encoding.ASCII.GetString(readBuffer, 0, CInt(availableBytes))
 
@@ -1340,10 +1338,10 @@ Public Class TelnetCluster
                         Dim band As String = ""
                         Dim mode As String = ""
                         Dim modeGroup As String = ""
-                        Dim spotterloc As String = ""
-                        Dim cont As String = ""
-                        Dim dxctnloc As String = ""
-                        Dim dxctnname As String = ""
+                        Dim spotterContinent As String = ""
+                        Dim spotterCountry As String = ""
+                        Dim dxContinent As String = ""
+                        Dim dxCountry As String = ""
                         Dim dxlat As Double = 0
                         Dim dxlon As Double = 0
                         Dim spotterlat As Double = 0
@@ -1481,16 +1479,16 @@ Public Class TelnetCluster
                                         WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): GetDetailsByCallsignNew spotter=" & spotter, Loglevel.Trace)
                                         Dim details As (String, String, Double, Double) = GetDetailsByCallsignNew(spotter)
 
-                                        spotterloc = details.Item2
-                                        cont = details.Item1
+                                        spotterContinent = details.Item2
+                                        spotterCountry = details.Item1
                                         spotterlat = details.Item3
                                         spotterlon = details.Item4
 
                                         WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): GetDetailsByCallsignNew dx=" & dxcall, Loglevel.Trace)
                                         Dim dxInfo As (String, String, Double, Double) = GetDetailsByCallsignNew(dxcall)
 
-                                        dxctnloc = dxInfo.Item2
-                                        dxctnname = dxInfo.Item1
+                                        dxContinent = dxInfo.Item2
+                                        dxCountry = dxInfo.Item1
                                         dxlat = dxInfo.Item3
                                         dxlon = dxInfo.Item4
 
@@ -1577,8 +1575,8 @@ Public Class TelnetCluster
                                             If Form1.IsIgnoredSpot(band, mode) Or
                   (Form1.disabledModesArray IsNot Nothing AndAlso Form1.disabledModesArray.Contains(mode)) Or
                   (Form1.disabledBandsArray IsNot Nothing AndAlso Form1.disabledBandsArray.Contains(band)) Or
-                  (Form1.DisabledSpotterContinentsArray IsNot Nothing AndAlso Form1.DisabledSpotterContinentsArray.Contains(spotterloc)) Or
-                  (Form1.DisabledDXContinentsArray IsNot Nothing AndAlso Form1.DisabledDXContinentsArray.Contains(dxctnloc)) Then
+                  (Form1.DisabledSpotterContinentsArray IsNot Nothing AndAlso Form1.DisabledSpotterContinentsArray.Contains(spotterContinent)) Or
+                  (Form1.DisabledDXContinentsArray IsNot Nothing AndAlso Form1.DisabledDXContinentsArray.Contains(dxContinent)) Then
                                                 WriteDebug("TelnetCluster (" & TelnetHost & ":" & TelnetPort & "): ignoreBandMode,ignoreModes,.... NO ADD dx=" & dxcall, Loglevel.Trace)
                                                 add2Grid = False
                                                 showNewSpot = False
@@ -1599,7 +1597,7 @@ Public Class TelnetCluster
                                                 ' callsign or comment filter hits. The fields then
                                                 ' keep their defaults: no color, no foreground, not
                                                 ' in the call list, no on-air warning, not hidden.
-                                                Dim foundinfiltertup = Form1.GetColorForCallsign(dxcall, dxcomment, dxctnname)
+                                                Dim foundinfiltertup = Form1.GetColorForCallsign(dxcall, dxcomment, dxCountry)
                                                 If foundinfiltertup IsNot Nothing Then
                                                     foundInCallsign = True
                                                     intArgb = foundinfiltertup.Value.Item1
@@ -1727,7 +1725,7 @@ Public Class TelnetCluster
                                                         '-------------------------------------------------------
                                                         WriteDebug(
                                                             $"TelnetCluster({TelnetHost}:{TelnetPort}) QSO-Log-Check: " &
-                                                            $"DX={dxcall}, BAND={band}, MODE={mode}, COUNTRY={dxctnname}",
+                                                            $"DX={dxcall}, BAND={band}, MODE={mode}, COUNTRY={dxCountry}",
                                                             Loglevel.DebugLevel)
 
                                                         ' 1) Worked check (DXCC must be checked separately because the worked/not worked
@@ -1739,7 +1737,7 @@ Public Class TelnetCluster
                                                             ' With QueryIsWorkedDXCC set, "worked" means the
                                                             ' country has a QSO on this band and mode. Otherwise
                                                             ' it means this exact callsign has one.
-                                                            isWorked = GetIsWorkedDxcc(dxctnname, band, mode)
+                                                            isWorked = GetIsWorkedDxcc(dxCountry, band, mode)
                                                         Else
                                                             isWorked = GetIsWorked(dxcall, band, mode)
                                                         End If
@@ -1747,19 +1745,17 @@ Public Class TelnetCluster
                                                         If isWorked Then
                                                             newspotcolor = Form1.colorWorked.ToArgb
                                                             newspotforeground = Form1.colorWorkedFG.ToArgb
-                                                            Dim tmpmulti As Integer = Form1.colorWorked.ToArgb
-                                                            tmpcolor = GetARGBFromValue(tmpmulti.ToString())
+                                                            tmpcolor = GetARGBFromValue(CStr(newspotcolor))
 
                                                             spotstatusflag = "worked"
 
                                                         Else
                                                             ' 2) Neu: "Neues DXCC"
-                                                            isNewOne = GetIsNewOne(dxctnname)
+                                                            isNewOne = GetIsNewOne(dxCountry)
                                                             If isNewOne Then
                                                                 newspotcolor = Form1.colorNewOne.ToArgb
                                                                 newspotforeground = Form1.colorNewOneFG.ToArgb
-                                                                Dim tmpmulti As Integer = Form1.colorNewOne.ToArgb
-                                                                tmpcolor = GetARGBFromValue(tmpmulti.ToString())
+                                                                tmpcolor = GetARGBFromValue(CStr(newspotcolor))
 
                                                                 spotstatusflag = "new one"
 
@@ -1771,7 +1767,7 @@ Public Class TelnetCluster
                                                                     ShowWindowsSpotNotification(
                                                                         "New DXCC",
                                                                         dxcall,
-                                                                        dxctnname,
+                                                                        dxCountry,
                                                                         freq,
                                                                         mode,
                                                                         dxlat,
@@ -1780,12 +1776,11 @@ Public Class TelnetCluster
                                                                 End If
                                                             Else
                                                                 ' 3) Neu: "Neues Band"
-                                                                isNewBand = GetIsNewBand(dxctnname, band)
+                                                                isNewBand = GetIsNewBand(dxCountry, band)
                                                                 If isNewBand Then
                                                                     newspotcolor = Form1.colorNewBand.ToArgb
                                                                     newspotforeground = Form1.colorNewBandFG.ToArgb
-                                                                    Dim tmpmulti As Integer = Form1.colorNewBand.ToArgb
-                                                                    tmpcolor = GetARGBFromValue(tmpmulti.ToString())
+                                                                    tmpcolor = GetARGBFromValue(CStr(newspotcolor))
 
                                                                     spotstatusflag = "new band"
 
@@ -1794,7 +1789,7 @@ Public Class TelnetCluster
                                                                         ShowWindowsSpotNotification(
                                                                             "New band",
                                                                             dxcall,
-                                                                            dxctnname,
+                                                                            dxCountry,
                                                                             freq,
                                                                             mode,
                                                                             dxlat,
@@ -1804,12 +1799,11 @@ Public Class TelnetCluster
 
                                                                 Else
                                                                     ' 4) Neu: "Neuer Mode auf Band"
-                                                                    isNewModeOnBand = GetIsNewModeOnBand(dxctnname, band, modeGroup)
+                                                                    isNewModeOnBand = GetIsNewModeOnBand(dxCountry, band, modeGroup)
                                                                     If isNewModeOnBand Then
                                                                         newspotcolor = Form1.colorNewBandMode.ToArgb
                                                                         newspotforeground = Form1.colorNewBandModeFG.ToArgb
-                                                                        Dim tmpmulti As Integer = Form1.colorNewBandMode.ToArgb
-                                                                        tmpcolor = GetARGBFromValue(tmpmulti.ToString())
+                                                                        tmpcolor = GetARGBFromValue(CStr(newspotcolor))
                                                                         spotstatusflag = "new mode on band"
 
                                                                         If Form1.AlarmBandMode Then
@@ -1817,7 +1811,7 @@ Public Class TelnetCluster
                                                                             ShowWindowsSpotNotification(
                                                                                 "New band/mode",
                                                                                 dxcall,
-                                                                                dxctnname,
+                                                                                dxCountry,
                                                                                 freq,
                                                                                 mode,
                                                                                 dxlat,
@@ -1844,7 +1838,7 @@ Public Class TelnetCluster
                                                             freq,
                                                             band,
                                                             mode,
-                                                            dxctnname)
+                                                            dxCountry)
 
                                                     Else
                                                         ' Before the log loads, the flag is reset so a
@@ -1871,7 +1865,7 @@ Public Class TelnetCluster
                                                     ' foreground, the spotter lookup's Item1 and Item2,
                                                     ' receive time, lat, lon, dx Item2, status flag,
                                                     ' mode group, user sources, sequence.
-                                                    spotgriditems.Add(New Object() {dxcall, dxctnname, freq, mode, band, spottime, spotter, dxcomment, isownspot, showNewSpot, newspotcolor, newspotforeground, cont, spotterloc, DateTime.Now, dxlat, dxlon, dxctnloc, spotstatusflag, modeGroup, userSources, spotSequence})
+                                                    spotgriditems.Add(New Object() {dxcall, dxCountry, freq, mode, band, spottime, spotter, dxcomment, isownspot, showNewSpot, newspotcolor, newspotforeground, spotterCountry, spotterContinent, DateTime.Now, dxlat, dxlon, dxContinent, spotstatusflag, modeGroup, userSources, spotSequence})
 
                                                     ' Outside raw relay mode the relay gets only spots
                                                     ' that passed every filter, with BEL removed.
@@ -1894,7 +1888,7 @@ Public Class TelnetCluster
                                                         If Not (Form1.homelocatorLat = 999) AndAlso IsValidLatLon(dxlat, dxlon) Then
                                                             dist = helper.CalculateDistance(Form1.homelocatorLat, Form1.homelocatorLon, dxlat, dxlon)
                                                         End If
-                                                        Dim sendSpotTask As Task(Of Boolean) = Form1.TCI.sendSpotAsync(True, dxcall, freq, spotter, dxcomment, tmpcolor, mode, CShort(azimuth), dxctnloc, dxctnname, spottime, foreground, False, 0, cont, dist)
+                                                        Dim sendSpotTask As Task(Of Boolean) = Form1.TCI.sendSpotAsync(True, dxcall, freq, spotter, dxcomment, tmpcolor, mode, CShort(azimuth), dxContinent, dxCountry, spottime, foreground, False, 0, spotterCountry, dist)
                                                         ' Each TCI send is awaited for up to 7 s, so a slow
                                                         ' radio delays the remaining lines of this read.
                                                         ' After a timeout the send task is left to run on
@@ -1942,8 +1936,8 @@ Public Class TelnetCluster
                                                                                         Map.ClientSize.Width,
                                                                                         Map.ClientSize.Height,
                                                                                         spotter,
-                                                                                        dxctnname,
-                                                                                        dxctnloc,
+                                                                                        dxCountry,
+                                                                                        dxContinent,
                                                                                         freq,
                                                                                         mode,
                                                                                         dxtime,
@@ -1966,8 +1960,8 @@ Public Class TelnetCluster
                                                                             Map.ClientSize.Width,
                                                                             Map.ClientSize.Height,
                                                                             spotter,
-                                                                            dxctnname,
-                                                                            dxctnloc,
+                                                                            dxCountry,
+                                                                            dxContinent,
                                                                             freq,
                                                                             mode,
                                                                             dxtime,

@@ -349,8 +349,8 @@ Public Class TickerForm
             Return Size.Empty
         End If
 
-        Dim cachedRenderHeight As Integer = Math.Max(8, pnlTickerCanvas.ClientSize.Height - CanvasTopPadding - CanvasBottomPadding)
-        Dim renderHeight As Integer = Math.Max(8, Math.Min(_tickerFont.Height, cachedRenderHeight))
+        Dim canvasRenderHeight As Integer = Math.Max(8, pnlTickerCanvas.ClientSize.Height - CanvasTopPadding - CanvasBottomPadding)
+        Dim renderHeight As Integer = Math.Max(8, Math.Min(_tickerFont.Height, canvasRenderHeight))
         Dim aspectRatio As Double = flagImage.Width / CDbl(Math.Max(1, flagImage.Height))
         Dim renderWidth As Integer = Math.Max(8, CInt(renderHeight * aspectRatio))
         Return New Size(renderWidth, renderHeight)

@@ -96,7 +96,7 @@ Partial Public Class TickerWebViewForm
         AddHandler _speedTrackBar.ValueChanged, AddressOf SpeedTrackBar_ValueChanged
         _speedPanel.Controls.Add(_speedTrackBar)
 
-        _speedValueLabel = New Label() With {.AutoSize = False, .Size = New Size(28, 14), .TextAlign = ContentAlignment.MiddleCenter, .ForeColor = Color.Gainsboro, .Font = New Font("Consolas", 8.5F, FontStyle.Bold, GraphicsUnit.Point), .Location = New Point(136, 3), .Text = 4.ToString(CultureInfo.InvariantCulture)}
+        _speedValueLabel = New Label() With {.AutoSize = False, .Size = New Size(28, 14), .TextAlign = ContentAlignment.MiddleCenter, .ForeColor = Color.Gainsboro, .Font = New Font("Consolas", 8.5F, FontStyle.Bold, GraphicsUnit.Point), .Location = New Point(136, 3), .Text = Form1.DefaultTickerSpeed.ToString(CultureInfo.InvariantCulture)}
         _speedPanel.Controls.Add(_speedValueLabel)
 
         _titleBar.Controls.Add(_speedPanel)
@@ -112,7 +112,7 @@ Partial Public Class TickerWebViewForm
         AddHandler _spotDownButton.Click, AddressOf SpotDownButton_Click
         _spotPanel.Controls.Add(_spotDownButton)
 
-        _spotValueLabel = New Label() With {.AutoSize = False, .Size = New Size(TitleBarHeight, 14), .TextAlign = ContentAlignment.MiddleCenter, .ForeColor = Color.Gainsboro, .Font = New Font("Consolas", 8.5F, FontStyle.Bold, GraphicsUnit.Point), .Location = New Point(64, 3), .Text = Form1.DefaultTickerSpotLimit.ToString(CultureInfo.InvariantCulture)}
+        _spotValueLabel = New Label() With {.AutoSize = False, .Size = New Size(24, 14), .TextAlign = ContentAlignment.MiddleCenter, .ForeColor = Color.Gainsboro, .Font = New Font("Consolas", 8.5F, FontStyle.Bold, GraphicsUnit.Point), .Location = New Point(64, 3), .Text = Form1.DefaultTickerSpotLimit.ToString(CultureInfo.InvariantCulture)}
         _spotPanel.Controls.Add(_spotValueLabel)
 
         _spotUpButton = CreateStepperButton(My.Resources.arrow_up)
@@ -137,7 +137,7 @@ Partial Public Class TickerWebViewForm
         _webView = New WebView2() With {.Dock = DockStyle.Fill, .BackColor = Color.FromArgb(25, 35, 45)}
         _contentPanel.Controls.Add(_webView)
 
-        _resizeGrip = New Panel() With {.Size = New Size(16, 16), .Cursor = Cursors.SizeNWSE, .Anchor = CType(AnchorStyles.Bottom Or AnchorStyles.Right, AnchorStyles), .BackColor = Color.FromArgb(25, 35, 45)}
+        _resizeGrip = New Panel() With {.Size = New Size(16, 16), .Cursor = Cursors.SizeNWSE, .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right, .BackColor = Color.FromArgb(25, 35, 45)}
         AddHandler _resizeGrip.Paint, AddressOf ResizeGrip_Paint
         AddHandler _resizeGrip.MouseDown, AddressOf ResizeGrip_MouseDown
         _contentPanel.Controls.Add(_resizeGrip)
@@ -161,8 +161,8 @@ Partial Public Class TickerWebViewForm
         AddHandler _titleBar.MouseLeave, AddressOf TitleBar_MouseLeave
         AddHandler _titleLabel.MouseDown, AddressOf TitleBar_MouseDown
         AttachTitleBarHoverHandlers(_titleBar)
-        ' Without an owner, speed 4 and a limit of 10 are used.
-        SetTickerSpeed(If(_ownerForm IsNot Nothing, _ownerForm.TickerSpeed, 4))
+        ' Without an owner, the default speed and spot limit are used.
+        SetTickerSpeed(If(_ownerForm IsNot Nothing, _ownerForm.TickerSpeed, Form1.DefaultTickerSpeed))
         ' This already calls RefreshTickerEntries; before the page is ready that only builds and
         ' caches the payload.
         SetTickerSpotLimit(If(_ownerForm IsNot Nothing, _ownerForm.TickerSpotLimit, Form1.DefaultTickerSpotLimit))

@@ -8,7 +8,7 @@ Module UDPSend
     ''' an endpoint needs.
     ''' </summary>
     Private udpClient As New UdpClient
-    Private pRet As Integer
+    Private bytesSent As Integer
     Public sendcount As Long
 
     Public Sub connect(ipaddress, port)
@@ -30,7 +30,7 @@ Module UDPSend
     Public Sub sendTxt(txt)
         Try
             bytCommand = Encoding.ASCII.GetBytes(txt)
-            pRet = udpClient.Send(bytCommand, bytCommand.Length)
+            bytesSent = udpClient.Send(bytCommand, bytCommand.Length)
             Form1.setUDPState(True)
             ' UDPComm follows the TCI state, not only whether this send succeeded.
             If Form1.commStateTCI = True Then

@@ -88,7 +88,7 @@ Public Class sendspot
 
             ' 14.200 oder 7.050 → einfach nur Punkte erlauben
         ElseIf input.Contains(".") Then
-            normalized = input.Replace(",", "").Replace(".", ".")
+            normalized = input.Replace(",", "")
 
             ' 12,34 → Komma → Punkt
         ElseIf input.Contains(",") Then

@@ -285,7 +285,7 @@ Public Class TciHelper
     Dim greenColor As Color = Color.Lime
     Dim darkGreyColor As Color = Color.DimGray ' Darker shade like a real LED
     Dim fading As Boolean = False
-    Dim counterTimer As Integer = 0
+    Dim fadeElapsedMs As Integer = 0
     Const TimerInterval As Integer = 50    ' Update every 50ms
 
     ' Must support fading up, holding on 100%, and fading down
@@ -295,10 +295,10 @@ Public Class TciHelper
     Dim fadeStep As Integer = 5
     Private Sub fadeTimer_Tick(sender As Object, e As EventArgs) Handles fadeTimer.Tick
         If fading Then
-            counterTimer += TimerInterval
+            fadeElapsedMs += TimerInterval
 
             ' Calculate fade percentage based on triangular wave: up then down
-            Dim cycleProgress As Integer = counterTimer Mod TotalDuration
+            Dim cycleProgress As Integer = fadeElapsedMs Mod TotalDuration
 
             Dim fadeMix As Double
             ' fadeMix = elapsed / 400, blending from green toward grey. At 200 ms the mix is 0.5.
@@ -318,9 +318,9 @@ Public Class TciHelper
 
             ' The first tick at or past 401 ms (450 ms with 50 ms ticks) stops the timer and
             ' leaves the LED grey.
-            If counterTimer >= TotalDuration Then
+            If fadeElapsedMs >= TotalDuration Then
                 ' Wait until the idle duration has passed before fading again
-                counterTimer = 0
+                fadeElapsedMs = 0
                 fading = False
                 fadeTimer.Stop()    ' Stop the timer
                 SetLEDTCIColor(secondColor)
