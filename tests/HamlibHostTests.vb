@@ -6,6 +6,9 @@ Public Class HamlibHostTests
     Private Shared ReadOnly HostExe As String =
         Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "HamlibHost", "HamlibHost.exe"))
 
+    ''' <summary>Every line the last Run read, replies and log lines alike.</summary>
+    Private Shared output As List(Of String)
+
     ''' <summary>Feeds the lines, closes stdin and returns the text of every reply block.</summary>
     Private Shared Function Run(ParamArray commands As String()) As List(Of String)
         Dim info As New ProcessStartInfo(HostExe) With {
@@ -17,6 +20,7 @@ Public Class HamlibHostTests
             Next
             p.StandardInput.Close()
             Dim lines = p.StandardOutput.ReadToEnd().Split({vbLf}, StringSplitOptions.None).Select(Function(l) l.Trim()).ToList()
+            output = lines
             Assert.True(p.WaitForExit(20000))
             Dim replies As New List(Of String)
             For i = 0 To lines.Count - 2
@@ -30,6 +34,14 @@ Public Class HamlibHostTests
     Public Sub ConnectTwiceAndDisconnect()
         Assert.Equal({"CONNECT=True", "CONNECT=True", "DISCONNECTED", "NO_RIG", "NO_RIG"},
                      Run("connect 1 /dev/null 9600", "connect 1 /dev/null 9600", "disconnect", "freq 0", "exit"))
+        ' The first rig is closed when the second connect replaces it, the second at disconnect.
+        Assert.Equal(2, output.LongCount(Function(l) l = "Hamlib.Dispose(): closing rig"))
+    End Sub
+
+    <Fact>
+    Public Sub FailedOpenLeavesNoRig()
+        ' Hamlib model 3073 is a serial radio; the port does not exist, so rig_open fails.
+        Assert.Equal({"CONNECT=False", "MODE0=NONE", "DISCONNECTED"}, Run("connect 3073 /dev/ttyNOPE 19200", "mode 0"))
     End Sub
 
     <Fact>

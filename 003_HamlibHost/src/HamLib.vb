@@ -180,16 +180,22 @@ Public Class HamLib
             If Not completed Then
                 Console.WriteLine("Hamlib.Connect(): timeout (rig_open did not return)")
 
-                Try
-                    If _rig <> IntPtr.Zero Then
-                        rig_close(_rig)
-                        rig_cleanup(_rig)
-                        _rig = IntPtr.Zero
-                    End If
+                ' rig_open still runs on the worker with this handle, so it is closed and freed
+                ' only once the worker returns.
+                task.ContinueWith(Sub(t)
+                                      SyncLock rigLock
+                                          Try
+                                              If _rig <> IntPtr.Zero Then
+                                                  rig_close(_rig)
+                                                  rig_cleanup(_rig)
+                                                  _rig = IntPtr.Zero
+                                              End If
 
-                Catch
+                                          Catch
 
-                End Try
+                                          End Try
+                                      End SyncLock
+                                  End Sub)
 
                 Return False
             End If
@@ -219,6 +225,10 @@ Public Class HamLib
                 rig_set_debug(0)
                 rig_load_all_backends()
 
+                If _rig <> IntPtr.Zero Then
+                    rig_close(_rig)
+                    rig_cleanup(_rig)
+                End If
                 _rig = rig_init(model)
                 If _rig = IntPtr.Zero Then
                     Console.WriteLine($"Hamlib.Connect(): rig_init failed for model={model}")
@@ -255,6 +265,8 @@ Public Class HamLib
                     Dim errPtr = rigerror(rc)
                     Dim msg = If(errPtr <> IntPtr.Zero, Marshal.PtrToStringAnsi(errPtr), $"Error {rc}")
                     Console.WriteLine($"Hamlib.Connect(): rig_open failed rc={rc} ({msg})")
+                    rig_cleanup(_rig)
+                    _rig = IntPtr.Zero
                     Return False
                 End If
 
@@ -554,38 +566,42 @@ Public Class HamLib
         If Not disposedValue Then
             ' Set before closing, so a second Dispose does nothing even if closing failed.
             disposedValue = True
-            Try
-                If _rig <> IntPtr.Zero Then
-                    Console.WriteLine("Hamlib.Dispose(): closing rig")
+            ' A connect that timed out may still be in rig_open on this handle; closing waits
+            ' for it.
+            SyncLock rigLock
+                Try
+                    If _rig <> IntPtr.Zero Then
+                        Console.WriteLine("Hamlib.Dispose(): closing rig")
 
-                    ' close and cleanup must be treated as separate steps
-                    ' because rig_close() crashes especially with the genious, pw1 and demomode rig
+                        ' close and cleanup must be treated as separate steps
+                        ' because rig_close() crashes especially with the genious, pw1 and demomode rig
 
-                    Try
-                        rig_close(_rig)
+                        Try
+                            rig_close(_rig)
 
-                    Catch ex As System.Exception
-                        Console.WriteLine($"Hamlib.Dispose(): rig_close() failed: {ex.Message}")
+                        Catch ex As System.Exception
+                            Console.WriteLine($"Hamlib.Dispose(): rig_close() failed: {ex.Message}")
 
-                    End Try
+                        End Try
 
-                    Try
-                        rig_cleanup(_rig)
+                        Try
+                            rig_cleanup(_rig)
 
-                    Catch ex As System.Exception
-                        Console.WriteLine($"Hamlib.Dispose(): rig_cleanup() failed: {ex.Message}")
+                        Catch ex As System.Exception
+                            Console.WriteLine($"Hamlib.Dispose(): rig_cleanup() failed: {ex.Message}")
 
-                    End Try
+                        End Try
 
-                    ' Zeroed so later Get and Set calls return their no-rig values instead of
-                    ' using a released handle.
-                    _rig = IntPtr.Zero
-                End If
+                        ' Zeroed so later Get and Set calls return their no-rig values instead of
+                        ' using a released handle.
+                        _rig = IntPtr.Zero
+                    End If
 
-            Catch ex As System.Exception
-                Console.WriteLine($"Hamlib.Dispose() fatal: {ex.Message}")
+                Catch ex As System.Exception
+                    Console.WriteLine($"Hamlib.Dispose() fatal: {ex.Message}")
 
-            End Try
+                End Try
+            End SyncLock
         End If
     End Sub
 

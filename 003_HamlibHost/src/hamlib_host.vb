@@ -116,6 +116,8 @@ Module HamlibHost
             Console.WriteLine($"DEBUG: entering HandleConnect(model={model}, port={port}, baud={baud})")
             Console.Out.Flush()
 
+            ' A rig from an earlier connect is released first, so its port and handle do not stay open.
+            rig?.Dispose()
             rig = New HamLib()
             Dim result = rig.Connect(model, port, baud)
 
