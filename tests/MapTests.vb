@@ -253,6 +253,10 @@ Public Class MapFormTests
                 Assert.InRange(p.SatDist, 300.0, 14000.0)
                 Assert.Equal(p.SatEl > 0, p.Visible)
             Next
+            ' A footprint west of the antimeridian wraps to east longitudes.
+            For Each pt In iss.GetISSVisibilityPoints(2250, 10, -179, 80)
+                Assert.InRange(pt.Longitude, -180.0, 180.0)
+            Next
         Finally
             f1.Dispose()
             File.Delete(f1.inifile)

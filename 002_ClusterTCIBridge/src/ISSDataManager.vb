@@ -392,9 +392,10 @@ Public Class ISSDataManager
 
                 Dim issVisible As Boolean = One_Sgp4.SatFunctions.isSatVisible(observerCoord, 0.0, futureEpoch, SatData)
                 Dim issDirection = One_Sgp4.SatFunctions.calcSphericalCoordinate(observerCoord, futureEpoch, SatData)
-                Dim SatAz = Math.Round(issDirection.x, 0)
-                Dim SatEl = Math.Round(issDirection.y, 1)
-                Dim SatDist = Math.Round(issDirection.z, 1)
+                ' The look angles come as range (km), azimuth and elevation (degrees).
+                Dim SatAz = Math.Round(issDirection.y, 0)
+                Dim SatEl = Math.Round(issDirection.z, 1)
+                Dim SatDist = Math.Round(issDirection.x, 1)
 
                 predictions.Add((issLat_future, issLon_future, futureTime, issVisible, SatAz, SatEl, SatDist))
             Next
@@ -494,8 +495,9 @@ Public Class ISSDataManager
             ' Ergebnis in Grad umrechnen und zur Liste hinzufügen
             lat2 = lat2 * 180 / Math.PI
             lon2 = lon2 * 180 / Math.PI
-            ' Example: 190° becomes (370 Mod 360) − 180 = −170°.
-            lon2 = (lon2 + 180) Mod 360 - 180 ' Longitude normalisieren
+            ' Example: 190° becomes (370 Mod 360) − 180 = −170°. Mod keeps the sign, so −190° is
+            ' brought into 0..360 before the shift and becomes 170°.
+            lon2 = ((lon2 + 180) Mod 360 + 360) Mod 360 - 180 ' Longitude normalisieren
             ISSVisibilityPoints.Add((lat2, lon2))
         Next
         Return ISSVisibilityPoints

@@ -127,10 +127,10 @@ Namespace One_Sgp4
 
         ''' <summary>True when the satellite stands higher than minElevation (degrees) above the observer's horizon.</summary>
         Public Shared Function isSatVisible(observer As Coordinate, minElevation As Double, time As EpochTime, data As Sgp4Data) As Boolean
-            Return calcSphericalCoordinate(observer, time, data).y > minElevation
+            Return calcSphericalCoordinate(observer, time, data).z > minElevation
         End Function
 
-        ''' <summary>Look angles from the observer: x = azimuth (deg from north), y = elevation (deg), z = range (km).</summary>
+        ''' <summary>Look angles from the observer: x = range (km), y = azimuth (deg from north), z = elevation (deg).</summary>
         Public Shared Function calcSphericalCoordinate(observer As Coordinate, time As EpochTime, data As Sgp4Data) As Vector
             Dim s = clsOne_Sgp4.EciToEcef(data.Pos, time), o = clsOne_Sgp4.GeodeticToEcef(observer, WgsParams.Pick(Sgp4.wgsConstant.WGS_84))
             Dim dx = s.x - o.x, dy = s.y - o.y, dz = s.z - o.z
@@ -140,7 +140,7 @@ Namespace One_Sgp4
             Dim up = Math.Cos(la) * Math.Cos(lo) * dx + Math.Cos(la) * Math.Sin(lo) * dy + Math.Sin(la) * dz
             Dim range = Math.Sqrt(dx * dx + dy * dy + dz * dz)
             Dim az = Math.Atan2(east, north) * 180 / Math.PI
-            Return New Vector(If(az < 0, az + 360, az), Math.Asin(up / range) * 180 / Math.PI, range)
+            Return New Vector(range, If(az < 0, az + 360, az), Math.Asin(up / range) * 180 / Math.PI)
         End Function
     End Class
 
