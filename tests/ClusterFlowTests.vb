@@ -122,7 +122,7 @@ Public Class ClusterFlowTests
     <Fact>
     Public Sub SpotReachesTheGridAndGoesOutAsUdp()
         Dim spotter = NodeClient.Login(ClusterFlowFixture.NodePort, "SP2GR")
-        spotter.Send("DX 14033.0 SP9GRD grid test")
+        spotter.Send("DX 14033.0 SP9GRD grid & test")
         Dim xml = ""
         Do Until xml.Contains("<dxcall>SP9GRD</dxcall>")
             Dim got = fx.Udp.ReceiveAsync()
@@ -131,6 +131,10 @@ Public Class ClusterFlowTests
         Loop
         Assert.Contains("<dxcall>SP9GRD</dxcall>", xml)
         Assert.Contains("<spottercall>SP2GR</spottercall>", xml)
+        ' The comment's "&" is escaped, so the datagram is well-formed XML.
+        Dim doc As New Xml.XmlDocument()
+        doc.LoadXml(xml)
+        Assert.Equal("grid & test", doc.SelectSingleNode("/spot/comment").InnerText.Trim())
         ClusterFlowFixture.Wait(Function() fx.Log().Contains("add2grid=True dx=SP9GRD"), 10)
         ClusterFlowFixture.Wait(Function() Regex.IsMatch(fx.Log(), "FlushPendingSpotEntries ENTER"), 10)
         spotter.Close()

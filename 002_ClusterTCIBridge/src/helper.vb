@@ -1260,12 +1260,12 @@ Module helper
         xmlBuilder.AppendLine($"    <StationName>{stationName}</StationName>")
         ' Spot Information
         xmlBuilder.AppendLine($"    <timestamp>{timestampString}</timestamp>")
-        xmlBuilder.AppendLine($"    <spottercall>{spotter}</spottercall>")
+        xmlBuilder.AppendLine($"    <spottercall>{System.Security.SecurityElement.Escape(spotter)}</spottercall>")
         xmlBuilder.AppendLine($"    <band>{band}</band>")
         xmlBuilder.AppendLine($"    <frequency>{freqdbl}</frequency>")
         xmlBuilder.AppendLine($"    <mode>{mode}</mode>")
-        xmlBuilder.AppendLine($"    <dxcall>{dx}</dxcall>")
-        xmlBuilder.AppendLine($"    <comment>{comment}</comment>")
+        xmlBuilder.AppendLine($"    <dxcall>{System.Security.SecurityElement.Escape(dx)}</dxcall>")
+        xmlBuilder.AppendLine($"    <comment>{System.Security.SecurityElement.Escape(comment)}</comment>")
         ' End of XML
         xmlBuilder.AppendLine("</spot>")
         Return xmlBuilder.ToString()
