@@ -101,6 +101,34 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub OtherN1MMContestsDropTheCachedWorkedLists()
+        Dim db = Path.ChangeExtension(ini, ".s3db")
+        Using c As New System.Data.SQLite.SQLiteConnection($"Data Source={db};Version=3;"), cmd = c.CreateCommand()
+            c.Open()
+            cmd.CommandText = "CREATE TABLE DXLOG(ID INTEGER PRIMARY KEY, ContestNR INTEGER, Call TEXT, Mode TEXT, Band REAL);" &
+                              "INSERT INTO DXLOG(ContestNR, Call, Mode, Band) VALUES (1,'DL1AB','USB',14),(2,'K1XX','CW',7)"
+            cmd.ExecuteNonQuery()
+        End Using
+        File.AppendAllText(ini, "[QSOImport]" & vbLf & "Type=n1mm" & vbLf & "N1MMPath=" & db & vbLf & "N1MMContests=1" & vbLf)
+        ' The worked list an earlier import of contest 1 left in the program's cache folder.
+        Dim cache = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cache-hash")
+        Directory.CreateDirectory(cache)
+        Dim worked = Path.Combine(cache, "worked.callsigns.n1mm.sqlite.v2.json")
+        File.WriteAllText(worked, "{""STALE1"":[]}")
+        form.Hide() : form.Show()
+        Dim contests = Ctl(Of ListBox)("lbN1MMContests")
+        Front(contests)
+        contests.SetSelected(1, True)
+        Dim ctx = Threading.SynchronizationContext.Current
+        Threading.SynchronizationContext.SetSynchronizationContext(New DropPosts())
+        Click("btnapply")
+        Threading.SynchronizationContext.SetSynchronizationContext(ctx)
+        Assert.Equal("1,2", IniValue("QSOImport", "N1MMContests"))
+        Assert.False(File.Exists(worked) AndAlso File.ReadAllText(worked).Contains("STALE1"))
+        File.Delete(db)
+    End Sub
+
+    <Fact>
     Public Sub CancelledNewTelnetRowIsGoneOnReopen()
         ' A user's clicks into the new row start a row; cancel; Setup again.
         Dim grid = Ctl(Of DataGridView)("DataGridViewTelnet")

@@ -51,12 +51,13 @@ Partial Public Class settings
                 Exit Sub
         End Select
         ' For "dxlab" these match files such as "worked.callsigns.dxlab.<anything>.cache" in the
-        ' cache folder only, not subfolders.
+        ' cache folder only, not subfolders. N1MM and DXLog keep their worked lists as ".json".
         Dim CacheFiles As New List(Of String) From {
             $"knownqsos.{CacheToClean}.*.hashset",
             $"worked.callsigns.{CacheToClean}.*.cache",
             $"worked.countries.{CacheToClean}.*.cache",
-            $"worked.countriesmodegroup.{CacheToClean}.*.cache"
+            $"worked.countriesmodegroup.{CacheToClean}.*.cache",
+            $"worked.*.{CacheToClean}.*.json"
         }
         ' ADIF also has a hash file that carries no logbook tag.
         If CacheToClean = "adif" Then

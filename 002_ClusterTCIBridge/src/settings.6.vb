@@ -473,6 +473,8 @@ Partial Public Class settings
                 Next
                 ' For example, selected contests 3 and 7 are stored as "3,7".
                 Dim n1mmContests = String.Join(",", resultContestList)
+                ' Rows and counts cached for other contests would stay in the worked lists.
+                If n1mmContests <> INI_ReadValueFromFile("QSOImport", "N1MMContests", "", Form1.inifile) Then NeedLogCacheClean = "n1mm"
                 helper.INI_WriteValueToFile("QSOImport", "N1MMContests", n1mmContests, Form1.inifile)
             Case "swisslog"
                 If String.IsNullOrEmpty(tbSwisslogPath.Text) Then
