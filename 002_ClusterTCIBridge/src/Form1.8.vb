@@ -237,10 +237,10 @@ Partial Public Class Form1
 
         If (cd.ShowDialog() = DialogResult.OK) Then
             ocolor = cd.Color
+            ' ToArgb yields a signed Int32, so opaque red is stored as "-65536" (0xFFFF0000).
+            ' Cancel keeps the colour the box holds.
+            tbBGColor.Text = CStr(ocolor.ToArgb)
         End If
-
-        ' ToArgb yields a signed Int32, so opaque red is stored as "-65536" (0xFFFF0000).
-        tbBGColor.Text = CStr(ocolor.ToArgb)
 
     End Sub
 
@@ -250,8 +250,11 @@ Partial Public Class Form1
     ' =========================
     Private Sub tbBGColor_TextChanged(sender As Object, e As EventArgs) Handles tbBGColor.TextChanged
 
-        ' The text must be a signed integer ARGB value. CInt throws on empty or non-numeric text.
-        Dim mcolor As Color = Color.FromArgb(CInt(tbBGColor.Text))
+        ' The text must be a signed integer ARGB value. Empty or partly typed text (a lone "-")
+        ' is no colour yet, so the swatch keeps its colour.
+        Dim argb As Integer
+        If Not Integer.TryParse(tbBGColor.Text, argb) Then Return
+        Dim mcolor As Color = Color.FromArgb(argb)
         lblBGColor.BackColor = mcolor
         ' Fore and back colours are equal, so the label shows only a colour swatch.
         lblBGColor.ForeColor = mcolor

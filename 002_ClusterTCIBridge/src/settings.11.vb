@@ -801,9 +801,8 @@ Partial Class settings
     End Sub
 
     ''' <summary>
-    ''' The dialog always opens on white, not on the stored colour. Because spotTextColor starts as
-    ''' white, cancelling still writes white. ToArgb stores the colour as a signed integer; white is
-    ''' -1.
+    ''' The dialog always opens on white, not on the stored colour; cancelling keeps the stored
+    ''' colour. ToArgb stores the colour as a signed integer; white is -1.
     ''' </summary>
     Private Sub lblDefautlSpotTextColor_Click(sender As Object, e As EventArgs) Handles lblDefautlSpotTextColor.Click
         Dim spotTextColor As Color = Color.White
@@ -811,14 +810,17 @@ Partial Class settings
         cpd.Color = spotTextColor
         If cpd.ShowDialog() = DialogResult.OK Then
             spotTextColor = cpd.Color
+            tbDefaultSpotTextColor.Text = spotTextColor.ToArgb
         End If
-        tbDefaultSpotTextColor.Text = spotTextColor.ToArgb
     End Sub
 
     Private Sub tbDefaultSpotTextColor_TextChanged(sender As Object, e As EventArgs) Handles tbDefaultSpotTextColor.TextChanged
-        ' The text must convert to an integer ARGB value. Any other text, including empty, throws
-        ' on conversion. Back and fore colour are set the same, so the label shows a plain swatch.
-        Dim spotColor As Color = Color.FromArgb(tbDefaultSpotTextColor.Text)
+        ' The text must convert to an integer ARGB value. Any other text, including empty, is no
+        ' colour, so the swatch stays. Back and fore colour are set the same, so the label shows a
+        ' plain swatch.
+        Dim argb As Integer
+        If Not Integer.TryParse(tbDefaultSpotTextColor.Text, argb) Then Return
+        Dim spotColor As Color = Color.FromArgb(argb)
         lblDefautlSpotTextColor.BackColor = spotColor
         lblDefautlSpotTextColor.ForeColor = spotColor
     End Sub

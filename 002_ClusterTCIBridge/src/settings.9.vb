@@ -136,8 +136,11 @@ Partial Public Class settings
 
     Private Sub tbBGColor_TextChanged(sender As Object, e As EventArgs) Handles tbDefaultSpotColor.TextChanged
 
-        ' The text must be the signed ARGB integer written by the colour click.
-        Dim selectedColor As Color = Color.FromArgb(CInt(tbDefaultSpotColor.Text))
+        ' The text must be the signed ARGB integer written by the colour click; other text, such
+        ' as empty, is no colour and the swatch stays.
+        Dim argb As Integer
+        If Not Integer.TryParse(tbDefaultSpotColor.Text, argb) Then Return
+        Dim selectedColor As Color = Color.FromArgb(argb)
 
         lblDefautlSpotColor.BackColor = selectedColor
         ' Back and fore colour are the same, so the label shows only a swatch.
