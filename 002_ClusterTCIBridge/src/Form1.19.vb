@@ -318,7 +318,8 @@ Partial Public Class Form1
         ' Simulate a time-consuming task
         Await Task.Run(Sub() Threading.Thread.Sleep(500))
 
-        ' Show the settings form
+        ' Show the settings form; one that was never made or was closed for good is made anew.
+        If settingsForm Is Nothing OrElse settingsForm.IsDisposed Then settingsForm = New settings()
         Me.settingsForm.Tag = loadingForm
         ' The main form's TopMost value is saved and then cleared so the settings window can stay
         ' above it.
