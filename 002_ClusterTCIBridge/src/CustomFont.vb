@@ -52,33 +52,29 @@ Module CustomFont
                 Case "DSEG7"
                     _pfcDSEG7 = New Text.PrivateFontCollection
                     ' AddMemoryFont takes a pointer, so the resource bytes are copied into an
-                    ' unmanaged block of the same length. The block is freed after the font is
-                    ' added.
+                    ' unmanaged block of the same length. GDI+ draws from that block, so it stays
+                    ' allocated as long as the collection, which lives for the whole process.
                     Dim memDSEG7 As IntPtr = Marshal.AllocCoTaskMem(My.Resources.DSEG7Classic_BoldItalic.Length)
                     Marshal.Copy(My.Resources.DSEG7Classic_BoldItalic, 0, memDSEG7, My.Resources.DSEG7Classic_BoldItalic.Length)
                     _pfcDSEG7.AddMemoryFont(memDSEG7, My.Resources.DSEG7Classic_BoldItalic.Length)
-                    Marshal.FreeCoTaskMem(memDSEG7)
 
                 Case "PixelLCD7"
                     _pixelLCD7 = New Text.PrivateFontCollection
                     Dim mempixelLCD7 As IntPtr = Marshal.AllocCoTaskMem(My.Resources.pixel_lcd_7.Length)
                     Marshal.Copy(My.Resources.pixel_lcd_7, 0, mempixelLCD7, My.Resources.pixel_lcd_7.Length)
                     _pixelLCD7.AddMemoryFont(mempixelLCD7, My.Resources.pixel_lcd_7.Length)
-                    Marshal.FreeCoTaskMem(mempixelLCD7)
 
                 Case "Gomarice"
                     _gomarice_super_g_type_2 = New Text.PrivateFontCollection
                     Dim memGomarice As IntPtr = Marshal.AllocCoTaskMem(My.Resources.gomarice_super_g_type_2.Length)
                     Marshal.Copy(My.Resources.gomarice_super_g_type_2, 0, memGomarice, My.Resources.gomarice_super_g_type_2.Length)
                     _gomarice_super_g_type_2.AddMemoryFont(memGomarice, My.Resources.gomarice_super_g_type_2.Length)
-                    Marshal.FreeCoTaskMem(memGomarice)
 
                 Case "LCDMU" ' Added LCDMU font loading
                     _lcdmu = New PrivateFontCollection
                     Dim memlcdmu As IntPtr = Marshal.AllocCoTaskMem(My.Resources.LCDMU___.Length)
                     Marshal.Copy(My.Resources.LCDMU___, 0, memlcdmu, My.Resources.LCDMU___.Length)
                     _lcdmu.AddMemoryFont(memlcdmu, My.Resources.LCDMU___.Length)
-                    Marshal.FreeCoTaskMem(memlcdmu)
             End Select
         Catch ex As Exception
         End Try
