@@ -84,12 +84,15 @@ Public Class NiteOverlay
 
     End Sub
 
-    ' Returns the radius of the shadow for a specified viewing angle.
+    ' Returns the radius of the shadow for a specified viewing angle, in map pixels.
     Private Function GetShadowRadiusFromAngle(angle As Double) As Double
 
-        Dim arcLength As Double = ((shadowRadius * 2) * Math.PI) / 360 * angle
+        ' shadowRadius is a quarter of the Earth's circumference in metres, so a degree of arc is
+        ' shadowRadius / 90 metres.
+        Dim arcLength As Double = shadowRadius / 90 * angle
 
-        Return shadowRadius - arcLength
+        ' The map's width spans the whole circumference, four times shadowRadius.
+        Return (shadowRadius - arcLength) * mapWidth / (shadowRadius * 4)
 
     End Function
 
