@@ -2,7 +2,7 @@
 ''' Holds the last known radio state for the whole process. The StateChanged event is raised only
 ''' from NotifyVfoUpdated.
 ''' </summary>
-Public Module RadioState
+Partial Public Module RadioState
     ''' <summary>
     ''' Signals that the radio VFO state has been updated and UI / dependent
     ''' services should refresh.
@@ -11,8 +11,7 @@ Public Module RadioState
 
     ' ------------------------------------------------------------------
 
-    Public Property CurrentBand As String
-    Public Property CurrentModeGroup As String
+    ' CurrentBand and CurrentModeGroup stand in RadioState.vb, which raises their change events.
     Public Property CurrentSSB As String
     Public Property CurrentVFO As String
     Public Property MainFrequencyHz As Long

@@ -1,4 +1,4 @@
-Module RadioState
+Partial Module RadioState
     Private _previousBand As String = ""
     Private _currentBand As String = ""
     Public ReadOnly Property PreviousBand As String
