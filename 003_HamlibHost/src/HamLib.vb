@@ -93,6 +93,8 @@ Public Class HamLib
     Public Const RIG_VFO_CURR As Integer = 128
 
     Private _rig As IntPtr = IntPtr.Zero
+    ' A read that timed out still runs on its worker; the handle is closed only once it returns.
+    Private ReadOnly callLock As New Object
     Private _currentModel As Integer = 0
 
     Public Const RIG_PASSBAND_NORMAL As Integer = 0
@@ -184,16 +186,18 @@ Public Class HamLib
                 ' only once the worker returns.
                 task.ContinueWith(Sub(t)
                                       SyncLock rigLock
-                                          Try
-                                              If _rig <> IntPtr.Zero Then
-                                                  rig_close(_rig)
-                                                  rig_cleanup(_rig)
-                                                  _rig = IntPtr.Zero
-                                              End If
+                                          SyncLock callLock
+                                              Try
+                                                  If _rig <> IntPtr.Zero Then
+                                                      rig_close(_rig)
+                                                      rig_cleanup(_rig)
+                                                      _rig = IntPtr.Zero
+                                                  End If
 
-                                          Catch
+                                              Catch
 
-                                          End Try
+                                              End Try
+                                          End SyncLock
                                       End SyncLock
                                   End Sub)
 
@@ -283,16 +287,18 @@ Public Class HamLib
                 If freq <= 0 Then
                     Console.WriteLine("Hamlib.Connect(): sanity check failed (freq=0) -> closing again")
 
-                    Try
-                        rig_close(_rig)
-                        rig_cleanup(_rig)
+                    SyncLock callLock
+                        Try
+                            rig_close(_rig)
+                            rig_cleanup(_rig)
 
-                    Catch ex As System.Exception
-                        Console.WriteLine($"Hamlib.Connect(): sanity cleanup failed: {ex.Message}")
+                        Catch ex As System.Exception
+                            Console.WriteLine($"Hamlib.Connect(): sanity cleanup failed: {ex.Message}")
 
-                    End Try
+                        End Try
 
-                    _rig = IntPtr.Zero
+                        _rig = IntPtr.Zero
+                    End SyncLock
                     Return False
                 End If
 
@@ -370,7 +376,9 @@ Public Class HamLib
         Try
             Dim t As Task(Of Boolean) = Task.Run(Function()
                                                      Try
-                                                         rc = rig_get_mode(_rig, vfo, mode, width)
+                                                         SyncLock callLock
+                                                             rc = rig_get_mode(_rig, vfo, mode, width)
+                                                         End SyncLock
                                                          Return True
                                                      Catch ex As System.Exception
                                                          Console.WriteLine($"GetMode - inner exception: {ex.Message}")
@@ -439,7 +447,9 @@ Public Class HamLib
         Try
             Dim t As Task(Of Boolean) = Task.Run(Function()
                                                      Try
-                                                         rc = rig_get_freq(_rig, vfo, freq)
+                                                         SyncLock callLock
+                                                             rc = rig_get_freq(_rig, vfo, freq)
+                                                         End SyncLock
                                                          Return True
 
                                                      Catch ex As System.Exception
@@ -566,41 +576,43 @@ Public Class HamLib
         If Not disposedValue Then
             ' Set before closing, so a second Dispose does nothing even if closing failed.
             disposedValue = True
-            ' A connect that timed out may still be in rig_open on this handle; closing waits
-            ' for it.
+            ' A connect that timed out may still be in rig_open on this handle, and a read that
+            ' timed out in its native call; closing waits for both.
             SyncLock rigLock
-                Try
-                    If _rig <> IntPtr.Zero Then
-                        Console.WriteLine("Hamlib.Dispose(): closing rig")
+                SyncLock callLock
+                    Try
+                        If _rig <> IntPtr.Zero Then
+                            Console.WriteLine("Hamlib.Dispose(): closing rig")
 
-                        ' close and cleanup must be treated as separate steps
-                        ' because rig_close() crashes especially with the genious, pw1 and demomode rig
+                            ' close and cleanup must be treated as separate steps
+                            ' because rig_close() crashes especially with the genious, pw1 and demomode rig
 
-                        Try
-                            rig_close(_rig)
+                            Try
+                                rig_close(_rig)
 
-                        Catch ex As System.Exception
-                            Console.WriteLine($"Hamlib.Dispose(): rig_close() failed: {ex.Message}")
+                            Catch ex As System.Exception
+                                Console.WriteLine($"Hamlib.Dispose(): rig_close() failed: {ex.Message}")
 
-                        End Try
+                            End Try
 
-                        Try
-                            rig_cleanup(_rig)
+                            Try
+                                rig_cleanup(_rig)
 
-                        Catch ex As System.Exception
-                            Console.WriteLine($"Hamlib.Dispose(): rig_cleanup() failed: {ex.Message}")
+                            Catch ex As System.Exception
+                                Console.WriteLine($"Hamlib.Dispose(): rig_cleanup() failed: {ex.Message}")
 
-                        End Try
+                            End Try
 
-                        ' Zeroed so later Get and Set calls return their no-rig values instead of
-                        ' using a released handle.
-                        _rig = IntPtr.Zero
-                    End If
+                            ' Zeroed so later Get and Set calls return their no-rig values instead of
+                            ' using a released handle.
+                            _rig = IntPtr.Zero
+                        End If
 
-                Catch ex As System.Exception
-                    Console.WriteLine($"Hamlib.Dispose() fatal: {ex.Message}")
+                    Catch ex As System.Exception
+                        Console.WriteLine($"Hamlib.Dispose() fatal: {ex.Message}")
 
-                End Try
+                    End Try
+                End SyncLock
             End SyncLock
         End If
     End Sub
