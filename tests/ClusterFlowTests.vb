@@ -135,6 +135,15 @@ Public Class ClusterFlowTests
         Dim doc As New Xml.XmlDocument()
         doc.LoadXml(xml)
         Assert.Equal("grid & test", doc.SelectSingleNode("/spot/comment").InnerText.Trim())
+        ' On a comma-decimal Windows the frequency still goes out with a point.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim toXml = GetType(Form1).Assembly.GetType("Cluster_TCI_Bridge.helper").GetMethod("GetXMLForUDP")
+            Assert.Contains("<frequency>7012.5</frequency>", CStr(toXml.Invoke(Nothing, {"SP9GRD", 7012.5, "CW", "40m", "1200Z", "SP2GR", ""})))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         ClusterFlowFixture.Wait(Function() fx.Log().Contains("add2grid=True dx=SP9GRD"), 10)
         ClusterFlowFixture.Wait(Function() Regex.IsMatch(fx.Log(), "FlushPendingSpotEntries ENTER"), 10)
         spotter.Close()

@@ -1262,7 +1262,7 @@ Module helper
         xmlBuilder.AppendLine($"    <timestamp>{timestampString}</timestamp>")
         xmlBuilder.AppendLine($"    <spottercall>{System.Security.SecurityElement.Escape(spotter)}</spottercall>")
         xmlBuilder.AppendLine($"    <band>{band}</band>")
-        xmlBuilder.AppendLine($"    <frequency>{freqdbl}</frequency>")
+        xmlBuilder.AppendLine($"    <frequency>{CDbl(freqdbl).ToString(System.Globalization.CultureInfo.InvariantCulture)}</frequency>")
         xmlBuilder.AppendLine($"    <mode>{mode}</mode>")
         xmlBuilder.AppendLine($"    <dxcall>{System.Security.SecurityElement.Escape(dx)}</dxcall>")
         xmlBuilder.AppendLine($"    <comment>{System.Security.SecurityElement.Escape(comment)}</comment>")
