@@ -129,6 +129,15 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub TypedLocatorIsKeptAtLowZoom()
+        Dim loc = Ctl(Of TextBox)("tbLocator")
+        Front(loc)
+        loc.Text = "jn58td"
+        loc.GetType().GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(loc, {New KeyEventArgs(Keys.Enter)})
+        Assert.Equal("JN58td", loc.Text)
+    End Sub
+
+    <Fact>
     Public Sub CancelledNewTelnetRowIsGoneOnReopen()
         ' A user's clicks into the new row start a row; cancel; Setup again.
         Dim grid = Ctl(Of DataGridView)("DataGridViewTelnet")

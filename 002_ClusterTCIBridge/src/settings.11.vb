@@ -612,9 +612,9 @@ Partial Class settings
                 ' Set coordinates in UI
                 nupWebLat.Value = lat
                 ' The ValueChanged refresh run by these assignments rewrites tbLocator from the
-                ' box centre. The normalised input can therefore be replaced by a 4-character or
-                ' full locator, depending on the current zoom.
+                ' box centre, cut to 4 characters at low zoom, so the typed locator is written last.
                 nupWebLon.Value = lon
+                tbLocator.Text = locatorInput
 
                 ' Move marker in the map picker
                 Dim targetPoint As New GMap.NET.PointLatLng(lat, lon)
