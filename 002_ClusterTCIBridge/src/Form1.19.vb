@@ -95,10 +95,12 @@ Partial Public Class Form1
                                 If day <= Date.DaysInMonth(Date.Now.Year, month) Then
                                     EndDate = New DateTime(Date.Now.Year, month, day)
                                     ' A season that wraps the new year gets its end moved forward
-                                    ' one year. For example, start 0111 and end 3103 gives 1 Nov
-                                    ' this year to 31 Mar next year.
+                                    ' one year, or, while today is still before its end, its start
+                                    ' moved back one. For example, start 0111 and end 3103 gives 1
+                                    ' Nov this year to 31 Mar next year, and in February 1 Nov last
+                                    ' year to 31 Mar this year.
                                     If StartDate.HasValue AndAlso EndDate.HasValue AndAlso EndDate < StartDate Then
-                                        EndDate = EndDate.Value.AddYears(1)
+                                        If Date.Now.Date <= EndDate.Value Then StartDate = StartDate.Value.AddYears(-1) Else EndDate = EndDate.Value.AddYears(1)
                                     End If
                                 End If
                             End If
@@ -227,6 +229,8 @@ Partial Public Class Form1
                     Dim matches As List(Of (SWLData, Integer)) = SWLData.GetMatchingEntries(nowUTCTime)
                     Logger.WriteDebug($"Form1 - PeriodicSWLSpotSendTaskAsync: Looping over on air SWL spots and send via TCI. Spots to send: {matches.Count}", LogLevel.Info)
                     Dim loopingCompleted As Boolean = True
+                    ' Entries gone off air are forgotten, so their next airing is spotted again.
+                    sentSWLGuids.IntersectWith(matches.Select(Function(m) m.Item1.GUID))
 
                     For Each swl In matches
                         Dim station As String = swl.Item1.Station
